@@ -337,7 +337,7 @@ Public Class Form1
             })
             lblEmailState.Text = result("msg")?.ToString()
             ' Both success and a non-blank token are required. A missing success counts as False.
-            If result("success")?.Value(Of Boolean)().GetValueOrDefault() AndAlso
+            If (result("success")?.Value(Of Boolean)()).GetValueOrDefault() AndAlso
                Not String.IsNullOrWhiteSpace(result("verification_token")?.ToString()) Then
                 emailToken = result("verification_token").ToString()
                 verifiedEmail = email
