@@ -288,10 +288,11 @@ Namespace Microsoft.Office.Interop.Excel
             End Select
         End Function
 
-        Private Shared Function ValueOf(cell As IXLCell) As Object
+        Private Function ValueOf(cell As IXLCell) As Object
             Dim v As XLCellValue
             Try
-                v = cell.Value
+                If Not cell.HasFormula OrElse Not cell.FormulaA1.Contains("[") OrElse
+                   Not Sheet.Book.LinkValues.TryGetValue(Tuple.Create(Sheet.Xl, cell.Address.RowNumber, cell.Address.ColumnNumber), v) Then v = cell.Value
             Catch ex As Exception
                 Return ErrorCode(XLError.NameNotRecognized)
             End Try
@@ -475,31 +476,49 @@ Namespace Microsoft.Office.Interop.Excel
 
         ' ---- moving cells ----
 
-        Public Function Delete(Optional Shift As Object = Nothing) As Object
-            If IsEntireRows Then
-                Sheet.Xl.Rows(R1, R2).Delete()
-            ElseIf IsEntireColumns Then
-                Sheet.Xl.Columns(C1, C2).Delete()
-            ElseIf If(Shift Is Nothing, ColumnCount >= RowCount, CInt(Shift) = XlDirection.xlUp) Then
-                Xl.Delete(XLShiftDeletedCells.ShiftCellsUp)
-            Else
-                Xl.Delete(XLShiftDeletedCells.ShiftCellsLeft)
-            End If
+        ''' <summary>ClosedXML cannot shift names of constants (="3"), so they stand aside while cells move.</summary>
+        Private Sub Shifting(move As Action)
+            Dim names = Sheet.Book.Xl.DefinedNames.Where(Function(n) Not n.Ranges.Any()).Select(Function(n) Tuple.Create(n.Name, n.RefersTo, n.Visible)).ToList()
+            For Each n In names
+                Sheet.Book.Xl.DefinedNames.Delete(n.Item1)
+            Next
+            Try
+                move()
+            Finally
+                For Each n In names
+                    Sheet.Book.Xl.DefinedNames.Add(n.Item1, n.Item2).Visible = n.Item3
+                Next
+            End Try
             Changed()
+        End Sub
+
+        Public Function Delete(Optional Shift As Object = Nothing) As Object
+            Shifting(Sub()
+                         If IsEntireRows Then
+                             Sheet.Xl.Rows(R1, R2).Delete()
+                         ElseIf IsEntireColumns Then
+                             Sheet.Xl.Columns(C1, C2).Delete()
+                         ElseIf If(Shift Is Nothing, ColumnCount >= RowCount, CInt(Shift) = XlDirection.xlUp) Then
+                             Xl.Delete(XLShiftDeletedCells.ShiftCellsUp)
+                         Else
+                             Xl.Delete(XLShiftDeletedCells.ShiftCellsLeft)
+                         End If
+                     End Sub)
             Return True
         End Function
 
         Public Function Insert(Optional Shift As Object = Nothing) As Object
-            If IsEntireRows Then
-                Sheet.Xl.Row(R1).InsertRowsAbove(RowCount)
-            ElseIf IsEntireColumns Then
-                Sheet.Xl.Column(C1).InsertColumnsBefore(ColumnCount)
-            ElseIf Shift Is Nothing OrElse CInt(Shift) = XlInsertShiftDirection.xlShiftDown Then
-                Xl.InsertRowsAbove(RowCount)
-            Else
-                Xl.InsertColumnsBefore(ColumnCount)
-            End If
-            Changed()
+            Shifting(Sub()
+                         If IsEntireRows Then
+                             Sheet.Xl.Row(R1).InsertRowsAbove(RowCount)
+                         ElseIf IsEntireColumns Then
+                             Sheet.Xl.Column(C1).InsertColumnsBefore(ColumnCount)
+                         ElseIf Shift Is Nothing OrElse CInt(Shift) = XlInsertShiftDirection.xlShiftDown Then
+                             Xl.InsertRowsAbove(RowCount)
+                         Else
+                             Xl.InsertColumnsBefore(ColumnCount)
+                         End If
+                     End Sub)
             Return True
         End Function
 

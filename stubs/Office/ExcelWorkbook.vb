@@ -22,7 +22,10 @@ Namespace Microsoft.Office.Interop.Excel
         Private ReadOnly sheetObjects As New Dictionary(Of IXLWorksheet, Worksheet)
         Private ReadOnly codeNames As New Dictionary(Of IXLWorksheet, String)
         Private activeSheetValue As Worksheet
+        Private savedTo As IO.MemoryStream
         Friend Selection As Range
+        ''' <summary>The values that external references had when their sheet was copied here.</summary>
+        Friend ReadOnly LinkValues As New Dictionary(Of Tuple(Of IXLWorksheet, Integer, Integer), XLCellValue)
         Friend ReadOnly Window As Window
 
         Public ReadOnly Property CustomXMLParts As New Microsoft.Office.Core.CustomXMLParts()
@@ -150,8 +153,11 @@ Namespace Microsoft.Office.Interop.Excel
         Private Sub Write(path As String)
             Dim names = Xl.Worksheets.ToDictionary(Function(s) s.Name, Function(s) CodeName(s))
             Try
+                ' ClosedXML reads the stream it last saved to at its next save, so that one stays open.
+                savedTo = New IO.MemoryStream()
+                Xl.SaveAs(savedTo)
                 Using stream As New IO.MemoryStream()
-                    Xl.SaveAs(stream)
+                    stream.Write(savedTo.GetBuffer(), 0, CInt(savedTo.Length))
                     WorkbookPackage.Write(stream, path.EndsWith(".xlsm", StringComparison.OrdinalIgnoreCase), CustomXMLParts.Texts(), names)
                     IO.File.WriteAllBytes(path, stream.ToArray())
                 End Using
@@ -180,12 +186,8 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub BreakLink(Name As String, Type As XlLinkType)
             For Each c In FormulaCells().ToList()
                 If c.FormulaA1.IndexOf("[" & Name & "]", StringComparison.OrdinalIgnoreCase) < 0 Then Continue For
-                Dim value As XLCellValue
-                Try
-                    value = c.Value
-                Catch
-                    value = XLError.CellReference
-                End Try
+                Dim value As XLCellValue = XLError.CellReference
+                LinkValues.TryGetValue(Tuple.Create(c.Worksheet, c.Address.RowNumber, c.Address.ColumnNumber), value)
                 c.Value = value
             Next
         End Sub

@@ -151,12 +151,36 @@ Namespace Microsoft.Office.Interop.Excel
                 n += 1 : name = Xl.Name & " (" & n & ")"
             Loop
             Dim copied = target.Sheet(Xl.CopyTo(target.Xl, name, position))
+            If target IsNot Book Then LinkToSource(copied)
             For Each picture In Xl.Pictures
                 picture.CopyTo(copied.Xl)
             Next
             If anchor Is Nothing Then target.Xl.Worksheet(2).Delete()
             target.Saved = False
             copied.Activate()
+        End Sub
+
+        Private Shared ReadOnly SheetReference As New Text.RegularExpressions.Regex("(?<![\w.\]])('(?:[^'\[]|'')(?:[^']|'')*'|[^\s'!:(),=+\-*/^&<>;\[\]""]+)!")
+
+        ''' <summary>
+        ''' As in Excel, a copy in another workbook refers to the other sheets of this one through
+        ''' external references ('[Book]Sheet'!A1), which keep the values they had at the copy.
+        ''' </summary>
+        Private Sub LinkToSource(copied As Worksheet)
+            For Each cell In copied.Xl.CellsUsed(XLCellsUsedOptions.Contents).Where(Function(c) c.HasFormula).ToList()
+                Dim parts = cell.FormulaA1.Split(""""c)
+                For i = 0 To parts.Length - 1 Step 2
+                    parts(i) = SheetReference.Replace(parts(i), Function(m)
+                                                                   Dim sheetName = m.Groups(1).Value.Trim("'"c).Replace("''", "'")
+                                                                   If sheetName.Equals(Xl.Name, StringComparison.OrdinalIgnoreCase) Then Return "'" & copied.Xl.Name.Replace("'", "''") & "'!"
+                                                                   Return "'[" & Book.Name & "]" & sheetName.Replace("'", "''") & "'!"
+                                                               End Function)
+                Next
+                Dim linked = String.Join("""", parts)
+                If linked = cell.FormulaA1 Then Continue For
+                copied.Book.LinkValues(Tuple.Create(copied.Xl, cell.Address.RowNumber, cell.Address.ColumnNumber)) = Xl.Cell(cell.Address.RowNumber, cell.Address.ColumnNumber).Value
+                cell.FormulaA1 = linked
+            Next
         End Sub
 
         Public Sub Move(Optional Before As Object = Nothing, Optional After As Object = Nothing)
@@ -438,7 +462,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Private Shared Function Text(item As IXLHFItem) As String
-            Return If(item.GetText(XLHFOccurrence.AllPages), "")
+            Return If(item.GetText(XLHFOccurrence.OddPages), "")
         End Function
 
         Private Shared Sub SetText(item As IXLHFItem, value As String)
