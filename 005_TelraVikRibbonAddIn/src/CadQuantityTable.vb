@@ -278,8 +278,8 @@ Friend NotInheritable Class CadQuantityTable
         Dim result As New List(Of Section)()
         For Each number In numbers
             Dim pairs As New List(Of Tuple(Of TextItem, TextItem))()
-            For Each left In units
-                For Each right In units
+            For Each left As TextItem In units
+                For Each right As TextItem In units
                     Dim gap = right.X - left.X, size = Math.Max(left.Height, right.Height)
                     If gap > size * 4 AndAlso Math.Abs(left.Y - right.Y) <= size * 0.75 Then
                         Dim nameY = (left.Y + right.Y) / 2, nameGap = number.Y - nameY

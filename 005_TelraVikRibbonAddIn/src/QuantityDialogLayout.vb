@@ -161,13 +161,15 @@ Friend NotInheritable Class QuantityDialogLayout
         AddHandler host.SizeChanged, Sub() applyLayout()
         AddHandler window.FontChanged, Sub() applyLayout()
         ' After a DPI change, shrinks and moves the window back inside the current screen's
-        ' working area.
-        AddHandler window.DpiChanged, Sub()
+        ' working area. Mono's WinForms has no DpiChanged, so it is hooked only where it exists.
+        Dim dpiChanged = GetType(Form).GetEvent("DpiChanged")
+        Dim keepOnScreen As EventHandler = Sub()
                                           Dim screenBounds = Screen.FromControl(window).WorkingArea
                                           window.Size = New Size(Math.Min(window.Width, screenBounds.Width), Math.Min(window.Height, screenBounds.Height))
                                           window.Location = New Point(Math.Max(screenBounds.Left, Math.Min(window.Left, screenBounds.Right - window.Width)), Math.Max(screenBounds.Top, Math.Min(window.Top, screenBounds.Bottom - window.Height)))
                                           applyLayout()
                                       End Sub
+        If dpiChanged IsNot Nothing Then dpiChanged.AddEventHandler(window, [Delegate].CreateDelegate(dpiChanged.EventHandlerType, keepOnScreen.Target, keepOnScreen.Method))
 
         Dim workingArea = Screen.FromHandle(New IntPtr(ownerHandle)).WorkingArea
         Dim scale0 = Math.Max(1.0R, window.Font.Height / 18.0R)

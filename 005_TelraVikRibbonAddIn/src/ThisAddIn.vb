@@ -537,7 +537,7 @@ Partial Public NotInheritable Class ThisAddIn
         If ws Is Nothing Then Exit Sub
 
         Try
-            Dim levels As Integer()
+            Dim levels As Double
             ' IsHeightEdit fills levels only when the edited cell is a height input. Edits to
             ' other cells return here.
             If Not WeirLinkWorkflow.IsHeightEdit(ws, target, levels) Then Exit Sub
