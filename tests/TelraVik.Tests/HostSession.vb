@@ -1,0 +1,76 @@
+Imports System.Reflection
+Imports System.Runtime.ExceptionServices
+Imports System.Threading.Tasks
+Imports System.Windows.Forms
+
+''' <summary>
+''' Runs the Excel host stand-in in this process on the add-in of the test folder, as a user
+''' starts it: registers the folder, opens the workbooks, answers every message box (keeping its
+''' text) and runs the script once the workbooks are open, then closes the host.
+''' </summary>
+Public NotInheritable Class HostSession
+    Public Shared ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly Messages As New List(Of String)
+
+    ''' <summary>A copy of the shipped TelraVik.xlsm (or another name) in the folder.</summary>
+    Public Shared Function MainWorkbook(folder As String, Optional name As String = "TelraVik.xlsm") As String
+        Dim copy = Path.Combine(folder, name)
+        File.Copy(Path.Combine(HostSession.Folder, "TelraVik.xlsm"), copy)
+        Return copy
+    End Function
+
+    Public Sub Run(workbooks As String(), script As Func(Of ExcelHost, Task))
+        Dim saved = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(ExcelHost.AddInKey).GetValue("Manifest")
+        Dim failure As ExceptionDispatchInfo = Nothing
+        Try
+            Using host As New ExcelHost(ExcelHost.Register(Folder), workbooks), closer As New Timer() With {.Interval = 20}
+                AddHandler closer.Tick, Sub() AnswerMessages()
+                closer.Start()
+                AddHandler host.Shown, Async Sub()
+                                           Try
+                                               Await script(host)
+                                           Catch ex As Exception
+                                               failure = ExceptionDispatchInfo.Capture(ex)
+                                           Finally
+                                               host.Close()
+                                           End Try
+                                       End Sub
+                host.ShowDialog()
+            End Using
+        Finally
+            Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(ExcelHost.AddInKey)
+                If saved Is Nothing Then key.DeleteValue("Manifest", False) Else key.SetValue("Manifest", saved)
+            End Using
+        End Try
+        failure?.Throw()
+    End Sub
+
+    ''' <summary>Completes with the test log once it holds the text; fails after a minute.</summary>
+    Public Shared Function Logged(root As String, text As String) As Task(Of String)
+        Dim done As New TaskCompletionSource(Of String)()
+        Dim deadline = Date.Now.AddMinutes(1)
+        Dim poll As New Timer() With {.Interval = 50}
+        AddHandler poll.Tick, Sub()
+                                  Dim log = Path.Combine(root, "excel-validation.log")
+                                  Dim content = If(File.Exists(log), File.ReadAllText(log), "")
+                                  If content.Contains(text) Then
+                                      done.TrySetResult(content)
+                                  ElseIf Date.Now > deadline Then
+                                      done.TrySetException(New TimeoutException(text & " not logged: " & content))
+                                  Else
+                                      Return
+                                  End If
+                                  poll.Dispose()
+                              End Sub
+        poll.Start()
+        Return done.Task
+    End Function
+
+    Private Sub AnswerMessages()
+        ' Mono's message box is a form that keeps its text in a private field.
+        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm").ToList()
+            Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+            box.Close()
+        Next
+    End Sub
+End Class
