@@ -24,7 +24,7 @@ Public NotInheritable Class ExcelHost
     Public ReadOnly Ribbon As IRibbonExtensibility
     ''' <summary>What COM callers get as the add-in's Object.</summary>
     Public ReadOnly AutomationObject As Object
-    Public ReadOnly Tabs As New TabControl With {.Dock = DockStyle.Top, .Height = 96}
+    Public ReadOnly Tabs As New TabControl With {.Dock = DockStyle.Top, .Height = 170}
     Private ReadOnly books As New TreeView With {.Dock = DockStyle.Fill}
     Private ReadOnly ui As XElement
 
@@ -68,7 +68,7 @@ Public NotInheritable Class ExcelHost
     ''' <summary>Loads the add-in and starts it; the workbooks open once the window is shown.</summary>
     Public Sub New(addInPath As String, workbookFiles As IEnumerable(Of String))
         Text = "Excel"
-        Size = New Drawing.Size(960, 600)
+        Size = New Drawing.Size(1040, 640)
         Controls.Add(books)
         Controls.Add(Tabs)
         App.Hwnd = Handle.ToInt32()
@@ -120,9 +120,9 @@ Public NotInheritable Class ExcelHost
         Dim ns = ui.Name.Namespace
         For Each tabXml In ui.Descendants(ns + "tab").Where(AddressOf IsVisible)
             Dim page As New TabPage(tabXml.@label) With {.Name = tabXml.@id}
-            Dim groups As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False, .AutoScroll = True}
+            Dim groups As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoScroll = True}
             For Each groupXml In tabXml.Elements(ns + "group").Where(AddressOf IsVisible)
-                Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True}
+                Dim buttons As New FlowLayoutPanel With {.Location = New Drawing.Point(4, 18), .AutoSize = True, .WrapContents = False}
                 For Each buttonXml In groupXml.Elements(ns + "button").Where(AddressOf IsVisible)
                     Dim control = buttonXml
                     Dim button As New Button With {.Text = control.@label, .Name = control.@id, .AutoSize = True, .Enabled = IsEnabled(control)}
@@ -130,7 +130,7 @@ Public NotInheritable Class ExcelHost
                     AddHandler button.Click, Sub() Callback(control, "onAction")
                     buttons.Controls.Add(button)
                 Next
-                Dim box As New GroupBox With {.Text = groupXml.@label, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink}
+                Dim box As New GroupBox With {.Text = groupXml.@label, .Size = buttons.PreferredSize + New Drawing.Size(8, 24)}
                 box.Controls.Add(buttons)
                 groups.Controls.Add(box)
             Next
