@@ -30,30 +30,23 @@ Public Class RibbonTests
             Dim host As New HostRibbon()
             ribbon.Ribbon_Load(host)
             LicenseState.CurrentLicenseType = ""
-            Assert.False(ribbon.GetEnabled(New RibbonControl("MASS")))
-            Assert.True(ribbon.GetEnabled(New RibbonControl("OPENMANUAL")))
+            Assert.False(ribbon.GetEnabled(Button("MASS")))
+            Assert.True(ribbon.GetEnabled(Button("OPENMANUAL")))
             ' A disabled job does not run: the add-in is not even asked for.
-            ribbon.OnAction(New RibbonControl("RESERVOIRINPUT"))
+            ribbon.OnAction(Button("RESERVOIRINPUT"))
 
-            Assert.False(ribbon.GetTabVisible(New RibbonControl("TelraVikTab")))
+            Assert.False(ribbon.GetTabVisible(Button("TelraVikTab")))
             ribbon.SetTabVisible(True)
-            Assert.True(ribbon.GetTabVisible(New RibbonControl("TelraVikTab")))
+            Assert.True(ribbon.GetTabVisible(Button("TelraVikTab")))
             Assert.Equal(1, host.Invalidated)
         Finally
             LicenseState.CurrentLicenseType = saved
         End Try
     End Sub
 
-    Private NotInheritable Class RibbonControl
-        Implements IRibbonControl
-
-        Public Sub New(id As String)
-            Me.Id = id
-        End Sub
-
-        Public ReadOnly Property Id As String Implements IRibbonControl.Id
-        Public ReadOnly Property Tag As String Implements IRibbonControl.Tag
-    End Class
+    Private Shared Function Button(id As String) As ExcelHost.RibbonControl
+        Return New ExcelHost.RibbonControl(<button id=<%= id %>/>)
+    End Function
 
     Private NotInheritable Class HostRibbon
         Implements IRibbonUI
