@@ -326,7 +326,8 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Shared Sub Write(stream As IO.MemoryStream, macroEnabled As Boolean, parts As List(Of String), codeNames As Dictionary(Of String, String))
             Using package = SpreadsheetDocument.Open(stream, True)
-                If macroEnabled Then package.ChangeDocumentType(DocumentFormat.OpenXml.SpreadsheetDocumentType.MacroEnabledWorkbook)
+                ' The package type follows the file's extension, also for a book loaded from the other type.
+                package.ChangeDocumentType(If(macroEnabled, DocumentFormat.OpenXml.SpreadsheetDocumentType.MacroEnabledWorkbook, DocumentFormat.OpenXml.SpreadsheetDocumentType.Workbook))
                 Dim wbPart = package.WorkbookPart
                 wbPart.DeleteParts(wbPart.CustomXmlParts.ToList())
                 For Each partText In parts
