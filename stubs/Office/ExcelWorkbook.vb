@@ -26,6 +26,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Selection As Range
         ''' <summary>The values that external references had when their sheet was copied here.</summary>
         Friend ReadOnly LinkValues As New Dictionary(Of Tuple(Of IXLWorksheet, Integer, Integer), XLCellValue)
+        ''' <summary>The workbooks that external references name as [1], [2], ... (the form ClosedXML parses).</summary>
+        Friend ReadOnly LinkBooks As New List(Of String)
         Friend ReadOnly Window As Window
 
         Public ReadOnly Property CustomXMLParts As New Microsoft.Office.Core.CustomXMLParts()
@@ -166,7 +168,7 @@ Namespace Microsoft.Office.Interop.Excel
             End Try
         End Sub
 
-        Private Shared ReadOnly LinkPattern As New Regex("\[([^\]]+)\]")
+        Private Shared ReadOnly LinkPattern As New Regex("\[(\d+)\]")
 
         Private Iterator Function FormulaCells() As IEnumerable(Of IXLCell)
             For Each s In Xl.Worksheets
@@ -178,14 +180,15 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>The names of the other workbooks that formulas refer to, or Nothing.</summary>
         Public Function LinkSources(Optional Type As Object = Nothing) As Object
-            Dim found = FormulaCells().SelectMany(Function(c) LinkPattern.Matches(c.FormulaA1).Cast(Of Match)().Select(Function(m) m.Groups(1).Value)).Distinct(StringComparer.OrdinalIgnoreCase).ToArray()
+            Dim found = FormulaCells().SelectMany(Function(c) LinkPattern.Matches(c.FormulaA1).Cast(Of Match)().Select(Function(m) LinkBooks(CInt(m.Groups(1).Value) - 1))).Distinct(StringComparer.OrdinalIgnoreCase).ToArray()
             Return If(found.Length = 0, Nothing, CObj(found))
         End Function
 
         ''' <summary>Formulas that refer to the given workbook keep only their values.</summary>
         Public Sub BreakLink(Name As String, Type As XlLinkType)
+            Dim index = LinkBooks.FindIndex(Function(n) n.Equals(Name, StringComparison.OrdinalIgnoreCase)) + 1
             For Each c In FormulaCells().ToList()
-                If c.FormulaA1.IndexOf("[" & Name & "]", StringComparison.OrdinalIgnoreCase) < 0 Then Continue For
+                If index = 0 OrElse Not c.FormulaA1.Contains("[" & index & "]") Then Continue For
                 Dim value As XLCellValue = XLError.CellReference
                 LinkValues.TryGetValue(Tuple.Create(c.Worksheet, c.Address.RowNumber, c.Address.ColumnNumber), value)
                 c.Value = value

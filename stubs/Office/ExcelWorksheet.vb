@@ -164,7 +164,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>
         ''' As in Excel, a copy in another workbook refers to the other sheets of this one through
-        ''' external references ('[Book]Sheet'!A1), which keep the values they had at the copy.
+        ''' external references ('[1]Sheet'!A1, [1] naming this book), which keep the values they had at the copy.
         ''' </summary>
         Private Sub LinkToSource(copied As Worksheet)
             For Each cell In copied.Xl.CellsUsed(XLCellsUsedOptions.Contents).Where(Function(c) c.HasFormula).ToList()
@@ -173,7 +173,8 @@ Namespace Microsoft.Office.Interop.Excel
                     parts(i) = SheetReference.Replace(parts(i), Function(m)
                                                                    Dim sheetName = m.Groups(1).Value.Trim("'"c).Replace("''", "'")
                                                                    If sheetName.Equals(Xl.Name, StringComparison.OrdinalIgnoreCase) Then Return "'" & copied.Xl.Name.Replace("'", "''") & "'!"
-                                                                   Return "'[" & Book.Name & "]" & sheetName.Replace("'", "''") & "'!"
+                                                                   If Not copied.Book.LinkBooks.Contains(Book.Name) Then copied.Book.LinkBooks.Add(Book.Name)
+                                                                   Return "'[" & (copied.Book.LinkBooks.IndexOf(Book.Name) + 1) & "]" & sheetName.Replace("'", "''") & "'!"
                                                                End Function)
                 Next
                 Dim linked = String.Join("""", parts)
