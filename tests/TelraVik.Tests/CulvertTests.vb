@@ -12,8 +12,8 @@ Imports TelraVik.RibbonAddIn
 ''' </summary>
 <Collection("process")>
 Public Class CulvertTests
-    Private Shared ReadOnly AddIn As Assembly = GetType(ThisAddIn).Assembly
-    Private Shared ReadOnly Assembly As Type = AddIn.GetType("TelraVik.RibbonAddIn.CulvertAssemblyWorkflow")
+    Private Shared ReadOnly AddInAssembly As Assembly = GetType(ThisAddIn).Assembly
+    Private Shared ReadOnly Workflow As Type = AddInAssembly.GetType("TelraVik.RibbonAddIn.CulvertAssemblyWorkflow")
 
     <Fact>
     Public Sub DefaultSelectionBuildsTheFiveSheetsWithTheirLinksAndQuantities()
@@ -116,13 +116,13 @@ Public Class CulvertTests
                         Next
                     Next
                     sheet.Range("J129").Value2 = 1 : sheet.Range("J137").Value2 = 1 : sheet.Range("J145").Value2 = 2
-                    Dim choice = Activator.CreateInstance(Assembly.GetNestedType("Selection", BindingFlags.NonPublic))
+                    Dim choice = Activator.CreateInstance(Workflow.GetNestedType("Selection", BindingFlags.NonPublic))
                     choice.GetType().GetField("Outlet").SetValue(choice, "C")
-                    Dim fault = Assert.Throws(Of TargetInvocationException)(Sub() Assembly.GetMethod("ValidateGeometry", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {sheet.Parent, choice}))
+                    Dim fault = Assert.Throws(Of TargetInvocationException)(Sub() Workflow.GetMethod("ValidateGeometry", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {sheet.Parent, choice}))
                     Assert.Equal("도수로 구간 길이의 합계가 전체 길이와 다릅니다.", fault.InnerException.Message)
 
                     ' Template bytes that do not match their catalog hash.
-                    Dim templates = AddIn.GetType("TelraVik.RibbonAddIn.QuantityTemplateWorkflow")
+                    Dim templates = AddInAssembly.GetType("TelraVik.RibbonAddIn.QuantityTemplateWorkflow")
                     Dim catalog = CType(templates.GetMethod("ReadCatalog", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Nothing), IList)
                     Dim entry = catalog(10), hash = entry.GetType().GetField("Sha256")
                     hash.SetValue(entry, hash.GetValue(catalog(11)))
