@@ -336,11 +336,12 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Writes as typing does: "=..." is a formula, a number text is a number, "" empties.</summary>
         Private Shared Sub Put(cell As IXLCell, value As Object)
-            If value Is Nothing OrElse TypeOf value Is DBNull Then cell.Clear(XLClearOptions.Contents) : Return
+            ' A blank value, unlike Clear, leaves a merged area alone unless the cell is its first.
+            If value Is Nothing OrElse TypeOf value Is DBNull Then cell.Value = Blank.Value : Return
             If TypeOf value Is String Then
                 Dim text = CStr(value), number As Double
                 If text = "" Then
-                    cell.Clear(XLClearOptions.Contents)
+                    cell.Value = Blank.Value
                 ElseIf text.Length > 1 AndAlso text(0) = "="c Then
                     cell.FormulaA1 = text.Substring(1)
                 ElseIf cell.Style.NumberFormat.Format <> "@" AndAlso Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, number) Then
@@ -563,8 +564,9 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         ''' <summary>
-        ''' Moves contents, formats and merges to Destination. Every formula and defined name of the
-        ''' workbook that refers to moved cells follows them; moved formulas keep their references.
+        ''' Moves contents, formats, merges and validation to Destination. Every formula and defined
+        ''' name of the workbook that refers to moved cells follows them; moved formulas keep their
+        ''' references.
         ''' </summary>
         Public Function Cut(Optional Destination As Object = Nothing) As Object
             Dim target = CType(Destination, Range)
@@ -584,6 +586,8 @@ Namespace Microsoft.Office.Interop.Excel
             For Each cell In EachCell()
                 cells.Add(Tuple.Create(cell.Address.RowNumber, cell.Address.ColumnNumber, If(cell.HasFormula, cell.FormulaA1, Nothing), If(cell.HasFormula, Blank.Value, cell.Value), CType(cell.Style, IXLStyle)))
             Next
+            Dim block = Xl
+            Dim rules = Sheet.Xl.DataValidations.SelectMany(Function(v) v.Ranges.Where(Function(x) block.Contains(x)).Select(Function(x) Tuple.Create(v, x.RangeAddress.FirstAddress, x.RangeAddress.LastAddress))).ToList()
             UnMerge()
             Xl.Clear(XLClearOptions.All)
             For Each moved In cells
@@ -591,6 +595,9 @@ Namespace Microsoft.Office.Interop.Excel
                 cell.Clear(XLClearOptions.All)
                 If moved.Item3 IsNot Nothing Then cell.FormulaA1 = moved.Item3 Else cell.Value = moved.Item4
                 cell.Style = moved.Item5
+            Next
+            For Each rule In rules
+                CObj(target.Sheet.Xl.Range(rule.Item2.RowNumber + dr, rule.Item2.ColumnNumber + dc, rule.Item3.RowNumber + dr, rule.Item3.ColumnNumber + dc).CreateDataValidation()).CopyFrom(rule.Item1)
             Next
             For Each m In merges
                 target.Sheet.Xl.Range(m(0) + dr, m(1) + dc, m(2) + dr, m(3) + dc).Merge(False)

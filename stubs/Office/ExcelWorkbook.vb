@@ -154,8 +154,9 @@ Namespace Microsoft.Office.Interop.Excel
             Dim names = Xl.Worksheets.ToDictionary(Function(s) s.Name, Function(s) CodeName(s))
             Try
                 ' ClosedXML reads the stream it last saved to at its next save, so that one stays open.
+                ' Formulas are saved with their values, as Excel does.
                 savedTo = New IO.MemoryStream()
-                Xl.SaveAs(savedTo)
+                Xl.SaveAs(savedTo, New SaveOptions With {.EvaluateFormulasBeforeSaving = True})
                 Using stream As New IO.MemoryStream()
                     stream.Write(savedTo.GetBuffer(), 0, CInt(savedTo.Length))
                     WorkbookPackage.Write(stream, path.EndsWith(".xlsm", StringComparison.OrdinalIgnoreCase), CustomXMLParts.Texts(), names)

@@ -280,7 +280,9 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
             Set(value As String)
                 Dim rows = value.Replace("$", "").Split(":"c)
-                If value = "" Then Xl.SetRowsToRepeatAtTop(0, 0) Else Xl.SetRowsToRepeatAtTop(CInt(rows(0)), CInt(rows(rows.Length - 1)))
+                If value <> "" Then Xl.SetRowsToRepeatAtTop(CInt(rows(0)), CInt(rows(rows.Length - 1))) : Return
+                ' ClosedXML takes no row 0; its own setters clear the rows.
+                For Each rowProperty In {"FirstRowToRepeatAtTop", "LastRowToRepeatAtTop"} : Xl.GetType().GetProperty(rowProperty).SetValue(Xl, 0) : Next
             End Set
         End Property
 
