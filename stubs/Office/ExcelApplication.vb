@@ -200,6 +200,8 @@ Namespace Microsoft.Office.Interop.Excel
             Try
                 Dim bytes = IO.File.ReadAllBytes(path)
                 xl = New ClosedXML.Excel.XLWorkbook(New IO.MemoryStream(bytes))
+                ' Recalculated on open, as Excel does, so that later edits reach the saved formulas.
+                xl.RecalculateAllFormulas()
                 WorkbookPackage.Read(bytes, parts, codeNames)
             Catch ex As Exception
                 Throw New COMException("'" & IO.Path.GetFileName(path) & "' 파일을 열 수 없습니다. " & ex.Message, &H800A03EC)
