@@ -696,8 +696,17 @@ Namespace Microsoft.Office.Interop.Excel
             Return Uniform(Function(c) read(c.Style))
         End Function
 
+        ''' <summary>Whole rows, columns or the sheet take the style as a whole, not cell by cell.</summary>
         Friend Sub WriteStyle(write As Action(Of IXLStyle))
-            write(Xl.Style)
+            If IsEntireRows AndAlso IsEntireColumns Then
+                write(Sheet.Xl.Style)
+            ElseIf IsEntireColumns Then
+                write(Sheet.Xl.Columns(C1, C2).Style)
+            ElseIf IsEntireRows Then
+                write(Sheet.Xl.Rows(R1, R2).Style)
+            Else
+                write(Xl.Style)
+            End If
             Formatted()
         End Sub
 
