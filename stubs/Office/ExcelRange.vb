@@ -697,7 +697,16 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Friend Sub WriteStyle(write As Action(Of IXLStyle))
-            write(Xl.Style)
+            ' Whole rows, columns or the sheet keep the style on them, as Excel does, not on each cell.
+            If IsEntireRows AndAlso IsEntireColumns Then
+                write(Sheet.Xl.Style)
+            ElseIf IsEntireColumns Then
+                write(Sheet.Xl.Columns(C1, C2).Style)
+            ElseIf IsEntireRows Then
+                write(Sheet.Xl.Rows(R1, R2).Style)
+            Else
+                write(Xl.Style)
+            End If
             Formatted()
         End Sub
 

@@ -11,6 +11,8 @@ Imports System.Windows.Forms
 Public NotInheritable Class HostSession
     Public Shared ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly Messages As New List(Of String)
+    ''' <summary>The button to press on a message box whose text starts with the key; others are closed.</summary>
+    Public ReadOnly Buttons As New Dictionary(Of String, String)
 
     ''' <summary>A copy of the shipped TelraVik.xlsm (or another name) in the folder.</summary>
     Public Shared Function MainWorkbook(folder As String, Optional name As String = "TelraVik.xlsm") As String
@@ -69,8 +71,10 @@ Public NotInheritable Class HostSession
     Private Sub AnswerMessages()
         ' Mono's message box is a form that keeps its text in a private field.
         For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm").ToList()
-            Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-            box.Close()
+            Dim text = CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
+            Messages.Add(text)
+            Dim answer = Buttons.FirstOrDefault(Function(b) text.StartsWith(b.Key)).Value
+            If answer Is Nothing Then box.Close() Else box.Controls.OfType(Of Button)().First(Function(b) b.Text = answer).PerformClick()
         Next
     End Sub
 End Class
