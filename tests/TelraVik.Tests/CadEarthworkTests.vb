@@ -2,6 +2,7 @@ Imports System.Reflection
 Imports System.Threading.Tasks
 Imports System.Windows.Forms
 Imports Microsoft.Office.Interop.Excel
+Imports Newtonsoft.Json.Linq
 Imports TelraVik.RibbonAddIn
 
 ''' <summary>
@@ -60,6 +61,170 @@ Public Class CadEarthworkTests
                 End Function)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CadQuantityTableMakesACompactBookThenMergesTheSameDrawingIntoIt()
+        Using mode As New TestMode()
+            mode.SetVariable("CAD_STANDIN_DRAWING", QuantityDrawing(mode.Root))
+            Call New HostSession().Run({HostSession.MainWorkbook(mode.Root)},
+                Async Function(host)
+                    Await ImportCad(host, True, "40", "새 토적표 작성")
+                    Dim sheet = CType(host.App.ActiveSheet, Worksheet)
+                    Assert.Equal({"토적(단면적)"}, Names(CType(sheet.Parent, Workbook)))
+                    AssertCompactRows(sheet)
+                    Assert.Equal(40.0, sheet.Range("AF1").Value2)
+
+                    ' The user changed NO.3+10 and dropped NO.4; the same drawing puts both back.
+                    sheet.Range("E3").Value2 = 99
+                    sheet.Range("A4:AC4").ClearContents()
+                    Await ImportCad(host, True, "40", "기존 토적표에 추가", "A1")
+                    AssertCompactRows(sheet)
+                    Assert.Equal("=(A4-A3)*40+C4-C3", sheet.Range("D4").Formula)
+                End Function)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CadQuantityTableAppendsToALegacySheetAndStopsOnItsErrors()
+        Using mode As New TestMode()
+            Dim session As New HostSession()
+            session.Run({HostSession.MainWorkbook(mode.Root)},
+                Async Function(host)
+                    Const Failed = "CAD 수량표를 가져오지 못했습니다." & vbCrLf
+                    Await ImportCad(host, False)
+                    Assert.Equal(Failed & "실행 중인 AutoCAD/CADian 도면이 없습니다. AutoCAD LT는 WaterLisp의 토적표 엑셀 입력(D11)을 사용하세요.", session.Messages.Last())
+
+                    mode.SetVariable("CAD_STANDIN_DRAWING", QuantityDrawing(mode.Root, 90))
+                    Await ImportCad(host, True)
+                    Assert.StartsWith(Failed & "회전·반전 표는 수평 방향으로 맞춰 주세요: ", session.Messages.Last())
+
+                    mode.SetVariable("CAD_STANDIN_DRAWING", QuantityDrawing(mode.Root))
+                    Await ImportCad(host, True, "10")
+                    Assert.Equal(Failed & "3+10: 추가거리가 측점 간격 이상입니다. 측점 간격 설정을 확인하세요.", session.Messages.Last())
+
+                    Dim book = LegacyBook(host.App, {New Object() {3, "+", 0, 0}})
+                    Dim count = session.Messages.Count
+                    Await ImportCad(host, True, "40", "기존 토적표에 추가", "A1")
+                    Assert.Equal(count, session.Messages.Count)
+                    Dim rows = CType(CType(book.Worksheets(1), Worksheet).Range("A4:Y5").Value2, Object(,))
+                    Assert.Equal(New Object() {3.0, "+", 10.0, 10.0, 12.5, 3.0, Nothing, Nothing, Nothing, 10.0, Nothing, 8.2, Nothing, 5.1, Nothing, 1.2, 6.0, Nothing, Nothing, 0.8, 0.5, Nothing, Nothing, Nothing, Nothing},
+                                 Enumerable.Range(1, 25).Select(Function(c) rows(1, c)))
+                    Assert.Equal(New Object() {4.0, "+", 0.0, 30.0, 20.0, 4.5, Nothing, 0.7, Nothing, 12.0}, Enumerable.Range(1, 10).Select(Function(c) rows(2, c)))
+                End Function)
+        End Using
+    End Sub
+
+    ''' <summary>NO.3+10 and NO.4 in the compact layout (A..W, 리핑암 in AB), on rows 3 and 4.</summary>
+    Private Shared Sub AssertCompactRows(sheet As Worksheet)
+        Dim rows = CType(sheet.Range("A3:AC4").Value2, Object(,))
+        Assert.Equal(New Object() {3.0, "+", 10.0, 0.0, 12.5, 3.0, 10.0, Nothing, 8.2, Nothing, 5.1, Nothing, 1.2, 6.0, Nothing, Nothing, 0.8, 0.5},
+                     Enumerable.Range(1, 18).Select(Function(c) rows(1, c)))
+        Assert.Equal(New Object() {4.0, "+", 0.0, 30.0, 20.0, 4.5, 12.0, Nothing, Nothing, Nothing, Nothing, Nothing, 2.0, Nothing, Nothing, Nothing, 1.0, 0.6},
+                     Enumerable.Range(1, 18).Select(Function(c) rows(2, c)))
+        Assert.Equal(New Object() {Nothing, 0.7, Nothing}, {rows(2, 27), rows(2, 28), rows(2, 29)})
+    End Sub
+
+    ''' <summary>
+    ''' CAD 수량표 가져오기 as a user answers it, as far as the answers given go: the whole drawing
+    ''' picked, then the interval, the destination and the cell of the sheet to add to.
+    ''' </summary>
+    Private Shared Async Function ImportCad(host As ExcelHost, pick As Boolean, ParamArray answers As String()) As Task
+        Dim addIn = CType(host.AddIn, ThisAddIn)
+        addIn.StartCadQuantityTable()
+        Press(Await Shown("CAD 수량표 가져오기", "AutoCAD · CADian에서 바로 가져오기"), "AutoCAD · CADian에서 바로 가져오기")
+        If pick Then
+            Press(Await Shown("표를 읽을 CAD 도면", "이 도면에서 표 선택"), "이 도면에서 표 선택")
+            Dim entities = Await Shown("CAD 객체 선택", "전체 선택")
+            Press(entities, "전체 선택")
+            Press(entities, "확인(Enter)")
+        End If
+        Dim titles = {"측점 간격", "CAD 수량 작성 방법", "기존 토적표에 추가"}
+        For i = 0 To answers.Length - 1
+            If i = 1 Then
+                Press(Await Shown(titles(i), answers(i)), answers(i))
+            Else
+                Dim box = Await Shown(titles(i), "OK")
+                box.Controls.OfType(Of TextBox)().Single().Text = answers(i)
+                Press(box, "OK")
+            End If
+        Next
+        Dim queued = GetType(ThisAddIn).GetField("cadQuantityQueued", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Await Until(Function() If(CBool(queued.GetValue(addIn)), Nothing, addIn))
+    End Function
+
+    ''' <summary>The first open window whose title starts with the text and that has the button.</summary>
+    Private Shared Function Shown(title As String, button As String) As Task(Of Form)
+        Return Until(Function() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text.StartsWith(title) AndAlso Find(f, button) IsNot Nothing))
+    End Function
+
+    Private Shared Function Find(parent As Control, text As String) As Button
+        For Each child As Control In parent.Controls
+            Dim found = If(TypeOf child Is Button AndAlso child.Text = text, CType(child, Button), Find(child, text))
+            If found IsNot Nothing Then Return found
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Sub Press(window As Form, button As String)
+        Find(window, button).PerformClick()
+    End Sub
+
+    ''' <summary>Completes with the probe's first answer; fails after a minute.</summary>
+    Private Shared Function Until(Of T As Class)(probe As Func(Of T)) As Task(Of T)
+        Dim done As New TaskCompletionSource(Of T)()
+        Dim deadline = Date.Now.AddMinutes(1)
+        Dim poll As New Timer() With {.Interval = 50}
+        AddHandler poll.Tick, Sub()
+                                  Dim found = probe()
+                                  If found IsNot Nothing Then
+                                      done.TrySetResult(found)
+                                  ElseIf Date.Now > deadline Then
+                                      done.TrySetException(New TimeoutException(String.Join(" | ", System.Windows.Forms.Application.OpenForms.Cast(Of Form)().Select(Function(f) f.Text & ":" & f.Visible))))
+                                  Else
+                                      Return
+                                  End If
+                                  poll.Dispose()
+                              End Sub
+        poll.Start()
+        Return done.Task
+    End Function
+
+    ''' <summary>
+    ''' A drawing with the two-panel, 10-row quantity table twice: NO.3+10 as texts (turned by the
+    ''' angle) and NO.4 as a TABLE 200 below.
+    ''' </summary>
+    Private Shared Function QuantityDrawing(folder As String, Optional angle As Double = 0) As String
+        Dim labels = {"흙쌓기", "토사", "리핑암", "발파암", "답", "답외", "성토", "절토", "줄떼", "거적떼", "층따기", "법면다짐", "벌목", "벌개재근", "터파기", "되메우기", "둑쌓기", "호안길이", "사석부설", "필터매트"}
+        Dim units = {"m2", "m2", "m2", "m2", "m", "m", "m", "m", "m", "m", "m2", "m", "m2", "m2", "m2", "m2", "m2", "m", "m2", "m2"}
+        Dim first = {"12.5", "3.0", "-", "-", "10.0", "-", "8.2", "-", "5.1", "-", "1.2", "6.0", "-", "-", "0.8", "0.5", "-", "-", "-", "-"}
+        Dim second = {"20", "4.5", "0.7", "", "12", "-", "-", "-", "-", "-", "2", "-", "-", "-", "1.0", "0.6", "-", "-", "-", "-"}
+        ' The table's columns 0..9 are centred on X 0, 10, 25, 40, 50, 60, 70, 85, 100, 110 of the texts.
+        Dim cells = Enumerable.Range(0, 13).Select(Function(r) New String(9) {}).ToArray()
+        Dim entities As New JArray()
+        Dim add = Sub(text As String, column As Integer, x As Double, row As Integer)
+                      cells(row)(column) = text
+                      entities.Add(New JObject From {{"type", "AcDbText"}, {"text", text}, {"at", New JArray(x, 110 - 5 * row)}, {"alignment", 10}, {"rotation", angle}})
+                  End Sub
+        add("NO.3+10", 7, 80, 0)
+        cells(0)(7) = "NO.4"
+        For Each header In {Tuple.Create(1, 10), Tuple.Create(6, 70)}
+            add("구분", header.Item1, header.Item2, 2)
+            add("단위", header.Item1 + 2, header.Item2 + 30, 2)
+            add("수량", header.Item1 + 3, header.Item2 + 40, 2)
+        Next
+        For i = 0 To 19
+            Dim column = If(i < 10, 1, 6), x = If(i < 10, 10, 70), row = 3 + i Mod 10
+            add(labels(i), column, x, row)
+            add(units(i), column + 2, x + 30, row)
+            add(first(i), column + 3, x + 40, row)
+            cells(row)(column + 3) = second(i)
+        Next
+        entities.Add(New JObject From {{"type", "AcDbTable"}, {"at", New JArray(-5, -87.5)}, {"columnWidths", New JArray(10, 10, 20, 10, 10, 10, 10, 20, 10, 10)},
+            {"rowHeights", New JArray(Enumerable.Repeat(5, 13))}, {"cells", JArray.FromObject(cells)}})
+        Dim path = IO.Path.Combine(folder, "quantity" & angle & ".json")
+        File.WriteAllText(path, New JObject From {{"entities", entities}}.ToString())
+        Return path
+    End Function
 
     ''' <summary>The ribbon's MASS action, which the hidden tab cannot reach here.</summary>
     Private Shared Sub RunEarthwork(host As ExcelHost)
