@@ -125,11 +125,10 @@ Namespace CadStandIn
 
     ''' <summary>A named selection of model-space entities.</summary>
     Public Class CadSelectionSet
-        Implements IEnumerable
+        Inherits CadEntityList
 
         Private ReadOnly document As CadDocument
         Private ReadOnly remove As Action
-        Private items As New List(Of CadEntity)
 
         Public ReadOnly Property Name As String
 
@@ -141,26 +140,13 @@ Namespace CadStandIn
 
         ''' <summary>The user picks entities in the drawing's list; Esc leaves the set empty.</summary>
         Public Sub SelectOnScreen()
-            items = CadPickWindow.PickEntities(document.FullName, document.LastPrompt, document.ModelSpace.Entities)
+            Entities.Clear()
+            Entities.AddRange(CadPickWindow.PickEntities(document.FullName, document.LastPrompt, document.ModelSpace.Entities))
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return items.Count
-            End Get
-        End Property
-
-        Public Function Item(Index As Object) As CadEntity
-            Return items(CInt(Index))
-        End Function
 
         Public Sub Delete()
             remove()
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return items.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>The block definitions by name.</summary>
@@ -175,12 +161,18 @@ Namespace CadStandIn
 
     ''' <summary>Model space or a block definition: its entities and base point.</summary>
     Public Class CadBlock
-        Implements IEnumerable
+        Inherits CadEntityList
 
-        Friend ReadOnly Entities As New List(Of CadEntity)
         Public Property Name As String
         Public Property IsXRef As Boolean
         Public Property Origin As Double() = {0, 0, 0}
+    End Class
+
+    ''' <summary>Entities in drawing order, by index or enumerated.</summary>
+    Public Class CadEntityList
+        Implements IEnumerable
+
+        Friend ReadOnly Entities As New List(Of CadEntity)
 
         Public ReadOnly Property Count As Integer
             Get

@@ -149,12 +149,12 @@ Public Class CadEarthworkTests
             End If
         Next
         Dim queued = GetType(ThisAddIn).GetField("cadQuantityQueued", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Await Until(Function() If(CBool(queued.GetValue(addIn)), Nothing, addIn))
+        Await HostSession.Until(Function() If(CBool(queued.GetValue(addIn)), Nothing, addIn))
     End Function
 
     ''' <summary>The first open window whose title starts with the text and that has the button.</summary>
     Private Shared Function Shown(title As String, button As String) As Task(Of Form)
-        Return Until(Function() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text.StartsWith(title) AndAlso Find(f, button) IsNot Nothing))
+        Return HostSession.Until(Function() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text.StartsWith(title) AndAlso Find(f, button) IsNot Nothing), Function() title & " not shown")
     End Function
 
     Private Shared Function Find(parent As Control, text As String) As Button
@@ -168,26 +168,6 @@ Public Class CadEarthworkTests
     Private Shared Sub Press(window As Form, button As String)
         Find(window, button).PerformClick()
     End Sub
-
-    ''' <summary>Completes with the probe's first answer; fails after a minute.</summary>
-    Private Shared Function Until(Of T As Class)(probe As Func(Of T)) As Task(Of T)
-        Dim done As New TaskCompletionSource(Of T)()
-        Dim deadline = Date.Now.AddMinutes(1)
-        Dim poll As New Timer() With {.Interval = 50}
-        AddHandler poll.Tick, Sub()
-                                  Dim found = probe()
-                                  If found IsNot Nothing Then
-                                      done.TrySetResult(found)
-                                  ElseIf Date.Now > deadline Then
-                                      done.TrySetException(New TimeoutException(String.Join(" | ", System.Windows.Forms.Application.OpenForms.Cast(Of Form)().Select(Function(f) f.Text & ":" & f.Visible))))
-                                  Else
-                                      Return
-                                  End If
-                                  poll.Dispose()
-                              End Sub
-        poll.Start()
-        Return done.Task
-    End Function
 
     ''' <summary>
     ''' A drawing with the two-panel, 10-row quantity table twice: NO.3+10 as texts (turned by the

@@ -49,16 +49,21 @@ Public NotInheritable Class HostSession
 
     ''' <summary>Completes with the test log once it holds the text; fails after a minute.</summary>
     Public Shared Function Logged(root As String, text As String) As Task(Of String)
-        Dim done As New TaskCompletionSource(Of String)()
+        Dim log = Path.Combine(root, "excel-validation.log")
+        Return Until(Function() If(File.Exists(log) AndAlso File.ReadAllText(log).Contains(text), File.ReadAllText(log), Nothing), Function() text & " not logged: " & If(File.Exists(log), File.ReadAllText(log), ""))
+    End Function
+
+    ''' <summary>Completes with the probe's first answer other than Nothing; fails after a minute.</summary>
+    Public Shared Function Until(Of T As Class)(probe As Func(Of T), Optional failure As Func(Of String) = Nothing) As Task(Of T)
+        Dim done As New TaskCompletionSource(Of T)()
         Dim deadline = Date.Now.AddMinutes(1)
         Dim poll As New Timer() With {.Interval = 50}
         AddHandler poll.Tick, Sub()
-                                  Dim log = Path.Combine(root, "excel-validation.log")
-                                  Dim content = If(File.Exists(log), File.ReadAllText(log), "")
-                                  If content.Contains(text) Then
-                                      done.TrySetResult(content)
+                                  Dim found = probe()
+                                  If found IsNot Nothing Then
+                                      done.TrySetResult(found)
                                   ElseIf Date.Now > deadline Then
-                                      done.TrySetException(New TimeoutException(text & " not logged: " & content))
+                                      done.TrySetException(New TimeoutException(failure?.Invoke()))
                                   Else
                                       Return
                                   End If
