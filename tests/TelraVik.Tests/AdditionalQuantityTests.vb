@@ -75,7 +75,7 @@ Public Class AdditionalQuantityTests
                                   Dim works = Find(Of CheckedListBox)(dialog, "Works")
                                   If Not asked Then
                                       ' 전체 선택 off leaves nothing ticked; OK then only warns.
-                                      Descendants(dialog).OfType(Of CheckBox)().Single(Function(c) c.Text = "전체 선택").Checked = False
+                                      HostSession.Descendants(dialog).OfType(Of CheckBox)().Single(Function(c) c.Text = "전체 선택").Checked = False
                                       Click(dialog, "수량산출서 만들기")
                                       Assert.Equal("생성할 공종을 선택해 주세요.", session.Messages.Last())
                                       Assert.True(dialog.Visible)
@@ -181,9 +181,7 @@ Public Class AdditionalQuantityTests
                             Dim save = CType(dialog.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog), SaveFileDialog)
                             Assert.Equal(suggested, save.FileName)
                             Assert.EndsWith("|*" & Path.GetExtension(suggested), save.Filter)
-                            Dim field = Function(name As String) GetType(FileDialog).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(save)
-                            CType(field("fileNameComboBox"), ComboBox).Text = output
-                            CType(field("openSaveButton"), Button).PerformClick()
+                            HostSession.TypeFileName(dialog, output)
                         End If
                     Next
                     poll.Start()
@@ -223,10 +221,6 @@ Public Class AdditionalQuantityTests
     End Function
 
     Private Shared Sub Click(dialog As Form, text As String)
-        Descendants(dialog).OfType(Of Button)().Single(Function(b) b.Text = text).PerformClick()
+        HostSession.Descendants(dialog).OfType(Of Button)().Single(Function(b) b.Text = text).PerformClick()
     End Sub
-
-    Private Shared Function Descendants(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Descendants(c)))
-    End Function
 End Class

@@ -154,15 +154,11 @@ Public Class CadEarthworkTests
 
     ''' <summary>The first open window whose title starts with the text and that has the button.</summary>
     Private Shared Function Shown(title As String, button As String) As Task(Of Form)
-        Return HostSession.Until(Function() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text.StartsWith(title) AndAlso Find(f, button) IsNot Nothing), Function() title & " not shown")
+        Return HostSession.Shown(Function(f) f.Text.StartsWith(title) AndAlso Find(f, button) IsNot Nothing, Function() title & " not shown")
     End Function
 
     Private Shared Function Find(parent As Control, text As String) As Button
-        For Each child As Control In parent.Controls
-            Dim found = If(TypeOf child Is Button AndAlso child.Text = text, CType(child, Button), Find(child, text))
-            If found IsNot Nothing Then Return found
-        Next
-        Return Nothing
+        Return HostSession.Descendants(parent).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = text)
     End Function
 
     Private Shared Sub Press(window As Form, button As String)

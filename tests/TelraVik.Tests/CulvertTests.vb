@@ -145,44 +145,22 @@ Public Class CulvertTests
     Private Shared Async Function Build(host As ExcelHost, choices As Integer?(), output As String, Optional overwrite As Boolean = False) As Task(Of String)
         Dim addIn = DirectCast(host.AddIn, ThisAddIn)
         addIn.StartQuantityTemplate("배수통관")
-        Dim dialog = Await Shown(Function(f) f.Text = "배수통관 수량산출서")
-        Dim combos = Descendants(dialog).OfType(Of ComboBox)().ToList()
+        Dim dialog = Await HostSession.Shown(Function(f) f.Text = "배수통관 수량산출서")
+        Dim combos = HostSession.Descendants(dialog).OfType(Of ComboBox)().ToList()
         For index = 0 To If(choices Is Nothing, -1, choices.Length - 1)
             If choices(index).HasValue Then combos(index).SelectedIndex = choices(index).Value
         Next
-        Descendants(dialog).OfType(Of Button)().Single(Function(b) b.Text = "수량산출서 만들기").PerformClick()
+        HostSession.Descendants(dialog).OfType(Of Button)().Single(Function(b) b.Text = "수량산출서 만들기").PerformClick()
         ' Mono's file dialog is a form that holds its SaveFileDialog in the field owner.
-        Dim form = Await Shown(Function(f) f.GetType().Name = "DialogForm")
-        Dim save = CType(form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), FileDialog)
-        Dim field = Function(name As String) GetType(FileDialog).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(save)
-        Dim fileName = CType(field("fileNameComboBox"), ComboBox)
-        Dim suggested = fileName.Text
-        CType(save, SaveFileDialog).OverwritePrompt = Not overwrite
-        fileName.Text = output
-        CType(field("openSaveButton"), Button).PerformClick()
+        Dim form = Await HostSession.Shown(Function(f) f.GetType().Name = "DialogForm")
+        Dim save = CType(form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), SaveFileDialog)
+        Dim suggested = save.FileName
+        save.OverwritePrompt = Not overwrite
+        HostSession.TypeFileName(form, output)
         Dim queued = GetType(ThisAddIn).GetField("quantityTemplateQueued", BindingFlags.NonPublic Or BindingFlags.Instance)
         Do While CBool(queued.GetValue(addIn))
             Await Task.Delay(50)
         Loop
         Return suggested
-    End Function
-
-    Private Shared Async Function Shown(match As Func(Of Form, Boolean)) As Task(Of Form)
-        Dim deadline = Date.Now.AddMinutes(1)
-        Do
-            Dim found = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso match(f))
-            If found IsNot Nothing Then Return found
-            If Date.Now > deadline Then Throw New TimeoutException("dialog not shown")
-            Await Task.Delay(50)
-        Loop
-    End Function
-
-    Private Shared Iterator Function Descendants(parent As Control) As IEnumerable(Of Control)
-        For Each child As Control In parent.Controls
-            Yield child
-            For Each inner In Descendants(child)
-                Yield inner
-            Next
-        Next
     End Function
 End Class

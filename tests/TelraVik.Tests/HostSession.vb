@@ -73,6 +73,25 @@ Public NotInheritable Class HostSession
         Return done.Task
     End Function
 
+    ''' <summary>Completes with the first visible window that matches; fails after a minute.</summary>
+    Public Shared Function Shown(match As Func(Of Form, Boolean), Optional failure As Func(Of String) = Nothing) As Task(Of Form)
+        Return Until(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso match(f)), failure)
+    End Function
+
+    ''' <summary>Every control inside the parent, depth first.</summary>
+    Public Shared Iterator Function Descendants(parent As Control) As IEnumerable(Of Control)
+        For Each child As Control In parent.Controls
+            Yield child
+            For Each inner In Descendants(child) : Yield inner : Next
+        Next
+    End Function
+
+    ''' <summary>Types a full path into Mono's file dialog and presses its Save/Open button.</summary>
+    Public Shared Sub TypeFileName(dialog As Form, file As String)
+        Descendants(dialog).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown AndAlso c.GetType() Is GetType(ComboBox)).Text = file
+        dialog.AcceptButton.PerformClick()
+    End Sub
+
     Private Sub AnswerMessages()
         ' Mono's message box is a form that keeps its text in a private field.
         For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm").ToList()

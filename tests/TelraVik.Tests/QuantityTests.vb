@@ -56,7 +56,7 @@ Public Class QuantityTests
                     Assert.Equal(11.5, CType(book.Worksheets("상류측12"), Worksheet).Range("V12").Value2)
                     height.Value2 = 1.5
                     Assert.Equal(1.2, height.Value2)
-                    Dim changed = Await Until(Function() host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.Name.StartsWith("보_4형_H1.5_계단식_") AndAlso b.Worksheets.Count = 8))
+                    Dim changed = Await HostSession.Until(Function() host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.Name.StartsWith("보_4형_H1.5_계단식_") AndAlso b.Worksheets.Count = 8))
                     Assert.True(File.Exists(changed.FullName.Replace(".xlsx", "_변경전입력보관.xlsx")))
                     Assert.Equal(6.0, CType(changed.Worksheets("고정형(계단식)"), Worksheet).Range("G7").Value2)
                     Assert.Equal(11.5, CType(changed.Worksheets("상류측15"), Worksheet).Range("V12").Value2)
@@ -103,46 +103,13 @@ Public Class QuantityTests
     ''' <summary>Starts the button's job and answers its dialog (one choice a list, in order) and the save dialog.</summary>
     Private Shared Async Function Create(host As ExcelHost, facility As String, choices As String(), output As String) As Task(Of Workbook)
         CType(host.AddIn, ThisAddIn).StartQuantityTemplate(facility)
-        Dim dialog = Await Until(Function() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text = facility & " 수량산출서"))
+        Dim dialog = Await HostSession.Shown(Function(f) f.Text = facility & " 수량산출서")
         For Each choice In choices
-            Dim list = Controls(dialog).OfType(Of ComboBox)().First(Function(c) c.Items.Contains(choice))
+            Dim list = HostSession.Descendants(dialog).OfType(Of ComboBox)().First(Function(c) c.Items.Contains(choice))
             list.SelectedItem = choice
         Next
-        Controls(dialog).OfType(Of Button)().First(Function(b) b.Text = "수량산출서 만들기").PerformClick()
-        Dim save = Await Until(Function() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.GetType().Name = "DialogForm"))
-        ' Mono's save dialog keeps its file dialog, name box and button in private fields.
-        Dim fileDialog = save.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(save)
-        CType(GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(fileDialog), ComboBox).Text = output
-        CType(GetType(FileDialog).GetField("openSaveButton", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(fileDialog), Button).PerformClick()
-        Return Await Until(Function() host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.FullName = output))
-    End Function
-
-    Private Shared Iterator Function Controls(parent As Control) As IEnumerable(Of Control)
-        For Each child As Control In parent.Controls
-            Yield child
-            For Each inner In Controls(child)
-                Yield inner
-            Next
-        Next
-    End Function
-
-    ''' <summary>Completes with the first value that is not Nothing, polled on the UI thread; fails after a minute.</summary>
-    Private Shared Function Until(Of T As Class)(probe As Func(Of T)) As Task(Of T)
-        Dim done As New TaskCompletionSource(Of T)()
-        Dim deadline = Date.Now.AddMinutes(1)
-        Dim poll As New Timer() With {.Interval = 50}
-        AddHandler poll.Tick, Sub()
-                                  Dim found = probe()
-                                  If found IsNot Nothing Then
-                                      done.TrySetResult(found)
-                                  ElseIf Date.Now > deadline Then
-                                      done.TrySetException(New TimeoutException())
-                                  Else
-                                      Return
-                                  End If
-                                  poll.Dispose()
-                              End Sub
-        poll.Start()
-        Return done.Task
+        HostSession.Descendants(dialog).OfType(Of Button)().First(Function(b) b.Text = "수량산출서 만들기").PerformClick()
+        HostSession.TypeFileName(Await HostSession.Shown(Function(f) f.GetType().Name = "DialogForm"), output)
+        Return Await HostSession.Until(Function() host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.FullName = output))
     End Function
 End Class

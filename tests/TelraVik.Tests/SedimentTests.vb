@@ -193,17 +193,6 @@ Public Class SedimentTests
 
     ''' <summary>Types a full path into Mono's file dialog and presses its Save/Open button.</summary>
     Private Shared Function SaveAs(file As String) As Action(Of Form)
-        Return Sub(form)
-                   Dim name = Descendants(form).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown AndAlso c.GetType() Is GetType(ComboBox))
-                   name.Text = file
-                   form.AcceptButton.PerformClick()
-               End Sub
-    End Function
-
-    Private Shared Iterator Function Descendants(parent As Control) As IEnumerable(Of Control)
-        For Each child As Control In parent.Controls
-            Yield child
-            For Each inner In Descendants(child) : Yield inner : Next
-        Next
+        Return Sub(form) HostSession.TypeFileName(form, file)
     End Function
 End Class
