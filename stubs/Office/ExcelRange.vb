@@ -697,7 +697,8 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Friend Sub WriteStyle(write As Action(Of IXLStyle))
-            write(Xl.Style)
+            ' Whole columns take a column style, as Excel keeps it, not one for each of their cells.
+            If IsEntireColumns AndAlso Not IsEntireRows Then write(Sheet.Xl.Columns(C1, C2).Style) Else write(Xl.Style)
             Formatted()
         End Sub
 
