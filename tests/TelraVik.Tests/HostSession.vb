@@ -11,6 +11,8 @@ Imports System.Windows.Forms
 Public NotInheritable Class HostSession
     Public Shared ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly Messages As New List(Of String)
+    ''' <summary>The button to press on a message box whose text starts with the key; others are closed.</summary>
+    Public ReadOnly Buttons As New Dictionary(Of String, String)
 
     ''' <summary>A copy of the shipped TelraVik.xlsm (or another name) in the folder.</summary>
     Public Shared Function MainWorkbook(folder As String, Optional name As String = "TelraVik.xlsm") As String
@@ -47,16 +49,21 @@ Public NotInheritable Class HostSession
 
     ''' <summary>Completes with the test log once it holds the text; fails after a minute.</summary>
     Public Shared Function Logged(root As String, text As String) As Task(Of String)
-        Dim done As New TaskCompletionSource(Of String)()
+        Dim log = Path.Combine(root, "excel-validation.log")
+        Return Until(Function() If(File.Exists(log) AndAlso File.ReadAllText(log).Contains(text), File.ReadAllText(log), Nothing), Function() text & " not logged: " & If(File.Exists(log), File.ReadAllText(log), ""))
+    End Function
+
+    ''' <summary>Completes with the probe's first answer other than Nothing; fails after a minute.</summary>
+    Public Shared Function Until(Of T As Class)(probe As Func(Of T), Optional failure As Func(Of String) = Nothing) As Task(Of T)
+        Dim done As New TaskCompletionSource(Of T)()
         Dim deadline = Date.Now.AddMinutes(1)
         Dim poll As New Timer() With {.Interval = 50}
         AddHandler poll.Tick, Sub()
-                                  Dim log = Path.Combine(root, "excel-validation.log")
-                                  Dim content = If(File.Exists(log), File.ReadAllText(log), "")
-                                  If content.Contains(text) Then
-                                      done.TrySetResult(content)
+                                  Dim found = probe()
+                                  If found IsNot Nothing Then
+                                      done.TrySetResult(found)
                                   ElseIf Date.Now > deadline Then
-                                      done.TrySetException(New TimeoutException(text & " not logged: " & content))
+                                      done.TrySetException(New TimeoutException(failure?.Invoke()))
                                   Else
                                       Return
                                   End If
@@ -69,8 +76,10 @@ Public NotInheritable Class HostSession
     Private Sub AnswerMessages()
         ' Mono's message box is a form that keeps its text in a private field.
         For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm").ToList()
-            Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-            box.Close()
+            Dim text = CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
+            Messages.Add(text)
+            Dim answer = Buttons.FirstOrDefault(Function(b) text.StartsWith(b.Key)).Value
+            If answer Is Nothing Then box.Close() Else box.Controls.OfType(Of Button)().First(Function(b) b.Text = answer).PerformClick()
         Next
     End Sub
 End Class
