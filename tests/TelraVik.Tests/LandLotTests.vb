@@ -1,37 +1,70 @@
+Imports System.Reflection
 Imports System.Threading.Tasks
 Imports System.Windows.Forms
 Imports Microsoft.Office.Interop.Excel
 Imports TelraVik.RibbonAddIn
 
 ''' <summary>
-''' 용지조서 작성 (and CAD 지번 추출) started as the add-in starts them in the Excel host, behind the
-''' licence check; file dialogs are answered as a user types a name and presses the button.
+''' CAD 지번 추출 on a drawing of the CAD stand-in and 용지조서 작성 on its draft, started as the
+''' add-in starts them in the Excel host, behind the licence check; every window is answered as a
+''' user answers it.
 ''' </summary>
 <Collection("process")>
 Public Class LandLotTests
 
     <Fact>
-    Public Sub ReportSplitsTheDraftByOwnershipAndSumsItByLandUse()
+    Public Sub CadExtractionListsTheParcelsByZoneAndTheReportSplitsThemByOwnership()
         Using mode As New TestMode()
+            mode.SetVariable("CAD_STANDIN_DRAWING", Drawing(mode.Root))
             Dim session As New HostSession()
             session.Run({}, Async Function(host)
-                                Dim draft = WriteDraft(host.App, Path.Combine(mode.Root, "draft.xlsx"))
+                                Dim draft = Await Extract(host, session, Path.Combine(mode.Root, "draft.xlsx"))
+                                Assert.StartsWith("CAD 지번조서 초안을 저장했습니다." & vbCrLf & Path.Combine(mode.Root, "draft.xlsx") & vbCrLf & "목록 4행 / 검토 필요 1행", session.Messages.Last())
+                                Assert.Equal({"지번조서목록", "CAD면적검토", "작성정보", "구역별면적검토"}, Names(draft))
+                                ' 7 is the block's parcel, 100 of its 600 inside; 8-1 a half circle of radius 5 (39.27).
+                                Dim list = Values(draft, "지번조서목록", "A3:H6")
+                                Assert.Equal({"좌1", "좌2", "우1", "우2"}, Column(list, 1))
+                                Assert.Equal({"7", "12-3", "산5", "8-1"}, Column(list, 5))
+                                Assert.Equal({"대", "답", "임", "전"}, Column(list, 6))
+                                Assert.Equal({100.0, 200.0, 300.0, 39.0}, Column(list, 8))
+                                Assert.Equal({"함안군", "군분면", "하림리"}, {list(1, 2), list(1, 3), list(1, 4)})
+                                Dim review = Values(draft, "CAD면적검토", "A3:J7")
+                                Assert.Equal({"3B6", "4C0/1F", "3B1", "3B2", "3B4"}, Column(review, 10))
+                                Assert.Equal({100.0, 600.0, 200.0, 300.0, 39.27}, Column(review, 3).Select(Function(a) Math.Round(CDbl(a), 2)))
+                                Assert.Equal({"전부편입", "일부편입", "전부편입", "전부편입", "전부편입"}, Column(review, 6))
+                                Assert.Equal("필지 안 지번 없음", review(1, 7))
+                                ' 산5 lies 200 in 우1 and 100 in 우2, and is listed on the first.
+                                Dim zones = Values(draft, "구역별면적검토", "E3:G8")
+                                Assert.Equal({"좌2", "우1", "우2", "우2", "좌1", "좌1"}, Column(zones, 1))
+                                Assert.Equal({200.0, 100.0}, {Math.Round(CDbl(zones(2, 2)), 6), Math.Round(CDbl(zones(3, 2)), 6)})
+                                Assert.Equal({"대표", Nothing}, {zones(2, 3), zones(3, 3)})
+
+                                ' The user fills in 지적, address, owner (one left out), ownership and a price column, and saves.
+                                Dim sheet = CType(draft.Worksheets("지번조서목록"), Worksheet)
+                                For Each official In {650.0, 200.0, 310.0, 40.0}.Select(Function(a, i) Tuple.Create(a, i + 3))
+                                    sheet.Cells(official.Item2, 7).Value2 = official.Item1
+                                Next
+                                sheet.Range("L3:O6").Value2 = Rows({"경남 함안군 1", "김철수", "사유지", 10000.0}, {"경남 함안군 2", Nothing, "국유지", 5000.0},
+                                                                   {"경남 함안군 3", "이영희", "사유지", 3000.0}, {"경남 함안군 4", "박민수", "미확인", 20000.0})
+                                sheet.Range("O2").Value2 = "개별공시지가"
+                                draft.Save()
+
                                 Dim target = Path.Combine(mode.Root, "report.xlsx")
-                                Dim result = Await Report(host, session, draft, target)
+                                Dim result = Await Report(host, draft.FullName, target)
                                 Assert.StartsWith("새 성과품을 저장했습니다." & Environment.NewLine & "검토 기록 3건", session.Messages.Last())
-                                Assert.Equal({"1.용지조서총괄", "2.용지조서총괄국유지", "3.용지조서총괄사유지", "산정내역", "원본_지번조서목록", "원본_CAD면적검토",
-                                              "용지조서", "국유지_용지조서", "사유지_용지조서", "사유지(전체편입)", "사유지(부분편입)", "검토목록", "작성정보"},
-                                             result.Worksheets.Cast(Of Worksheet)().Select(Function(s) s.Name))
-                                Dim rows = Values(result, "산정내역", "A2:R5")
-                                Assert.Equal({"좌1", "좌2", "우1", "우2"}, Column(rows, 1))
-                                Assert.Equal({"7", "12-3", "산5", "8-1"}, Column(rows, 5))
-                                Assert.Equal("군북면", rows(1, 3))
-                                Assert.Equal({550.0, 0.0, 10.0, 1.0}, Column(rows, 15))
-                                Assert.Equal({"일부편입", "전부편입", "전부편입", "전부편입"}, Column(rows, 16))
+                                Assert.Equal({"1.용지조서총괄", "2.용지조서총괄국유지", "3.용지조서총괄사유지", "산정내역", "원본_지번조서목록", "원본_CAD면적검토", "원본_구역별면적검토",
+                                              "용지조서", "국유지_용지조서", "사유지_용지조서", "사유지(전체편입)", "사유지(부분편입)", "검토목록", "작성정보"}, Names(result))
+                                Dim computed = Values(result, "산정내역", "A2:R5")
+                                Assert.Equal({"좌1", "좌2", "우1", "우2"}, Column(computed, 1))
+                                Assert.Equal("군북면", computed(1, 3))
+                                Assert.Equal({550.0, 0.0, 10.0, 1.0}, Column(computed, 15))
+                                Assert.Equal({"일부편입", "전부편입", "전부편입", "전부편입"}, Column(computed, 16))
                                 ' Each report sheet takes its own parcels: 국유지 12-3, 사유지 7 (partly) and 산5 (wholly).
                                 Assert.Equal({"12-3", Nothing}, Column(Values(result, "국유지_용지조서", "E3:E4"), 1))
-                                Assert.Equal({"7", "산5"}, {Values(result, "사유지_용지조서", "E3:P3")(1, 1), Values(result, "사유지_용지조서", "E3:P3")(1, 12)})
-                                Assert.Equal({"산5", 3000.0, 900000.0, 2700000.0}, Values(result, "사유지(전체편입)", "E3:M3").Cast(Of Object)().Where(Function(v, i) {0, 6, 7, 8}.Contains(i)))
+                                Dim both = Values(result, "사유지_용지조서", "E3:P3")
+                                Assert.Equal({"7", "산5"}, {both(1, 1), both(1, 12)})
+                                Dim whole = Values(result, "사유지(전체편입)", "E3:M3")
+                                Assert.Equal({"산5", 3000.0, 900000.0, 2700000.0}, {whole(1, 1), whole(1, 7), whole(1, 8), whole(1, 9)})
                                 Assert.Equal("7", Values(result, "사유지(부분편입)", "E3")(1, 1))
                                 ' Summaries: 과,구,답,대,도,목,전,창,천 then 임 (E..N), 계 in O; totals at row 19.
                                 Assert.Equal({639.0, 4.0}, Column(Values(result, "1.용지조서총괄", "O19:O20"), 1))
@@ -39,12 +72,29 @@ Public Class LandLotTests
                                 Assert.Equal({200.0, 1.0}, Column(Values(result, "2.용지조서총괄국유지", "O19:O20"), 1))
                                 Assert.Equal({400.0, 2.0}, Column(Values(result, "3.용지조서총괄사유지", "O19:O20"), 1))
                                 ' The missing owner and the unclassified parcel are listed, then the CAD review note.
-                                Dim review = Values(result, "검토목록", "A2:E4")
-                                Assert.Equal({"목록 필지", "목록 필지", "CAD 검토 필요"}, Column(review, 1))
-                                Assert.Contains("소유자 누락", CStr(review(1, 5)))
-                                Assert.Contains("소유구분 확인: 미확인", CStr(review(2, 5)))
-                                Assert.Equal("필지 안 지번 없음", review(3, 5))
+                                Dim listed = Values(result, "검토목록", "A2:E4")
+                                Assert.Equal({"목록 필지", "목록 필지", "CAD 검토 필요"}, Column(listed, 1))
+                                Assert.Contains("소유자 누락", CStr(listed(1, 5)))
+                                Assert.Contains("소유구분 확인: 미확인", CStr(listed(2, 5)))
+                                Assert.Equal("필지 안 지번 없음", listed(3, 5))
                                 Assert.True(File.Exists(target))
+                            End Function)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CadExtractionStopsOnAnOpenBoundaryAndOnADrawingWithoutLotNumbers()
+        Using mode As New TestMode()
+            Dim session As New HostSession()
+            session.Run({}, Async Function(host)
+                                Const Failed = "CAD 지번조서를 완료하지 못했습니다." & vbCrLf
+                                mode.SetVariable("CAD_STANDIN_DRAWING", Drawing(mode.Root, closed:=False))
+                                Await Extract(host, session, Nothing)
+                                Assert.Equal(Failed & "단계: 하천구역 경계 형상 읽기" & vbCrLf & "미폐합 폴리선입니다. 원본에서 폐합 상태를 확인하세요.", session.Messages.Last())
+                                mode.SetVariable("CAD_STANDIN_DRAWING", Drawing(mode.Root, labels:=False))
+                                Await Extract(host, session, Nothing)
+                                Assert.StartsWith(Failed & "단계: CAD 객체 읽기: ", session.Messages.Last())
+                                Assert.EndsWith(vbCrLf & "필지 폴리선 또는 '123-4 답' 형식의 지번 문자를 찾지 못했습니다. 외부참조가 로드되었는지 확인하세요.", session.Messages.Last())
                             End Function)
         End Using
     End Sub
@@ -52,13 +102,20 @@ Public Class LandLotTests
     <Fact>
     Public Sub ReportRefusesAListOfAnotherLayoutAndSavingOverTheDraft()
         Using mode As New TestMode()
+            mode.SetVariable("CAD_STANDIN_DRAWING", Drawing(mode.Root))
             Dim session As New HostSession()
             session.Run({}, Async Function(host)
-                                Dim other = WriteDraft(host.App, Path.Combine(mode.Root, "other.xlsx"), "예정지")
-                                Assert.Null(Await Report(host, session, other, Path.Combine(mode.Root, "report.xlsx")))
+                                Dim draft = Await Extract(host, session, Path.Combine(mode.Root, "draft.xlsx"))
+                                Dim list = CType(draft.Worksheets("지번조서목록"), Worksheet)
+                                list.Range("H2").Value2 = "예정지"
+                                draft.Save()
+                                Assert.Null(Await Report(host, draft.FullName, Path.Combine(mode.Root, "report.xlsx")))
                                 Assert.Equal("LandLot 작성 실패: CAD 목록의 2행 헤더 형식이 다릅니다.", session.Messages.Last())
-                                Dim draft = WriteDraft(host.App, Path.Combine(mode.Root, "draft.xlsx"))
-                                Assert.Null(Await Report(host, session, draft, draft))
+                                list.Range("H2").Value2 = "하천구역"
+                                draft.Save()
+                                ' The user confirms replacing the draft; the job still refuses it.
+                                session.Buttons("""" & draft.FullName & """") = "OK"
+                                Await Report(host, draft.FullName, draft.FullName)
                                 Assert.Equal("LandLot 작성 실패: 원본 파일에는 저장할 수 없습니다.", session.Messages.Last())
                                 Assert.False(File.Exists(Path.Combine(mode.Root, "report.xlsx")))
                             End Function)
@@ -66,99 +123,127 @@ Public Class LandLotTests
     End Sub
 
     ''' <summary>
-    ''' A draft as CAD 지번 추출 saves it, with what the user fills in afterwards: 지적 (G), address
-    ''' (L), owner (M), ownership (N) and a price column (O).
+    ''' A boundary 100 × 40 split by a centre line along y 20 (upstream at x -10) and a divider at x
+    ''' 50 into 좌1, 좌2, 우1, 우2; parcels on PARCEL with lot numbers on LOTNO: 12-3 (an MTEXT), 산5
+    ''' across the divider, 8-1 a half circle, 7 in a block partly outside, and one without a number.
     ''' </summary>
-    Friend Shared Function WriteDraft(app As Microsoft.Office.Interop.Excel.Application, file As String, Optional areaKind As String = "하천구역") As String
-        Dim book = app.Workbooks.Add(XlWBATemplate.xlWBATWorksheet)
-        Dim list = CType(book.Worksheets(1), Worksheet)
-        list.Name = "지번조서목록"
-        list.Range("A2:O2").Value2 = Row("구분", "시.군", "구.면", "동.리", "번지", "지목", "지적", areaKind, "예정지", "폐천", "홍수관리", "주소", "성명", "소유구분", "개별공시지가")
-        list.Range("A3:O6").Value2 = Rows(
-            {"좌1", "함안군", "군분면", "하림리", "7", "대", 650.0, 100.0, Nothing, Nothing, Nothing, "경남 함안군 1", "김철수", "사유지", 10000.0},
-            {"좌2", "함안군", "군분면", "하림리", "12-3", "답", 200.0, 200.0, Nothing, Nothing, Nothing, "경남 함안군 2", Nothing, "국유지", 5000.0},
-            {"우1", "함안군", "군분면", "하림리", "산5", "임", 310.0, 300.0, Nothing, Nothing, Nothing, "경남 함안군 3", "이영희", "사유지", 3000.0},
-            {"우2", "함안군", "군분면", "하림리", "8-1", "전", 40.0, 39.0, Nothing, Nothing, Nothing, "경남 함안군 4", "박민수", "미확인", 20000.0})
-        Dim review = CType(book.Worksheets.Add(, list), Worksheet)
-        review.Name = "CAD면적검토"
-        review.Range("A2:K2").Value2 = Row("지번", "지목", "도형 전체면적", "편입면적", "잔여면적", "편입구분", "검토사항", "목록대조", "필지 레이어", "객체 경로", "공부면적")
-        review.Range("A3:J7").Value2 = Rows(
-            {Nothing, Nothing, 100.0, 100.0, 0.0, "전부편입", "필지 안 지번 없음", "미대조", "PARCEL", "3B6"},
-            {"7", "대", 600.0, 100.0, 500.0, "일부편입", Nothing, "미대조", "PARCEL", "4C0/1F"},
-            {"12-3", "답", 200.0, 200.0, 0.0, "전부편입", Nothing, "미대조", "PARCEL", "3B1"},
-            {"산5", "임", 300.0, 300.0, 0.0, "전부편입", Nothing, "미대조", "PARCEL", "3B2"},
-            {"8-1", "전", 39.269, 39.269, 0.0, "전부편입", Nothing, "미대조", "PARCEL", "3B4"})
-        book.SaveAs(file, XlFileFormat.xlOpenXMLWorkbook)
-        book.Close(False)
+    Private Shared Function Drawing(folder As String, Optional closed As Boolean = True, Optional labels As Boolean = True) As String
+        Dim entities As New List(Of String) From {
+            "{'type':'AcDbPolyline','handle':'2A0','layer':'하천구역경계','points':[[0,0],[100,0],[100,40],[0,40]],'closed':" & closed.ToString().ToLowerInvariant() & "}",
+            "{'type':'AcDbLine','handle':'2A1','layer':'중심선','from':[-10,20],'to':[110,20]}",
+            "{'type':'AcDbLine','handle':'2A2','layer':'구분선','from':[50,-5],'to':[50,45]}",
+            "{'type':'AcDbPolyline','handle':'3B1','layer':'PARCEL','points':[[10,25],[30,25],[30,35],[10,35]],'closed':true}",
+            "{'type':'AcDbPolyline','handle':'3B2','layer':'PARCEL','points':[[40,5],[70,5],[70,15],[40,15]],'closed':true}",
+            "{'type':'AcDbPolyline','handle':'3B4','layer':'PARCEL','points':[[20,2],[30,2]],'bulges':[0,1],'closed':true}",
+            "{'type':'AcDbPolyline','handle':'3B6','layer':'PARCEL','points':[[60,25],[70,25],[70,35],[60,35]],'closed':true}",
+            "{'type':'AcDbBlockReference','handle':'4C0','layer':'PARCEL','name':'LOT3','at':[90,30]}"}
+        Dim block As New List(Of String) From {"{'type':'AcDbPolyline','handle':'1F','points':[[0,0],[30,0],[30,20],[0,20]],'closed':true}"}
+        If labels Then
+            entities.AddRange({"{'type':'AcDbMText','handle':'5D1','layer':'LOTNO','text':'\\A1;12-3\\P답','at':[20,30]}",
+                               "{'type':'AcDbText','handle':'5D2','layer':'LOTNO','text':'산5 임','at':[55,10]}",
+                               "{'type':'AcDbText','handle':'5D4','layer':'LOTNO','text':'8-1 전','at':[25,4]}",
+                               "{'type':'AcDbText','handle':'5D5','layer':'LOTNO','text':'하천','at':[65,30]}"})
+            block.Add("{'type':'AcDbText','handle':'20','layer':'LOTNO','text':'7 대','at':[15,15]}")
+        End If
+        Dim file = Path.Combine(folder, "하천구역" & closed & labels & ".json")
+        IO.File.WriteAllText(file, ("{'entities':[" & String.Join(",", entities) & "],'blocks':[{'name':'LOT3','origin':[0,0],'entities':[" & String.Join(",", block) & "]}]}").Replace("'"c, """"c))
         Return file
     End Function
 
+    ''' <summary>
+    ''' CAD 지번 추출 as a user answers it, as far as the job goes: boundary 2A0, centre line 2A1, its
+    ''' upstream end near (-9, 20), divider 2A2, layers PARCEL and LOTNO in 함안군 군분면 하림리, saved
+    ''' as target. Returns the draft it leaves open.
+    ''' </summary>
+    Private Shared Async Function Extract(host As ExcelHost, session As HostSession, target As String) As Task(Of Workbook)
+        session.Buttons("현재 활성 도면으로 작성합니다.") = "OK"
+        Dim picks As New Queue(Of String)({"2A0", "2A1", "2A2"})
+        DirectCast(host.AddIn, ThisAddIn).StartCadLandLot()
+        Await Answer(host, "cadLandLotQueued", New Dictionary(Of String, Action(Of Form)) From {
+            {"CAD 지번조서 — 입력 선택", Sub(f) Press(f, "AutoCAD / CADian 2023 — 열린 도면 직접 연결")},
+            {"CAD 객체 선택", Sub(f)
+                                 Dim list = f.Controls.OfType(Of ListBox)().Single()
+                                 list.SelectedItem = list.Items.Cast(Of Object)().Single(Function(e) e.ToString().StartsWith(picks.Peek() & " "))
+                                 picks.Dequeue()
+                                 Press(f, "확인(Enter)")
+                             End Sub},
+            {"CAD 점 지정", Sub(f)
+                              f.Controls.Find("X", True)(0).Text = "-9"
+                              f.Controls.Find("Y", True)(0).Text = "20"
+                              Press(f, "확인(Enter)")
+                          End Sub},
+            {"CAD 지번조서 설정", Sub(f)
+                                  Field(Of ComboBox)(f, "필지 경계 레이어").SelectedItem = "PARCEL"
+                                  Field(Of ComboBox)(f, "지번 문자 레이어").SelectedItem = "LOTNO"
+                                  Field(Of TextBox)(f, "시.군").Text = "함안군"
+                                  Field(Of TextBox)(f, "구.면").Text = "군분면"
+                                  Field(Of TextBox)(f, "동.리").Text = "하림리"
+                                  Press(f, "조서 작성")
+                              End Sub},
+            {"새 CAD 지번조서 저장", Sub(f) SaveAs(f, target)}})
+        Return host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.FullName = target)
+    End Function
+
     ''' <summary>Runs 용지조서 작성 on the draft, saving to target, and returns the report it leaves open.</summary>
-    Friend Shared Async Function Report(host As ExcelHost, session As HostSession, draft As String, target As String) As Task(Of Workbook)
-        Dim before = session.Messages.Count
-        Using source = FileDialog("CAD 지번조서 결과 선택", draft), destination = FileDialog("새 LandLot 성과품 저장", target)
-            DirectCast(host.AddIn, ThisAddIn).StartLandLotReport()
-            Await Until(Function() session.Messages.Count > before AndAlso Not Queued(host, "landLotReportQueued"))
-        End Using
+    Private Shared Async Function Report(host As ExcelHost, draft As String, target As String) As Task(Of Workbook)
+        DirectCast(host.AddIn, ThisAddIn).StartLandLotReport()
+        Await Answer(host, "landLotReportQueued", New Dictionary(Of String, Action(Of Form)) From {
+            {"CAD 지번조서 결과 선택", Sub(f) SaveAs(f, draft)},
+            {"새 LandLot 성과품 저장", Sub(f) SaveAs(f, target)}})
         Return host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.FullName = target)
     End Function
 
     ''' <summary>
-    ''' Answers the file dialog with this title, each time it opens, with the file name, once Mono's
-    ''' dialog has listed its folder (closing it sooner kills the process from the listing thread).
-    ''' Mono falls back to the desktop when the folder it remembers is gone, and refuses any name
-    ''' while that folder is missing too; a user's desktop exists.
+    ''' Answers each window that opens, by the start of its title, until the add-in's job (queued
+    ''' under the flag) has ended. A file dialog is answered once Mono's has listed its folder
+    ''' (closing it sooner kills the process from the listing thread).
     ''' </summary>
-    Friend Shared Function FileDialog(title As String, file As String) As IDisposable
+    Private Shared Async Function Answer(host As ExcelHost, flag As String, answers As Dictionary(Of String, Action(Of Form))) As Task
+        Dim queued = GetType(ThisAddIn).GetField(flag, BindingFlags.NonPublic Or BindingFlags.Instance)
+        Do
+            Dim window = Await HostSession.Until(Function() If(CObj(System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso answers.Keys.Any(Function(k) f.Text.StartsWith(k)) AndAlso Not Listing(f))),
+                                                             If(CBool(queued.GetValue(host.AddIn)), Nothing, "")))
+            If TypeOf window IsNot Form Then Return
+            answers.First(Function(a) CType(window, Form).Text.StartsWith(a.Key)).Value.Invoke(CType(window, Form))
+        Loop
+    End Function
+
+    ''' <summary>
+    ''' Types the file's name into a file dialog and presses its button. Mono falls back to the
+    ''' desktop when the folder it remembers is gone, and refuses any name while that is missing
+    ''' too; a user's desktop exists.
+    ''' </summary>
+    Private Shared Sub SaveAs(dialog As Form, file As String)
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
-        Dim answer As New Timer() With {.Interval = 50}
-        AddHandler answer.Tick, Sub()
-                                    For Each dialog In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.Text = title AndAlso Not Listing(f)).ToList()
-                                        Controls(dialog).OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
-                                        ' Asked whether to replace the file, the user confirms; the question comes inside the click.
-                                        Dim form = dialog
-                                        dialog.BeginInvoke(New MethodInvoker(Sub() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Owner Is form)?.AcceptButton.PerformClick()))
-                                        dialog.AcceptButton.PerformClick()
-                                    Next
-                                End Sub
-        answer.Start()
-        Return answer
-    End Function
-
-    ''' <summary>Completes once the condition holds, checked between the host's messages; fails after a minute.</summary>
-    Friend Shared Function Until(condition As Func(Of Boolean)) As Task
-        Dim done As New TaskCompletionSource(Of Boolean)()
-        Dim deadline = Date.Now.AddMinutes(1)
-        Dim poll As New Timer() With {.Interval = 50}
-        AddHandler poll.Tick, Sub()
-                                  If condition() Then
-                                      done.TrySetResult(True)
-                                  ElseIf Date.Now > deadline Then
-                                      done.TrySetException(New TimeoutException())
-                                  Else
-                                      Return
-                                  End If
-                                  poll.Dispose()
-                              End Sub
-        poll.Start()
-        Return done.Task
-    End Function
-
-    ''' <summary>Whether the add-in's job is still queued or running; it ends after its last message.</summary>
-    Friend Shared Function Queued(host As ExcelHost, flag As String) As Boolean
-        Return CBool(GetType(ThisAddIn).GetField(flag, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(host.AddIn))
-    End Function
+        Controls(dialog).OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+        dialog.AcceptButton.PerformClick()
+    End Sub
 
     Private Shared Function Listing(dialog As Form) As Boolean
-        Const Hidden = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Const Hidden = BindingFlags.NonPublic Or BindingFlags.Instance
         Dim owner = dialog.GetType().GetField("owner", Hidden)?.GetValue(dialog)
-        Dim files = If(TypeOf owner Is System.Windows.Forms.FileDialog, GetType(System.Windows.Forms.FileDialog).GetField("vfs", Hidden)?.GetValue(owner), Nothing)
-        Dim worker = TryCast(files?.GetType().GetField("worker", Hidden)?.GetValue(files), Threading.Thread)
+        Dim files = If(TypeOf owner Is System.Windows.Forms.FileDialog, GetType(System.Windows.Forms.FileDialog).GetField("vfs", Hidden).GetValue(owner), Nothing)
+        Dim worker = TryCast(files?.GetType().GetField("worker", Hidden).GetValue(files), Threading.Thread)
         Return worker IsNot Nothing AndAlso worker.IsAlive
     End Function
 
+    ''' <summary>The control beside the label in the form's table of fields.</summary>
+    Private Shared Function Field(Of T As Control)(form As Form, label As String) As T
+        Dim caption = Controls(form).OfType(Of Label)().First(Function(l) l.Text = label)
+        Dim table = CType(caption.Parent, TableLayoutPanel)
+        Return CType(table.GetControlFromPosition(1, table.GetPositionFromControl(caption).Row), T)
+    End Function
+
+    Private Shared Sub Press(form As Form, button As String)
+        Controls(form).OfType(Of Button)().First(Function(b) b.Text = button).PerformClick()
+    End Sub
+
     Private Shared Function Controls(parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Controls(c)))
+    End Function
+
+    Private Shared Function Names(book As Workbook) As String()
+        Return book.Worksheets.Cast(Of Worksheet)().Select(Function(s) s.Name).ToArray()
     End Function
 
     Private Shared Function Values(book As Workbook, sheet As String, address As String) As Object(,)
@@ -171,10 +256,6 @@ Public Class LandLotTests
 
     Private Shared Function Column(values As Object(,), index As Integer) As Object()
         Return Enumerable.Range(1, values.GetLength(0)).Select(Function(r) values(r, index)).ToArray()
-    End Function
-
-    Private Shared Function Row(ParamArray values As Object()) As Object(,)
-        Return Rows(values)
     End Function
 
     Private Shared Function Rows(ParamArray values As Object()()) As Object(,)
