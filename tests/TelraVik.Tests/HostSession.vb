@@ -23,6 +23,9 @@ Public NotInheritable Class HostSession
 
     Public Sub Run(workbooks As String(), script As Func(Of ExcelHost, Task))
         Dim saved = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(ExcelHost.AddInKey).GetValue("Manifest")
+        ' A user's desktop exists. Mono's file dialogs fall back to it when the folder they remember
+        ' is gone, and refuse every file name while it is missing too.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
         Dim failure As ExceptionDispatchInfo = Nothing
         Try
             Using host As New ExcelHost(ExcelHost.Register(Folder), workbooks), closer As New Timer() With {.Interval = 20}

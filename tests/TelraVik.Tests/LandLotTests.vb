@@ -208,13 +208,8 @@ Public Class LandLotTests
         Loop
     End Function
 
-    ''' <summary>
-    ''' Types the file's name into a file dialog and presses its button. Mono falls back to the
-    ''' desktop when the folder it remembers is gone, and refuses any name while that is missing
-    ''' too; a user's desktop exists.
-    ''' </summary>
+    ''' <summary>Types the file's name into a file dialog and presses its button.</summary>
     Private Shared Sub SaveAs(dialog As Form, file As String)
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
         Controls(dialog).OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
         dialog.AcceptButton.PerformClick()
     End Sub
