@@ -180,7 +180,7 @@ Public Class LandLotTests
                                   Field(Of TextBox)(f, "동.리").Text = "하림리"
                                   Press(f, "조서 작성")
                               End Sub},
-            {"새 CAD 지번조서 저장", Sub(f) SaveAs(f, target)}})
+            {"새 CAD 지번조서 저장", Sub(f) HostSession.TypeFileName(f, target)}})
         Return host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.FullName = target)
     End Function
 
@@ -188,8 +188,8 @@ Public Class LandLotTests
     Private Shared Async Function Report(host As ExcelHost, draft As String, target As String) As Task(Of Workbook)
         DirectCast(host.AddIn, ThisAddIn).StartLandLotReport()
         Await Answer(host, "landLotReportQueued", New Dictionary(Of String, Action(Of Form)) From {
-            {"CAD 지번조서 결과 선택", Sub(f) SaveAs(f, draft)},
-            {"새 LandLot 성과품 저장", Sub(f) SaveAs(f, target)}})
+            {"CAD 지번조서 결과 선택", Sub(f) HostSession.TypeFileName(f, draft)},
+            {"새 LandLot 성과품 저장", Sub(f) HostSession.TypeFileName(f, target)}})
         Return host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.FullName = target)
     End Function
 
@@ -208,12 +208,6 @@ Public Class LandLotTests
         Loop
     End Function
 
-    ''' <summary>Types the file's name into a file dialog and presses its button.</summary>
-    Private Shared Sub SaveAs(dialog As Form, file As String)
-        Controls(dialog).OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
-        dialog.AcceptButton.PerformClick()
-    End Sub
-
     Private Shared Function Listing(dialog As Form) As Boolean
         Const Hidden = BindingFlags.NonPublic Or BindingFlags.Instance
         Dim owner = dialog.GetType().GetField("owner", Hidden)?.GetValue(dialog)
@@ -224,18 +218,14 @@ Public Class LandLotTests
 
     ''' <summary>The control beside the label in the form's table of fields.</summary>
     Private Shared Function Field(Of T As Control)(form As Form, label As String) As T
-        Dim caption = Controls(form).OfType(Of Label)().First(Function(l) l.Text = label)
+        Dim caption = HostSession.Descendants(form).OfType(Of Label)().First(Function(l) l.Text = label)
         Dim table = CType(caption.Parent, TableLayoutPanel)
         Return CType(table.GetControlFromPosition(1, table.GetPositionFromControl(caption).Row), T)
     End Function
 
     Private Shared Sub Press(form As Form, button As String)
-        Controls(form).OfType(Of Button)().First(Function(b) b.Text = button).PerformClick()
+        HostSession.Descendants(form).OfType(Of Button)().First(Function(b) b.Text = button).PerformClick()
     End Sub
-
-    Private Shared Function Controls(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Controls(c)))
-    End Function
 
     Private Shared Function Names(book As Workbook) As String()
         Return book.Worksheets.Cast(Of Worksheet)().Select(Function(s) s.Name).ToArray()
