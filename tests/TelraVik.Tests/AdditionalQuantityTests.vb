@@ -23,6 +23,13 @@ Public Class AdditionalQuantityTests
                     Assert.Equal({"토공규준틀", "토적(체적)"}, SheetNames(book))
                     Dim baseline = XElement.Parse(book.CustomXMLParts.SelectByNamespace("urn:telravik:additional-input-baseline:1")(1).XML)
                     Assert.Equal("토공규준틀", baseline.@selected)
+                    ' 토공규준틀 takes its length from the distances of 토적(체적).
+                    Dim boards = CType(book.Worksheets("토공규준틀"), Worksheet)
+                    CType(book.Worksheets("토적(체적)"), Worksheet).Range("D4").Value2 = 45.0
+                    Assert.Equal(45.0, boards.Range("I4").Value2)
+                    Assert.Equal(8.0, boards.Range("Y10").Value2) ' (ROUNDUP(45 ÷ 20) + 1) × 2
+                    boards.Range("I5").Value2 = 10.0
+                    Assert.Equal(12.0, boards.Range("Y10").Value2)
                     Assert.Empty(Directory.GetFiles(mode.Root, ".*"))
                 End Function)
         End Using
@@ -44,6 +51,10 @@ Public Class AdditionalQuantityTests
                               "부체도로공_1대2_부체도로(제외지-직각)_산출근거.xlsx", output)
                     Dim book = Created(host, output, "부체도로(제외지-직각)")
                     Assert.Equal({"부체도로(제외지-직각)", "둑마루 포장"}, SheetNames(book))
+                    ' Fill of the ramp on the 1:2 slope: L = 2 ÷ 10 % = 20, 20 × (4 × 2 ÷ 2 + 2 × 2² ÷ 3).
+                    Dim road = CType(book.Worksheets("부체도로(제외지-직각)"), Worksheet)
+                    road.Range("I4").Value2 = 2.0
+                    Assert.Equal(133.333, CDbl(road.Range("Y10").Value2), 3)
                 End Function)
         End Using
     End Sub
@@ -58,6 +69,9 @@ Public Class AdditionalQuantityTests
                     Dim book = Created(host, output, "자연석헐기")
                     Assert.Equal({"자연석헐기", "돌쌓기", "배수로"}, SheetNames(book))
                     Assert.True(MacroEnabled(output))
+                    Dim removal = CType(book.Worksheets("자연석헐기"), Worksheet)
+                    removal.Range("I4").Value2 = 10.0
+                    Assert.Equal(7.0, CDbl(removal.Range("Y12").Value2), 9) ' 10 × 2 × 0.5 × 70 %
                 End Function)
         End Using
     End Sub
@@ -85,7 +99,11 @@ Public Class AdditionalQuantityTests
                               End Sub,
                               "공통부대공_수량산출서.xlsx", output)
                     Assert.True(asked)
-                    Assert.Equal({"세륜시설"}, SheetNames(Created(host, output, "세륜시설")))
+                    Dim book = Created(host, output, "세륜시설")
+                    Assert.Equal({"세륜시설"}, SheetNames(book))
+                    Dim washing = CType(book.Worksheets("세륜시설"), Worksheet)
+                    washing.Range("I5").Value2 = 6.0
+                    Assert.Equal(6.0, washing.Range("Y9").Value2)
                 End Function)
         End Using
     End Sub
