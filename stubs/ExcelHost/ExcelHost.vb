@@ -26,6 +26,8 @@ Public NotInheritable Class ExcelHost
     Public ReadOnly AutomationObject As Object
     Public ReadOnly Tabs As New TabControl With {.Dock = DockStyle.Top, .Height = 170}
     Private ReadOnly books As New TreeView With {.Dock = DockStyle.Fill}
+    ''' <summary>The books, sheets and active sheet that the list shows.</summary>
+    Private listed As String
     Private ReadOnly ui As XElement
 
     <STAThread>
@@ -75,6 +77,11 @@ Public NotInheritable Class ExcelHost
         AddHandler App.WorkbookActivate, Sub(wb) ShowBooks()
         AddHandler App.SheetActivate, Sub(sh) ShowBooks()
         AddHandler books.NodeMouseClick, Sub(sender, e) e.Node.Tag.Activate()
+        ' Excel's window follows its workbooks also while the add-in has events off.
+        Dim watch As New Timer With {.Interval = 100}
+        AddHandler watch.Tick, Sub() ShowBooks()
+        AddHandler FormClosed, Sub() watch.Dispose()
+        watch.Start()
 
         ' VSTO creates the class marked StartupObject with a factory and the host's services.
         Dim addInType = Assembly.LoadFrom(addInPath).GetTypes().First(Function(t) t.IsDefined(GetType(StartupObjectAttribute), False))
@@ -155,6 +162,10 @@ Public NotInheritable Class ExcelHost
     End Function
 
     Private Sub ShowBooks()
+        Dim current = String.Join(vbLf, App.Workbooks.Cast(Of Excel.Workbook)().Select(Function(b) b.Name & vbTab & String.Join(vbTab, b.Worksheets.Cast(Of Object)().Select(Function(s) s.Name)))) &
+            vbLf & App.ActiveWorkbook?.Name & vbTab & App.ActiveWorkbook?.ActiveSheet?.Name
+        If current = listed Then Return
+        listed = current
         books.BeginUpdate()
         books.Nodes.Clear()
         For Each book As Excel.Workbook In App.Workbooks

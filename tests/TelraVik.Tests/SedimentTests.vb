@@ -51,6 +51,10 @@ Public Class SedimentTests
                 Async Function(host)
                     Await Sediment(host, "input", Counts(1, 1, 1), SaveAs(input))
                     Dim book = host.App.ActiveWorkbook
+                    ' The host lists the book that the job built with events off, and a click activates its sheet.
+                    Dim node = Await HostSession.Until(Function() Listed(host).FirstOrDefault(Function(n) n.FullPath = "토사.xlsx\입력_개발후"))
+                    GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(node.TreeView, {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0)})
+                    Assert.Equal("입력_개발후", CType(host.App.ActiveSheet, Worksheet).Name)
                     ' I = 1500/(t^0.7+10); 10 ha a stage, only the land uses differ.
                     CType(book.Worksheets("공통설정"), Worksheet).Range("B11:B13").Value2 = New Object(,) {{1500}, {10}, {0.7}}
                     Dim landUses = {New Object() {0, 0, 0, 100000, 0, 0}, New Object() {0, 60000, 0, 40000, 0, 0}, New Object() {0, 0, 30000, 20000, 50000, 0}}
@@ -65,6 +69,8 @@ Public Class SedimentTests
                     ' The input opened for the job is closed again; the result stays open.
                     Assert.Equal({"TelraVik.xlsm", "토사_결과.xlsx"}, host.App.Workbooks.Cast(Of Workbook)().Select(Function(b) b.Name))
                     Assert.Equal("전중후비교", CType(host.App.ActiveSheet, Worksheet).Name)
+                    Await HostSession.Until(Function() If(Listed(host).Where(Function(n) n.Level = 0).Select(Function(n) n.Text).SequenceEqual({"TelraVik.xlsm", "토사_결과.xlsx"}), host, Nothing),
+                                            Function() String.Join(", ", Listed(host).Select(Function(n) n.FullPath)))
                 End Function)
             Assert.StartsWith("결과 파일을 저장했습니다.", Assert.Single(Warnings(session)))
             Using book As New XLWorkbook(result)
@@ -146,6 +152,11 @@ Public Class SedimentTests
     ''' <summary>The messages shown, less the failed licence check's.</summary>
     Private Shared Function Warnings(session As HostSession) As String()
         Return session.Messages.Where(Function(m) Not m.StartsWith("구독 인증 실패")).ToArray()
+    End Function
+
+    ''' <summary>The books of the host's list, each followed by its sheets.</summary>
+    Private Shared Function Listed(host As ExcelHost) As IEnumerable(Of TreeNode)
+        Return host.Controls.OfType(Of TreeView)().Single().Nodes.Cast(Of TreeNode)().SelectMany(Function(b) {b}.Concat(b.Nodes.Cast(Of TreeNode)()))
     End Function
 
     ''' <summary>The value a formula of the saved book had.</summary>
