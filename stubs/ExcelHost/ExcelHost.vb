@@ -74,10 +74,8 @@ Public NotInheritable Class ExcelHost
         Controls.Add(books)
         Controls.Add(Tabs)
         App.Hwnd = Handle.ToInt32()
-        AddHandler App.WorkbookActivate, Sub(wb) ShowBooks()
-        AddHandler App.SheetActivate, Sub(sh) ShowBooks()
         AddHandler books.NodeMouseClick, Sub(sender, e) e.Node.Tag.Activate()
-        ' Excel's window follows its workbooks also while the add-in has events off.
+        ' Excel's window follows its workbooks and the active sheet, also while the add-in has events off.
         Dim watch As New Timer With {.Interval = 100}
         AddHandler watch.Tick, Sub() ShowBooks()
         AddHandler FormClosed, Sub() watch.Dispose()
