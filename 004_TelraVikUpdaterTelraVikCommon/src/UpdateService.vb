@@ -103,7 +103,8 @@ Public NotInheritable Class UpdateService
         Using stream = File.OpenRead(target)
             ' The first two bytes must be "MZ", the executable header. The check on Length < 2
             ' above guarantees both bytes exist.
-            If stream.ReadByte() <> Asc("M"c) OrElse stream.ReadByte() <> Asc("Z"c) Then Throw New InvalidDataException("실행 가능한 설치파일이 아닙니다.")
+            ' A refused installer is removed, so it cannot block the next extraction.
+            If stream.ReadByte() <> Asc("M"c) OrElse stream.ReadByte() <> Asc("Z"c) Then stream.Close() : File.Delete(target) : Throw New InvalidDataException("실행 가능한 설치파일이 아닙니다.")
         End Using
         Return target
     End Function
@@ -123,51 +124,57 @@ Public NotInheritable Class UpdateService
         Directory.CreateDirectory(folder)
         Dim package = Path.Combine(folder, "download.zip"), hash = release.Sha256
 
-        Using downloader = Client(1800)
-            If String.IsNullOrWhiteSpace(hash) Then
-                ' The hash file sits next to the package and goes through TrustedUri, so it comes
-                ' from the same host.
-                Using hashClient = Client(8), response = Await hashClient.GetAsync(TrustedUri(source.AbsoluteUri & ".sha256.txt"), cancellation).ConfigureAwait(False)
-                    response.EnsureSuccessStatusCode()
-                    hash = (Await response.Content.ReadAsStringAsync().ConfigureAwait(False)).Trim()
-                End Using
-            End If
-            If Not Regex.IsMatch(If(hash, ""), "\A[a-fA-F0-9]{64}\z") Then Throw New InvalidDataException("배포 파일의 SHA-256 정보가 올바르지 않습니다.")
+        Try
+            Using downloader = Client(1800)
+                If String.IsNullOrWhiteSpace(hash) Then
+                    ' The hash file sits next to the package and goes through TrustedUri, so it comes
+                    ' from the same host.
+                    Using hashClient = Client(8), response = Await hashClient.GetAsync(TrustedUri(source.AbsoluteUri & ".sha256.txt"), cancellation).ConfigureAwait(False)
+                        response.EnsureSuccessStatusCode()
+                        hash = (Await response.Content.ReadAsStringAsync().ConfigureAwait(False)).Trim()
+                    End Using
+                End If
+                If Not Regex.IsMatch(If(hash, ""), "\A[a-fA-F0-9]{64}\z") Then Throw New InvalidDataException("배포 파일의 SHA-256 정보가 올바르지 않습니다.")
 
-            Using response = Await downloader.GetAsync(source, HttpCompletionOption.ResponseHeadersRead, cancellation).ConfigureAwait(False)
-                response.EnsureSuccessStatusCode()
-                Dim total = response.Content.Headers.ContentLength
-                ' Rejects an oversize package before reading the body. The running count below
-                ' covers a missing or understated header.
-                If total.HasValue AndAlso total.Value > MaxPackageBytes Then Throw New InvalidDataException("설치파일 용량 제한을 초과했습니다.")
-                Using input = Await response.Content.ReadAsStreamAsync().ConfigureAwait(False)
-                    Using output = New FileStream(package, FileMode.CreateNew, FileAccess.Write, FileShare.None, 81920, True)
-                        Dim buffer(81919) As Byte, downloaded As Long = 0, count As Integer
-                        Do
-                            count = Await input.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
-                            If count = 0 Then Exit Do
-                            downloaded += count
-                            If downloaded > MaxPackageBytes Then Throw New InvalidDataException("설치파일 용량 제한을 초과했습니다.")
-                            Await output.WriteAsync(buffer, 0, count, cancellation).ConfigureAwait(False)
-                            ' The percentage uses integer division, for example 50 MB of 200 MB
-                            ' reports 25.
-                            If total.HasValue AndAlso total.Value > 0 AndAlso progress IsNot Nothing Then progress.Report(CInt(Math.Min(100, downloaded * 100 \ total.Value)))
-                        Loop
-                        ' A body shorter or longer than Content-Length is treated as an incomplete
-                        ' download.
-                        If total.HasValue AndAlso downloaded <> total.Value Then Throw New InvalidDataException("설치파일 다운로드가 완료되지 않았습니다.")
+                Using response = Await downloader.GetAsync(source, HttpCompletionOption.ResponseHeadersRead, cancellation).ConfigureAwait(False)
+                    response.EnsureSuccessStatusCode()
+                    Dim total = response.Content.Headers.ContentLength
+                    ' Rejects an oversize package before reading the body. The running count below
+                    ' covers a missing or understated header.
+                    If total.HasValue AndAlso total.Value > MaxPackageBytes Then Throw New InvalidDataException("설치파일 용량 제한을 초과했습니다.")
+                    Using input = Await response.Content.ReadAsStreamAsync().ConfigureAwait(False)
+                        Using output = New FileStream(package, FileMode.CreateNew, FileAccess.Write, FileShare.None, 81920, True)
+                            Dim buffer(81919) As Byte, downloaded As Long = 0, count As Integer
+                            Do
+                                count = Await input.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
+                                If count = 0 Then Exit Do
+                                downloaded += count
+                                If downloaded > MaxPackageBytes Then Throw New InvalidDataException("설치파일 용량 제한을 초과했습니다.")
+                                Await output.WriteAsync(buffer, 0, count, cancellation).ConfigureAwait(False)
+                                ' The percentage uses integer division, for example 50 MB of 200 MB
+                                ' reports 25.
+                                If total.HasValue AndAlso total.Value > 0 AndAlso progress IsNot Nothing Then progress.Report(CInt(Math.Min(100, downloaded * 100 \ total.Value)))
+                            Loop
+                            ' A body shorter or longer than Content-Length is treated as an incomplete
+                            ' download.
+                            If total.HasValue AndAlso downloaded <> total.Value Then Throw New InvalidDataException("설치파일 다운로드가 완료되지 않았습니다.")
+                        End Using
                     End Using
                 End Using
             End Using
-        End Using
-        cancellation.ThrowIfCancellationRequested()
-        ' The hash is verified before extraction, so an unverified archive is never opened.
-        VerifyHash(package, hash)
-        Dim installer = ExtractInstaller(package, folder, release.Version)
-        cancellation.ThrowIfCancellationRequested()
-        ' The package is deleted only after extraction succeeds.
-        File.Delete(package)
-        Return installer
+            cancellation.ThrowIfCancellationRequested()
+            ' The hash is verified before extraction, so an unverified archive is never opened.
+            VerifyHash(package, hash)
+            Dim installer = ExtractInstaller(package, folder, release.Version)
+            cancellation.ThrowIfCancellationRequested()
+            File.Delete(package)
+            Return installer
+        Catch
+            ' A cancelled, cut short or refused download leaves no package behind to block the next
+            ' CreateNew.
+            File.Delete(package)
+            Throw
+        End Try
     End Function
 
 End Class

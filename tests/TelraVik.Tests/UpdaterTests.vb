@@ -30,6 +30,9 @@ Public Class UpdaterTests
                 Dim mismatch = Await Assert.ThrowsAsync(Of InvalidDataException)(Function() UpdateService.DownloadAsync(release, Path.Combine(mode.Root, "c"), Nothing, CancellationToken.None))
                 Assert.Equal("설치파일 검증에 실패했습니다. 다시 다운로드해 주세요.", mismatch.Message)
                 Assert.False(File.Exists(Path.Combine(mode.Root, "c", Installer)))
+                ' The refused package is removed, so the next attempt into the same folder succeeds.
+                release.Sha256 = Nothing
+                Assert.True(File.Exists(Await UpdateService.DownloadAsync(release, Path.Combine(mode.Root, "c"), Nothing, CancellationToken.None)))
             End Using
         End Using
     End Function
@@ -45,6 +48,7 @@ Public Class UpdaterTests
                 Zip(package, item.Item1.SelectMany(Function(name) {name, "XX 설치"}).ToArray())
                 Dim refused = Assert.Throws(Of InvalidDataException)(Function() UpdateService.ExtractInstaller(package, Directory.CreateDirectory(package & ".out").FullName, "3.2.5"))
                 Assert.Equal(item.Item2, refused.Message)
+                Assert.Empty(Directory.GetFiles(package & ".out"))
             Next
         End Using
     End Sub

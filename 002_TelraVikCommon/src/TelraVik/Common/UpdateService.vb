@@ -91,7 +91,8 @@ Public NotInheritable Class UpdateService
         End Using
         Using stream = IO.File.OpenRead(path)
             ' An executable must start with "MZ" (77, 90).
-            If stream.ReadByte() <> 77 OrElse stream.ReadByte() <> 90 Then Throw New IO.InvalidDataException("실행 가능한 설치파일이 아닙니다.")
+            ' A refused installer is removed, so it cannot block the next extraction.
+            If stream.ReadByte() <> 77 OrElse stream.ReadByte() <> 90 Then stream.Close() : IO.File.Delete(path) : Throw New IO.InvalidDataException("실행 가능한 설치파일이 아닙니다.")
         End Using
         Return path
     End Function
@@ -108,44 +109,49 @@ Public NotInheritable Class UpdateService
         IO.Directory.CreateDirectory(folder)
         Dim package = IO.Path.Combine(folder, "download.zip")
         Dim expected = release.Sha256
-        Using http = Client(1800)
-            If String.IsNullOrWhiteSpace(expected) Then
-                ' Without a hash in the release, it is read from "<package URL>.sha256.txt".
-                Using shaHttp = Client(8), response = Await shaHttp.GetAsync(TrustedUri(download.AbsoluteUri & ".sha256.txt"), cancellation).ConfigureAwait(False)
+        Try
+            Using http = Client(1800)
+                If String.IsNullOrWhiteSpace(expected) Then
+                    ' Without a hash in the release, it is read from "<package URL>.sha256.txt".
+                    Using shaHttp = Client(8), response = Await shaHttp.GetAsync(TrustedUri(download.AbsoluteUri & ".sha256.txt"), cancellation).ConfigureAwait(False)
+                        response.EnsureSuccessStatusCode()
+                        expected = (Await response.Content.ReadAsStringAsync().ConfigureAwait(False)).Trim()
+                    End Using
+                End If
+                If Not Regex.IsMatch(If(expected, ""), "\A[a-fA-F0-9]{64}\z") Then Throw New IO.InvalidDataException("배포 파일의 SHA-256 정보가 올바르지 않습니다.")
+                Using response = Await http.GetAsync(download, HttpCompletionOption.ResponseHeadersRead, cancellation).ConfigureAwait(False)
                     response.EnsureSuccessStatusCode()
-                    expected = (Await response.Content.ReadAsStringAsync().ConfigureAwait(False)).Trim()
-                End Using
-            End If
-            If Not Regex.IsMatch(If(expected, ""), "\A[a-fA-F0-9]{64}\z") Then Throw New IO.InvalidDataException("배포 파일의 SHA-256 정보가 올바르지 않습니다.")
-            Using response = Await http.GetAsync(download, HttpCompletionOption.ResponseHeadersRead, cancellation).ConfigureAwait(False)
-                response.EnsureSuccessStatusCode()
-                Dim size = response.Content.Headers.ContentLength
-                ' This early rejection works only when Content-Length is sent; the running total
-                ' below enforces the cap otherwise.
-                If size.HasValue AndAlso size.Value > MaxPackageBytes Then Throw New IO.InvalidDataException("설치파일 용량 제한을 초과했습니다.")
-                Using stream = Await response.Content.ReadAsStreamAsync().ConfigureAwait(False), target = New IO.FileStream(package, IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None, 81920, True)
-                    Dim buffer(81919) As Byte, total As Long = 0, count = Await stream.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
-                    Do While count > 0
-                        total += count
-                        If total > MaxPackageBytes Then Throw New IO.InvalidDataException("설치파일 용량 제한을 초과했습니다.")
-                        Await target.WriteAsync(buffer, 0, count, cancellation).ConfigureAwait(False)
-                        ' For 512 of 2048 bytes this reports 25.
-                        If size.HasValue AndAlso size.Value > 0 Then progress?.Report(CInt(Math.Min(100, total * 100 \ size.Value)))
-                        count = Await stream.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
-                    Loop
-                    ' A body shorter or longer than the declared length is treated as incomplete.
-                    If size.HasValue AndAlso total <> size.Value Then Throw New IO.InvalidDataException("설치파일 다운로드가 완료되지 않았습니다.")
+                    Dim size = response.Content.Headers.ContentLength
+                    ' This early rejection works only when Content-Length is sent; the running total
+                    ' below enforces the cap otherwise.
+                    If size.HasValue AndAlso size.Value > MaxPackageBytes Then Throw New IO.InvalidDataException("설치파일 용량 제한을 초과했습니다.")
+                    Using stream = Await response.Content.ReadAsStreamAsync().ConfigureAwait(False), target = New IO.FileStream(package, IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None, 81920, True)
+                        Dim buffer(81919) As Byte, total As Long = 0, count = Await stream.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
+                        Do While count > 0
+                            total += count
+                            If total > MaxPackageBytes Then Throw New IO.InvalidDataException("설치파일 용량 제한을 초과했습니다.")
+                            Await target.WriteAsync(buffer, 0, count, cancellation).ConfigureAwait(False)
+                            ' For 512 of 2048 bytes this reports 25.
+                            If size.HasValue AndAlso size.Value > 0 Then progress?.Report(CInt(Math.Min(100, total * 100 \ size.Value)))
+                            count = Await stream.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
+                        Loop
+                        ' A body shorter or longer than the declared length is treated as incomplete.
+                        If size.HasValue AndAlso total <> size.Value Then Throw New IO.InvalidDataException("설치파일 다운로드가 완료되지 않았습니다.")
+                    End Using
                 End Using
             End Using
-        End Using
-        cancellation.ThrowIfCancellationRequested()
-        VerifyHash(package, expected)
-        Dim installer = ExtractInstaller(package, folder, release.Version)
-        cancellation.ThrowIfCancellationRequested()
-        ' The package is removed only after a valid installer is extracted; on any failure it
-        ' stays, and the next CreateNew will fail.
-        IO.File.Delete(package)
-        Return installer
+            cancellation.ThrowIfCancellationRequested()
+            VerifyHash(package, expected)
+            Dim installer = ExtractInstaller(package, folder, release.Version)
+            cancellation.ThrowIfCancellationRequested()
+            IO.File.Delete(package)
+            Return installer
+        Catch
+            ' A cancelled, cut short or refused download leaves no package behind to block the next
+            ' CreateNew.
+            IO.File.Delete(package)
+            Throw
+        End Try
     End Function
 End Class
 
