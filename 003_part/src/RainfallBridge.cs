@@ -149,7 +149,8 @@ public class RainfallBridge {
         try { Status("관측소 목록 확인 중");
             catalog = Authorized("/v1/stations", new Dictionary<string, object>());
             Write(cached, Json.Serialize(catalog));
-        } catch {
+        } catch (OperationCanceledException) { throw; }
+        catch {
             // If the server fails, the cached catalogue is used instead. With no cached copy, the
             // error is raised.
             if (File.Exists(cached)) catalog = Obj(Json.DeserializeObject(File.ReadAllText(cached)));
@@ -679,11 +680,11 @@ public class RainfallBridge {
                 object[] values = (object[])rows[i][type];
                 if (values.Length != returns.Length) throw new Exception("확률강우량 열 수 오류");
                 double value = Convert.ToDouble(values[j], Inv);
-                // Each value must be a finite positive number. G17 writes it with enough digits to
-                // round-trip the double.
+                // Each value must be a finite positive number. R writes the shortest text that
+                // round-trips the double, so 12.3 stays 12.3.
                 if (Double.IsNaN(value) || Double.IsInfinity(value) || value <= 0) throw new Exception("확률강우량 값 오류");
                 // 서버의 JSON 숫자를 그대로 보존한다.
-                sb.Append(value.ToString("G17", Inv));
+                sb.Append(value.ToString("R", Inv));
                 }
                 sb.AppendLine();
             }
