@@ -223,8 +223,9 @@ Friend NotInheritable Class AdditionalIntegratedLayout
                         Dim formulaRange As Excel.Range = target.Range(target.Cells(outputFirstRow, quantityColumn),
                                                                        target.Cells(outputFirstRow + 2, quantityColumn))
                         formulaRange.Merge()
-                        formulaRange.Formula = "=" & CStr(output.Attribute("oldresult"))
-                        formulaRange.NumberFormat = target.Range(CStr(output.Attribute("oldresult"))).NumberFormat
+                        ' The old result moved down with the rows inserted above it.
+                        formulaRange.Formula = "=" & MappedAddress(CStr(output.Attribute("oldresult")), insertMap)
+                        formulaRange.NumberFormat = target.Range(MappedAddress(CStr(output.Attribute("oldresult")), insertMap)).NumberFormat
                         formulaRange.Font.Name = "맑은 고딕"
                         formulaRange.Font.Size = 10
                         formulaRange.Font.Bold = False
@@ -295,6 +296,8 @@ Friend NotInheritable Class AdditionalIntegratedLayout
                         ' to the next page.
                         If regionPageBreakRows.Any(Function(b) b > pageBreakRow AndAlso b <= pageBreakRow + 2) Then
                             target.HPageBreaks.Add(target.Cells(pageBreakRow, 1))
+                            ' The new break moves the automatic breaks below it.
+                            regionPageBreakRows = target.HPageBreaks.Cast(Of Excel.HPageBreak)().Select(Function(b) b.Location.Row).ToList()
                         End If
                     Next
                 Next

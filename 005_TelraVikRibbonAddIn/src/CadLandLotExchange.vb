@@ -13,6 +13,8 @@ Friend NotInheritable Class CadLandLotExchange
   Friend Parcels As New List(Of CadLandLotGeometry.Feature)
   Friend Labels As New List(Of CadLandLotGeometry.Label)
   Friend Warnings As New List(Of String)
+  ''' <summary>REVERSE 1 numbers the sections from downstream, 0 from upstream.</summary>
+  Friend ReverseNumbers As Boolean
   Friend Shared Function ExtractLisp() As String
     Dim folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TelraVik", "CadBridge", "3.1.0.14")
     Directory.CreateDirectory(folder)
@@ -117,7 +119,7 @@ Friend NotInheritable Class CadLandLotExchange
               upstream = New Coordinate(Number(root(1)), Number(root(2)))
             Case "REVERSE"
               If reverse OrElse (Number(root(1)) <> 0 AndAlso Number(root(1)) <> 1) Then Throw New InvalidDataException("구간 번호 방향이 잘못되었습니다.")
-              reverse = True : Dim unusedDirection = Number(root(1))
+              reverse = True : result.ReverseNumbers = Number(root(1)) = 1
             Case "CUT" : cutLines.Add(OpenLine(root(1))) : If cutLines.Count > 1000 Then Throw New InvalidDataException("구분선이 1,000개를 넘습니다.")
             Case "PARCEL"
               Dim f As New CadLandLotGeometry.Feature With {.Id = root(1).GetString(), .Layer = root(2).GetString(), .Problem = root(5).GetString()}
@@ -159,7 +161,7 @@ Friend NotInheritable Class CadLandLotExchange
       ' Reverses the centerline if needed so that it starts at the end nearest the upstream point.
       ' Zone numbering can then rely on a start-to-end direction.
       If upstream.Distance(centerLine.StartPoint.Coordinate) > upstream.Distance(centerLine.EndPoint.Coordinate) Then centerLine = CType(centerLine.Reverse(), LineString)
-      result.Zones = CadLandLotZoning.Build(result.Boundary, centerLine, cutLines, True, Nothing)
+      result.Zones = CadLandLotZoning.Build(result.Boundary, centerLine, cutLines, result.ReverseNumbers, Nothing)
     ElseIf upstream IsNot Nothing OrElse cutLines.Count > 0 OrElse reverse Then
       Throw New InvalidDataException("중심선 없이 구역 분할 정보가 있습니다.")
     End If

@@ -53,7 +53,9 @@ Friend NotInheritable Class CadLandLotWorkflow
             zones = Nothing
             zoningDescription = "단일 경계"
             scannedCount = 0
-            If SelectInputMode() = DialogResult.Cancel Then Return
+            Dim inputMode As DialogResult = SelectInputMode()
+            If inputMode = DialogResult.Cancel Then Return
+            If inputMode = DialogResult.No Then RunExchange() : Return
             TraceStep("attach-running-cad")
             Dim selectedCad As CadRunningConnection = ChooseRunningCad()
             If selectedCad Is Nothing Then Return
@@ -202,6 +204,9 @@ Friend NotInheritable Class CadLandLotWorkflow
             layout.Controls.Add(directButton)
             layout.Controls.Add(New Label() With {
                 .Text = "AutoCAD LT는 WaterLisp에서 WSLAND 명령을 실행하세요.", .Width = 580, .Height = 55})
+            layout.Controls.Add(New Button() With {
+                .Text = "WSLAND 전송 파일(*.wsland) 불러오기",
+                .Width = 580, .Height = 38, .DialogResult = DialogResult.No})
             layout.Controls.Add(cancelButton)
             modeForm.Controls.Add(layout)
             modeForm.CancelButton = cancelButton
@@ -249,7 +254,7 @@ Friend NotInheritable Class CadLandLotWorkflow
         warnings.AddRange(package.Warnings)
         zones = package.Zones
         zoningDescription = If(zones Is Nothing, "LISP 전송 / 단일 경계",
-            "LISP 전송 / 하류 기준 좌우·하류부터 구간번호") & " / " & exchangePath
+            "LISP 전송 / 하류 기준 좌우·" & If(package.ReverseNumbers, "하류", "상류") & "부터 구간번호") & " / " & exchangePath
         FinishReport(package.Boundary, package.Drawing, package.BoundaryId, package.BoundaryLayer)
     End Sub
 
@@ -269,6 +274,8 @@ Friend NotInheritable Class CadLandLotWorkflow
             ForegroundCad()
             CadRunningConnection.GetEntity(document, centerObject, centerPoint,
                 vbLf & "[TelraVik] 좌우 구분 중심선 선택 (열린 2D 폴리선): ")
+            ' No centre line picked leaves the area as one zone.
+            If centerObject Is Nothing Then Return Nothing
 
             stage = "중심선 형상 읽기"
             TraceStep("zones-stage " & stage)
@@ -1059,7 +1066,8 @@ Friend NotInheritable Class CadLandLotWorkflow
         End Property
         Public ReadOnly Property GroupName As String
             Get
-                Return groupNameBox.Text.Trim()
+                ' The locked field holds a note, not a name.
+                Return If(groupNameBox.Enabled, groupNameBox.Text.Trim(), "")
             End Get
         End Property
         Public ReadOnly Property RegisterPath As String

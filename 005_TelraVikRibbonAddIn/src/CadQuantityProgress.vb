@@ -189,11 +189,12 @@ Friend NotInheritable Class CadQuantityEntityReader
                 ' must be +Z.
                 If xa <= 0 OrElse Math.Abs(xc) > Math.Max(1, Math.Abs(xa)) * 0.000001 OrElse t.A * t.D - t.B * t.C <= 0 OrElse Math.Abs(n(0)) + Math.Abs(n(1)) + Math.Abs(n(2) - 1) > 0.000001 Then Throw New InvalidOperationException("회전·반전 표는 수평 방향으로 맞춰 주세요: " & origin)
                 Dim lower As Object = Nothing, upper As Object = Nothing
-                ' The bounding-box centre is the position and its height is the text height.
+                ' The bounding-box centre is the position and its extent across the text is the
+                ' text height: the vertical one, or the horizontal one for a quarter-turned text.
                 CadRunningConnection.GetBoundingBox(e, lower, upper)
                 Dim min = CadRunningConnection.PointValues(lower)
                 Dim max = CadRunningConnection.PointValues(upper)
-                Add(result, CStr(e.TextString), (min(0) + max(0)) / 2, (min(1) + max(1)) / 2, max(1) - min(1), t, origin)
+                Add(result, CStr(e.TextString), (min(0) + max(0)) / 2, (min(1) + max(1)) / 2, If(Math.Abs(Math.Sin(rotation)) > Math.Abs(Math.Cos(rotation)), max(0) - min(0), max(1) - min(1)), t, origin)
 
             Case "AcDbTable"
                 Dim lower = CadRunningConnection.PointValues(e.Direction)

@@ -242,7 +242,8 @@ Friend NotInheritable Class CadQuantityTable
     Private Shared Function VariableColumn(name As String, group As String, unit As String) As Integer
         Dim column = 0
         ' When a group is present, only these group/name combinations map to a column; any other
-        ' grouped row becomes an extra. 성토 and 절토 map only under 면고르기.
+        ' grouped row becomes an extra. 절토 maps only under 면고르기, and 성토 without a group is
+        ' 흙쌓기, which Key folds to 성토.
         If group <> "" AndAlso Not (((group = "절토" AndAlso {"토사", "리핑암", "발파암"}.Contains(name))) OrElse ((group = "표토제거" AndAlso {"답", "답외"}.Contains(name))) OrElse ((group = "면고르기" AndAlso {"성토", "절토"}.Contains(name))) OrElse ((group = "비탈면보호공" AndAlso {"줄떼", "거적떼"}.Contains(name)))) Then Return 0
         Select Case name
             Case "흙쌓기" : column = 5
@@ -251,7 +252,7 @@ Friend NotInheritable Class CadQuantityTable
             Case "발파암" : column = 9
             Case "답" : column = 10
             Case "답외" : column = 11
-            Case "성토" : If group = "면고르기" Then column = 12
+            Case "성토" : column = If(group = "면고르기", 12, 5)
             Case "절토" : If group = "면고르기" Then column = 13
             Case "줄떼" : column = 14
             Case "거적떼" : column = 15

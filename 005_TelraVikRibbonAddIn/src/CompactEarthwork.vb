@@ -12,7 +12,8 @@ Friend NotInheritable Class CompactEarthwork
 
     ''' <summary>
     ''' The embedded template is written to a uniquely named temp file because Workbooks.Open needs
-    ''' a path. A failed delete is ignored so it cannot fail an open that has already succeeded.
+    ''' a path. A failed delete is ignored so it cannot fail an open that has already succeeded;
+    ''' Excel holds the open file, so CloseTemplate deletes it once it is closed.
     ''' </summary>
     Private Shared Function OpenTemplate(app As Excel.Application) As Excel.Workbook
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "WS-Compact-" & Guid.NewGuid().ToString("N") & ".xlsx")
@@ -27,6 +28,12 @@ Friend NotInheritable Class CompactEarthwork
             Try : IO.File.Delete(path) : Catch : End Try
         End Try
     End Function
+
+    Private Shared Sub CloseTemplate(template As Excel.Workbook)
+        Dim path = template.FullName
+        template.Close(False)
+        Try : IO.File.Delete(path) : Catch : End Try
+    End Sub
 
     Private Shared Sub Fit(s As Excel.Worksheet, last As Integer)
         s.PageSetup.PrintArea = "$A$1:$W$" & last
@@ -84,7 +91,7 @@ Friend NotInheritable Class CompactEarthwork
     Private Shared Function Number(v As Object) As Double
         If v Is Nothing OrElse Convert.ToString(v) = "" Then Return 0
         Dim value As Double
-        If Not Double.TryParse(Convert.ToString(v), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, value) OrElse
+        If Not Double.TryParse(Convert.ToString(v, CultureInfo.InvariantCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, value) OrElse
             value < 0 OrElse Double.IsNaN(value) OrElse Double.IsInfinity(value) Then
             Throw New InvalidOperationException("수량에는 0 이상의 숫자를 입력하세요.")
         End If
@@ -140,7 +147,7 @@ Friend NotInheritable Class CompactEarthwork
             If work IsNot Nothing Then work.Close(False)
             Throw
         Finally
-            template.Close(False)
+            CloseTemplate(template)
         End Try
     End Function
 
@@ -409,7 +416,7 @@ Friend NotInheritable Class CompactEarthwork
                 Fit(sheet, last)
             Next
         Finally
-            template.Close(False)
+            CloseTemplate(template)
         End Try
     End Sub
 

@@ -164,6 +164,10 @@ Friend NotInheritable Class CulvertInputWorkflow
             source.Application.CalculateFull()
             target.Save()
             ChangeSelection = target
+        Catch
+            ' A failed carry leaves no half-made book open; the entered values stay in the backup.
+            target.Close(False)
+            Throw
         Finally
             source.Application.EnableEvents = old
         End Try

@@ -14,10 +14,10 @@ Friend NotInheritable Class EarthworkWorkbook
     ''' side key. The template goes through a temp file because Workbooks.Open needs a path.
     ''' </summary>
     Friend Shared Function NewFromCad(app As Excel.Application, sections As List(Of CadQuantityTable.Section), items As List(Of CadQuantityTable.TextItem), interval As Double, Optional legacyOnly As Boolean = False, Optional progress As Action(Of String) = Nothing) As Excel.Workbook
-        If legacyOnly Then Return CompactEarthwork.NewFromCad(app, sections, items, interval)
         If legacyOnly AndAlso sections.Select(Function(x) x.Side).Distinct().Count() <> 1 Then
             Throw New InvalidOperationException("기존 토적표 계산은 한 번에 한 안의 자료를 사용합니다.")
         End If
+        If legacyOnly Then Return CompactEarthwork.NewFromCad(app, sections, items, interval)
         ' The GUID name keeps concurrent runs from sharing a file. Finally deletes it even on
         ' failure.
         Dim tmp = Path.Combine(Path.GetTempPath(), "WS-Earthwork-" & Guid.NewGuid().ToString("N") & ".xlsx")

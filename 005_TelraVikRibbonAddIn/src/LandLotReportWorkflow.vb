@@ -104,8 +104,9 @@ Friend NotInheritable Class LandLotReportWorkflow
             ' The template copy is made before any Excel setting changes; Finally deletes it.
             template = ExtractTemplate()
             ' 3 is msoAutomationSecurityForceDisable, so macros in the files opened below do not
-            ' run; events stay off for the same reason. Both are restored in Finally.
-            app.EnableEvents = False : automation.AutomationSecurity = 3
+            ' run; events stay off for the same reason, and alerts so that saving over a chosen
+            ' file asks nothing more. All are restored in Finally.
+            app.EnableEvents = False : app.DisplayAlerts = False : automation.AutomationSecurity = 3
             TraceStage("open-inputs")       ' 입력 파일만 연다. 원본은 저장하거나 바꾸지 않는다.
             Dim cad = OpenReadOnly(cadPath, opened), templateBook = OpenReadOnly(template, opened)
             If Sheet(cad, "지번조서목록") Is Nothing OrElse Sheet(cad, "CAD면적검토") Is Nothing Then Throw New InvalidDataException("CAD 지번조서의 지번조서목록과 CAD면적검토 시트가 필요합니다.")
@@ -324,12 +325,12 @@ Friend NotInheritable Class LandLotReportWorkflow
         Return templatePath
     End Function
     Private Shared Function NormalizeOwnership(value As String) As String
-        ' Spaces are removed before matching. Values that match nothing are returned as given,
-        ' spaces included, and are flagged later.
+        ' Spaces are removed before matching. Values that match nothing, a blank among them, are
+        ' returned as given, spaces included, and are flagged later.
         Select Case value.Replace(" ", "")
             Case "국", "국유", "국유지" : Return "국유지"
             Case "사", "사유", "사유지" : Return "사유지"
-            Case "", "미확인" : Return "미확인"
+            Case "미확인" : Return "미확인"
             Case Else : Return value
         End Select
     End Function

@@ -81,6 +81,11 @@ Friend NotInheritable Class WeirInputCarry
     Private Shared Function SnapshotSheet(sheet As excel.Worksheet, roleName As String, skipStart As Integer) As XElement
         Dim root As New XElement(Ns + "sheet", New XAttribute("name", sheet.Name), New XAttribute("code", sheet.CodeName), New XAttribute("role", roleName), New XAttribute("skip", skipStart))
         Dim rng = sheet.UsedRange
+        ' A single-cell range, an empty sheet's among them, returns a scalar instead of an array.
+        If Convert.ToDouble(rng.CountLarge) = 1 Then
+            If (rng.Value2 IsNot Nothing OrElse Convert.ToString(rng.Formula) <> "") AndAlso Not (skipStart > 0 AndAlso rng.Row >= skipStart AndAlso rng.Row <= skipStart + 15) Then root.Add(Record(CellAddress(rng.Row, rng.Column), rng.Formula, rng.Value2))
+            Return root
+        End If
         Dim values = DirectCast(rng.Value2, Object(,))
         Dim formulas = DirectCast(rng.Formula, Object(,))
         For r = 1 To values.GetLength(0)

@@ -80,6 +80,22 @@ Public Class CadEarthworkTests
                     Await ImportCad(host, True, "40", "기존 토적표에 추가", "A1")
                     AssertCompactRows(sheet)
                     Assert.Equal("=(A4-A3)*40+C4-C3", sheet.Range("D4").Formula)
+
+                    ' Where a comma is the decimal separator the new book holds the same numbers.
+                    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+                    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                    Try
+                        Await ImportCad(host, True, "40", "새 토적표 작성")
+                    Finally
+                        Threading.Thread.CurrentThread.CurrentCulture = culture
+                    End Try
+                    AssertCompactRows(CType(host.App.ActiveSheet, Worksheet))
+
+                    ' An 11th row makes the table one of labelled rows, read by the texts' heights, here turned a
+                    ' quarter in a block inserted turned back; 흙쌓기 is still the embankment.
+                    mode.SetVariable("CAD_STANDIN_DRAWING", QuantityDrawing(mode.Root, turned:=True, extraRow:=True))
+                    Await ImportCad(host, True, "40", "새 토적표 작성")
+                    Assert.Equal(12.5, CType(host.App.ActiveSheet, Worksheet).Range("E3").Value2)
                 End Function)
         End Using
     End Sub
@@ -167,19 +183,20 @@ Public Class CadEarthworkTests
 
     ''' <summary>
     ''' A drawing with the two-panel, 10-row quantity table twice: NO.3+10 as texts (turned by the
-    ''' angle) and NO.4 as a TABLE 200 below.
+    ''' angle, or turned a quarter in a block inserted a quarter back, or with an 11th row) and NO.4
+    ''' as a TABLE 200 below.
     ''' </summary>
-    Private Shared Function QuantityDrawing(folder As String, Optional angle As Double = 0) As String
+    Private Shared Function QuantityDrawing(folder As String, Optional angle As Double = 0, Optional turned As Boolean = False, Optional extraRow As Boolean = False) As String
         Dim labels = {"흙쌓기", "토사", "리핑암", "발파암", "답", "답외", "성토", "절토", "줄떼", "거적떼", "층따기", "법면다짐", "벌목", "벌개재근", "터파기", "되메우기", "둑쌓기", "호안길이", "사석부설", "필터매트"}
         Dim units = {"m2", "m2", "m2", "m2", "m", "m", "m", "m", "m", "m", "m2", "m", "m2", "m2", "m2", "m2", "m2", "m", "m2", "m2"}
         Dim first = {"12.5", "3.0", "-", "-", "10.0", "-", "8.2", "-", "5.1", "-", "1.2", "6.0", "-", "-", "0.8", "0.5", "-", "-", "-", "-"}
         Dim second = {"20", "4.5", "0.7", "", "12", "-", "-", "-", "-", "-", "2", "-", "-", "-", "1.0", "0.6", "-", "-", "-", "-"}
         ' The table's columns 0..9 are centred on X 0, 10, 25, 40, 50, 60, 70, 85, 100, 110 of the texts.
         Dim cells = Enumerable.Range(0, 13).Select(Function(r) New String(9) {}).ToArray()
-        Dim entities As New JArray()
+        Dim entities As New JArray(), texts = If(turned, New JArray(), entities)
         Dim add = Sub(text As String, column As Integer, x As Double, row As Integer)
-                      cells(row)(column) = text
-                      entities.Add(New JObject From {{"type", "AcDbText"}, {"text", text}, {"at", New JArray(x, 110 - 5 * row)}, {"alignment", 10}, {"rotation", angle}})
+                      If row < cells.Length Then cells(row)(column) = text
+                      texts.Add(New JObject From {{"type", "AcDbText"}, {"text", text}, {"at", If(turned, New JArray(5 * row - 110, x), New JArray(x, 110 - 5 * row))}, {"alignment", 10}, {"rotation", If(turned, 90, angle)}})
                   End Sub
         add("NO.3+10", 7, 80, 0)
         cells(0)(7) = "NO.4"
@@ -195,10 +212,18 @@ Public Class CadEarthworkTests
             add(first(i), column + 3, x + 40, row)
             cells(row)(column + 3) = second(i)
         Next
+        If extraRow Then
+            add("기타", 1, 10, 13) : add("m2", 3, 40, 13) : add("1.0", 4, 50, 13)
+        End If
         entities.Add(New JObject From {{"type", "AcDbTable"}, {"at", New JArray(-5, -87.5)}, {"columnWidths", New JArray(10, 10, 20, 10, 10, 10, 10, 20, 10, 10)},
             {"rowHeights", New JArray(Enumerable.Repeat(5, 13))}, {"cells", JArray.FromObject(cells)}})
-        Dim path = IO.Path.Combine(folder, "quantity" & angle & ".json")
-        File.WriteAllText(path, New JObject From {{"entities", entities}}.ToString())
+        Dim drawing As New JObject From {{"entities", entities}}
+        If turned Then
+            entities.Add(New JObject From {{"type", "AcDbBlockReference"}, {"name", "QT"}, {"at", New JArray(0, 0)}, {"rotation", -90}})
+            drawing("blocks") = New JArray(New JObject From {{"name", "QT"}, {"origin", New JArray(0, 0)}, {"entities", texts}})
+        End If
+        Dim path = IO.Path.Combine(folder, "quantity" & angle & turned & extraRow & ".json")
+        File.WriteAllText(path, drawing.ToString())
         Return path
     End Function
 

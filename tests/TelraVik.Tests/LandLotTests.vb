@@ -83,6 +83,24 @@ Public Class LandLotTests
     End Sub
 
     <Fact>
+    Public Sub WslandFileNumbersTheZonesInItsOwnDirectionAndTheReportCountsBlankOwnership()
+        Using mode As New TestMode()
+            Dim session As New HostSession()
+            session.Run({}, Async Function(host)
+                                Dim draft = Await Extract(host, session, Path.Combine(mode.Root, "draft.xlsx"), Exchange(mode.Root))
+                                Assert.StartsWith("CAD 지번조서 초안을 저장했습니다.", session.Messages.Last())
+                                ' REVERSE 0 numbers the sections from the upstream end (x 0).
+                                Dim list = Values(draft, "지번조서목록", "A3:E4")
+                                Assert.Equal({"좌1", "좌2"}, Column(list, 1))
+                                Assert.Equal({"12-3", "3"}, Column(list, 5))
+                                ' 소유구분 is left blank for both.
+                                Dim result = Await Report(host, draft.FullName, Path.Combine(mode.Root, "report.xlsx"))
+                                Assert.Equal({"소유구분 미입력", 2.0}, {Values(result, "1.용지조서총괄", "A22")(1, 1), Values(result, "1.용지조서총괄", "D22")(1, 1)})
+                            End Function)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CadExtractionStopsOnAnOpenBoundaryAndOnADrawingWithoutLotNumbers()
         Using mode As New TestMode()
             Dim session As New HostSession()
@@ -151,16 +169,34 @@ Public Class LandLotTests
     End Function
 
     ''' <summary>
-    ''' CAD 지번 추출 as a user answers it, as far as the job goes: boundary 2A0, centre line 2A1, its
-    ''' upstream end near (-9, 20), divider 2A2, layers PARCEL and LOTNO in 함안군 군분면 하림리, saved
-    ''' as target. Returns the draft it leaves open.
+    ''' The same boundary, centre line and divider as a WSLAND export that numbers from upstream
+    ''' (REVERSE 0), with 12-3 upstream and 3 downstream on the left.
     ''' </summary>
-    Private Shared Async Function Extract(host As ExcelHost, session As HostSession, target As String) As Task(Of Workbook)
+    Private Shared Function Exchange(folder As String) As String
+        Dim records = {"[""WSLAND"",2,""UTF8"",""하천구역.dwg""]",
+                       "[""BOUNDARY"",""2A0"",""하천구역경계"",[[0,0],[100,0],[100,40],[0,40]]]",
+                       "[""CENTER"",[[-10,20],[110,20]]]", "[""UPSTREAM"",-9,20]", "[""REVERSE"",0]", "[""CUT"",[[50,-5],[50,45]]]",
+                       "[""PARCEL"",""3B1"",""PARCEL"",1,[[10,25],[30,25],[30,35],[10,35]],""""]",
+                       "[""PARCEL"",""3B6"",""PARCEL"",1,[[60,25],[70,25],[70,35],[60,35]],""""]",
+                       "[""LABEL"",""5D1"",""LOTNO"",20,30,""12-3 답""]", "[""LABEL"",""5D5"",""LOTNO"",65,30,""3 전""]"}
+        Dim file = Path.Combine(folder, "하천구역.wsland")
+        IO.File.WriteAllLines(file, records.Concat({"[""END""," & records.Length & "]"}))
+        Return file
+    End Function
+
+    ''' <summary>
+    ''' CAD 지번 추출 as a user answers it, as far as the job goes: boundary 2A0, centre line 2A1, its
+    ''' upstream end near (-9, 20), divider 2A2 (or the WSLAND file given), layers PARCEL and LOTNO in
+    ''' 함안군 군분면 하림리, saved as target. Returns the draft it leaves open.
+    ''' </summary>
+    Private Shared Async Function Extract(host As ExcelHost, session As HostSession, target As String, Optional exchange As String = Nothing) As Task(Of Workbook)
         session.Buttons("현재 활성 도면으로 작성합니다.") = "OK"
+        session.Buttons("전송 파일의 도면:") = "OK"
         Dim picks As New Queue(Of String)({"2A0", "2A1", "2A2"})
         DirectCast(host.AddIn, ThisAddIn).StartCadLandLot()
         Await Answer(host, "cadLandLotQueued", New Dictionary(Of String, Action(Of Form)) From {
-            {"CAD 지번조서 — 입력 선택", Sub(f) Press(f, "AutoCAD / CADian 2023 — 열린 도면 직접 연결")},
+            {"CAD 지번조서 — 입력 선택", Sub(f) Press(f, If(exchange Is Nothing, "AutoCAD / CADian 2023 — 열린 도면 직접 연결", "WSLAND 전송 파일(*.wsland) 불러오기"))},
+            {"WaterLisp WSLAND", Sub(f) HostSession.TypeFileName(f, exchange)},
             {"CAD 객체 선택", Sub(f)
                                  Dim list = f.Controls.OfType(Of ListBox)().Single()
                                  list.SelectedItem = list.Items.Cast(Of Object)().Single(Function(e) e.ToString().StartsWith(picks.Peek() & " "))

@@ -54,6 +54,8 @@ Public Class QuantityTests
                     body.Range("G7").Value2 = 6
                     book.Names.Item("WSW_WallUp").RefersToRange.Value2 = 0.5
                     Assert.Equal(11.5, CType(book.Worksheets("상류측12"), Worksheet).Range("V12").Value2)
+                    ' A sheet the user emptied does not stop the carry.
+                    CType(book.Worksheets("공사용가도"), Worksheet).UsedRange.EntireRow.Delete()
                     height.Value2 = 1.5
                     Assert.Equal(1.2, height.Value2)
                     Dim changed = Await HostSession.Until(Function() host.App.Workbooks.Cast(Of Workbook)().FirstOrDefault(Function(b) b.Name.StartsWith("보_4형_H1.5_계단식_") AndAlso b.Worksheets.Count = 8))
