@@ -312,6 +312,10 @@ Friend NotInheritable Class WeirLinkWorkflow
             ' inputs.
             source.Application.CalculateFull()
             changed.Save()
+        Catch
+            ' A failed carry leaves no half-made book open; the entered values stay in the backup.
+            changed.Close(False)
+            Throw
         Finally
             source.Application.EnableEvents = eventsEnabled
         End Try
