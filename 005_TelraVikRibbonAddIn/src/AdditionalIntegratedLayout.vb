@@ -224,8 +224,9 @@ Friend NotInheritable Class AdditionalIntegratedLayout
                                                                        target.Cells(outputFirstRow + 2, quantityColumn))
                         formulaRange.Merge()
                         ' The old result moved down with the rows inserted above it.
-                        formulaRange.Formula = "=" & MappedAddress(CStr(output.Attribute("oldresult")), insertMap)
-                        formulaRange.NumberFormat = target.Range(MappedAddress(CStr(output.Attribute("oldresult")), insertMap)).NumberFormat
+                        Dim resultAddress As String = MappedAddress(CStr(output.Attribute("oldresult")), insertMap)
+                        formulaRange.Formula = "=" & resultAddress
+                        formulaRange.NumberFormat = target.Range(resultAddress).NumberFormat
                         formulaRange.Font.Name = "맑은 고딕"
                         formulaRange.Font.Size = 10
                         formulaRange.Font.Bold = False

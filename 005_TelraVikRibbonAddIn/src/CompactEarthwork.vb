@@ -12,8 +12,8 @@ Friend NotInheritable Class CompactEarthwork
 
     ''' <summary>
     ''' The embedded template is written to a uniquely named temp file because Workbooks.Open needs
-    ''' a path. A failed delete is ignored so it cannot fail an open that has already succeeded;
-    ''' Excel holds the open file, so CloseTemplate deletes it once it is closed.
+    ''' a path. Excel holds the open file, so CloseTemplate deletes it once it is closed; a failed
+    ''' open deletes it at once.
     ''' </summary>
     Private Shared Function OpenTemplate(app As Excel.Application) As Excel.Workbook
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "WS-Compact-" & Guid.NewGuid().ToString("N") & ".xlsx")
@@ -24,11 +24,13 @@ Friend NotInheritable Class CompactEarthwork
         End Using
         Try
             Return app.Workbooks.Open(path, UpdateLinks:=0, ReadOnly:=True)
-        Finally
+        Catch
             Try : IO.File.Delete(path) : Catch : End Try
+            Throw
         End Try
     End Function
 
+    ''' <summary>A failed delete is ignored so it cannot fail the work already done.</summary>
     Private Shared Sub CloseTemplate(template As Excel.Workbook)
         Dim path = template.FullName
         template.Close(False)
