@@ -12,11 +12,11 @@ Public NotInheritable Class UpdateService
     Private Const MaxPackageBytes As Long = 2L * 1024 * 1024 * 1024
 
     Public Shared Function IsNewer(candidate As String, current As String) As Boolean
-        Dim existing As Version = Nothing, other As Version = Nothing
+        Dim candidateVersion As Version = Nothing, currentVersion As Version = Nothing
         Return Regex.IsMatch(If(candidate, ""), "\A[0-9]+\.[0-9]+\.[0-9]+\z") AndAlso
-               Version.TryParse(candidate, existing) AndAlso
-               Version.TryParse(current, other) AndAlso
-               existing > other
+               Version.TryParse(candidate, candidateVersion) AndAlso
+               Version.TryParse(current, currentVersion) AndAlso
+               candidateVersion > currentVersion
     End Function
 
     ''' <summary>
@@ -42,11 +42,11 @@ Public NotInheritable Class UpdateService
     End Function
 
     Public Shared Function ParseRelease(json As String, current As String) As UpdateRelease
-        Dim callback = JObject.Parse(json), releaseVersion = CType(callback("version"), String)
+        Dim reply = JObject.Parse(json), releaseVersion = CType(reply("version"), String)
         ' A missing, malformed or not-newer version returns Nothing, meaning there is no update.
         If Not IsNewer(releaseVersion, current) Then Return Nothing
 
-        Dim address = CType(callback("download_url"), String)
+        Dim address = CType(reply("download_url"), String)
         If String.IsNullOrWhiteSpace(address) Then Throw New InvalidDataException("설치파일 주소가 없습니다.")
         Dim packageUri = TrustedUri(address)
         ' The package name must match the announced version, for example
@@ -54,8 +54,8 @@ Public NotInheritable Class UpdateService
         If Path.GetFileName(packageUri.AbsolutePath) <> "TelraVik_Setup_v" & releaseVersion & ".zip" Then
             Throw New InvalidDataException("설치파일 이름과 버전이 일치하지 않습니다.")
         End If
-        Dim summary = CType(callback("summary"), String)
-        Dim changes = TryCast(callback("changes"), JObject)
+        Dim summary = CType(reply("summary"), String)
+        Dim changes = TryCast(reply("changes"), JObject)
         If changes IsNot Nothing Then
             For Each section In changes.Properties()
                 Dim items = TryCast(section.Value, JArray)
@@ -69,7 +69,7 @@ Public NotInheritable Class UpdateService
         ' The summary is capped at 4000 characters after the change bullets are appended.
         If summary.Length > 4000 Then summary = summary.Substring(0, 4000)
         ' Sha256 may be null here. DownloadAsync then fetches it separately.
-        Return New UpdateRelease() With {.Version = releaseVersion, .Summary = summary, .DownloadUri = packageUri, .Sha256 = CType(callback("sha256"), String)}
+        Return New UpdateRelease() With {.Version = releaseVersion, .Summary = summary, .DownloadUri = packageUri, .Sha256 = CType(reply("sha256"), String)}
     End Function
 
     Public Shared Sub VerifyHash(path As String, expected As String)
