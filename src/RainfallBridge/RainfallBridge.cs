@@ -298,21 +298,21 @@ public class RainfallBridge {
                 .OrderByDescending(d => d.Date).Take(3).ToArray();
             int verifiedValues = 0;
             if (sample.Length < 3) return UnverifiedGuideline(days, raw, start, end, "대조할 강우일 부족");
-            foreach (Day forwardSample in sample) {
-                Status("AWS 시간·단위 대조: " + forwardSample.Date.ToString("yyyy-MM-dd"));
+            foreach (Day sampleDay in sample) {
+                Status("AWS 시간·단위 대조: " + sampleDay.Date.ToString("yyyy-MM-dd"));
                 Dictionary<DateTime, Day> official;
-                try { official = Official(forwardSample.Date, forwardSample.Date); }
+                try { official = Official(sampleDay.Date, sampleDay.Date); }
                 catch (OperationCanceledException) { throw; }
                 catch { return UnverifiedGuideline(days, raw, start, end, "공식 대조 자료 조회 실패"); }
                 Day trusted;
-                if (!official.TryGetValue(forwardSample.Date, out trusted)) return UnverifiedGuideline(days, raw, start, end, "공식 대조 날짜의 관측값 없음");
+                if (!official.TryGetValue(sampleDay.Date, out trusted)) return UnverifiedGuideline(days, raw, start, end, "공식 대조 날짜의 관측값 없음");
                 int dayValues = 0;
                 for (int i = 0; i < 24; i++) {
                     if (trusted.Values[i] == null) continue;
                     // Values are compared exactly, with no unit scaling. A decimal comparison
                     // ignores trailing zeros, so 1.0 equals 1.00. Hours missing on the official
                     // side are skipped rather than counted as mismatches.
-                    if (trusted.Values[i] != forwardSample.Values[i]) return UnverifiedGuideline(days, raw, start, end, "공식 자료와 시간·값 불일치");
+                    if (trusted.Values[i] != sampleDay.Values[i]) return UnverifiedGuideline(days, raw, start, end, "공식 자료와 시간·값 불일치");
                     // Only positive official hours count as evidence. Matching zeros prove neither
                     // timing nor units.
                     if ((trusted.Values[i] ?? 0) > 0) { verifiedValues++; dayValues++; }
@@ -479,13 +479,13 @@ public class RainfallBridge {
             string jsonPath = Path.Combine(official, d.ToString("yyyyMMdd") + ".json");
             if (aws.ContainsKey(d) || !File.Exists(jsonPath)) continue;
             try {
-                Dictionary<string, object> j = Obj(Json.DeserializeObject(File.ReadAllText(jsonPath)));
-                string x = Text(j, "xml");
+                Dictionary<string, object> saved = Obj(Json.DeserializeObject(File.ReadAllText(jsonPath)));
+                string xml = Text(saved, "xml");
                 // A saved official day is reused only if its hash matches and all 24 hours are
                 // present.
-                if (Hash(Encoding.UTF8.GetBytes(x)) != Text(j, "sha256")) continue;
-                Dictionary<DateTime, Day> old = ParseOfficial(x, Text(Req, "agency"), d, d); Day od;
-                if (old.TryGetValue(d, out od) && od.Values.All(v => v != null)) { od.Source = "PC(공식 자료)"; aws[d] = od; }
+                if (Hash(Encoding.UTF8.GetBytes(xml)) != Text(saved, "sha256")) continue;
+                Dictionary<DateTime, Day> old = ParseOfficial(xml, Text(Req, "agency"), d, d); Day oldDay;
+                if (old.TryGetValue(d, out oldDay) && oldDay.Values.All(v => v != null)) { oldDay.Source = "PC(공식 자료)"; aws[d] = oldDay; }
             } catch {}
         }
         for (DateTime d = start; d <= end; ) {
@@ -585,7 +585,7 @@ public class RainfallBridge {
         if (code != "" && !Regex.IsMatch(code, @"^\d{8}$")) throw new Exception("관측소 코드 오류");
         // A station code takes priority. Without a code, the region must be a positive integer and
         // selects every station in that regional group.
-        if (code == "" && (!Int32.TryParse(region, out int ignored) || ignored < 1)) throw new Exception("지역구분 오류");
+        if (code == "" && (!Int32.TryParse(region, out int regionNumber) || regionNumber < 1)) throw new Exception("지역구분 오류");
         var catalog = Authorized("/v1/stations", new Dictionary<string, object>());
         var targets = ((object[])catalog["stations"]).Select(Obj)
             .Where(s => code != "" ? Text(s, "code") == code : Text(s, "regional_group") == region).ToArray();
