@@ -26,10 +26,10 @@ Public NotInheritable Class ServiceSettings
         ' folder.
         If String.IsNullOrWhiteSpace(rootSetting) OrElse Not Path.IsPathRooted(rootSetting) Then Throw New InvalidOperationException("테스트 모드에는 별도의 절대 경로 TELRAVIK_TEST_ROOT가 필요합니다.")
         Dim full = Path.GetFullPath(rootSetting).TrimEnd(Path.DirectorySeparatorChar)
-        Dim reproduction = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "TelraVik")
+        Dim production = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "TelraVik")
         ' The separator check makes a sibling folder such as "TelraVik2" acceptable while the real
         ' folder and its subfolders are refused.
-        If full.Equals(reproduction, StringComparison.OrdinalIgnoreCase) OrElse full.StartsWith(reproduction & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("실제 라이선스 폴더를 테스트 경로로 사용할 수 없습니다.")
+        If full.Equals(production, StringComparison.OrdinalIgnoreCase) OrElse full.StartsWith(production & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("실제 라이선스 폴더를 테스트 경로로 사용할 수 없습니다.")
         Return full
     End Function
     Public Shared Function Endpoint$(relativePath$)
