@@ -98,8 +98,7 @@ Friend NotInheritable Class CadLandLotExchange
         Dim line = reader.ReadLine()
         ' Blank lines, and any line after END, reject the whole file.
         If String.IsNullOrWhiteSpace(line) OrElse line.Length > 32000000 OrElse ended Then Throw New InvalidDataException("전송 파일의 행 또는 완료 표시가 잘못되었습니다.")
-        Dim jsonText = line
-        Using document = JsonDocument.Parse(jsonText, New JsonDocumentOptions With {.MaxDepth = 16})
+        Using document = JsonDocument.Parse(line, New JsonDocumentOptions With {.MaxDepth = 16})
           Dim root = document.RootElement
           If records = 0 AndAlso root(0).GetString() <> "WSLAND" Then Throw New InvalidDataException("파일 머리글이 없습니다.")
           Select Case root(0).GetString()
