@@ -124,20 +124,20 @@ Friend NotInheritable Class CadLandLotZoning
             .Where(Function(p) boundary.Covers(p.InteriorPoint)) _
             .ToList()
         findings.Clear()
-        Dim danglingLength = 0
+        Dim danglingCount = 0
         For Each dangle In polygonizer.GetDangles()
             Dim piece As NetTopologySuite.Geometries.Geometry = Cut(dangle, boundary)
             If piece.Length > 0.0000001 Then
-                danglingLength += 1
+                danglingCount += 1
                 findings.Add(New CadZoneDiagnostics.Finding(
                     "구역 내부에 연결되지 않고 남은 선 (dangle)", piece))
             End If
         Next
-        Dim cutEdgeLength = 0
+        Dim cutEdgeCount = 0
         For Each edge In polygonizer.GetCutEdges()
             Dim piece As NetTopologySuite.Geometries.Geometry = Cut(edge, boundary)
             If piece.Length > 0.0000001 Then
-                cutEdgeLength += 1
+                cutEdgeCount += 1
                 findings.Add(New CadZoneDiagnostics.Finding(
                     "구역 내부의 미사용 선 (cut edge)", piece))
             End If
@@ -152,8 +152,8 @@ Friend NotInheritable Class CadLandLotZoning
             Throw New ArgumentException(
                 "폐합 구역 생성 실패: 예상 " & (2 * (separatorDistances.Count + 1)).ToString &
                 "개 / 생성 " & zonePolygons.Count.ToString & "개" & vbCrLf &
-                "미접속 선 " & danglingLength.ToString &
-                " / 미사용 선 " & cutEdgeLength.ToString &
+                "미접속 선 " & danglingCount.ToString &
+                " / 미사용 선 " & cutEdgeCount.ToString &
                 " / 잘못된 링 " & polygonizer.GetInvalidRingLines().Count.ToString &
                 If(findings.Count = 0,
                    vbCrLf & "불일치 위치는 확정하지 못했습니다. 전체 입력 선을 진단 도면에서 확인하세요.",
