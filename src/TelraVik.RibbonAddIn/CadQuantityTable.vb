@@ -118,14 +118,14 @@ Friend NotInheritable Class CadQuantityTable
             ' Each header pair may belong to only one station title. Two titles resolving to the
             ' same table is an error.
             If Not used.Add(leftUnit) OrElse Not used.Add(rightUnit) Then Throw New InvalidOperationException("같은 표에 측점이 중복되어 있습니다.")
-            ' Despite its name, this holds a lower Y limit. It is the top edge of the highest
+            ' This holds a lower Y limit. It is the top edge of the highest
             ' station title that sits below this table's header row and within its columns, so a
             ' table stacked underneath is cut out of this panel.
-            Dim minX = Double.NegativeInfinity
+            Dim minY = Double.NegativeInfinity
             For Each other In numbers
-                If other.Y < leftUnit.Y AndAlso other.X > leftUnit.X - pitch AndAlso other.X < rightUnit.X + pitch * 0.2 Then minX = Math.Max(minX, other.Y + other.Height)
+                If other.Y < leftUnit.Y AndAlso other.X > leftUnit.X - pitch AndAlso other.X < rightUnit.X + pitch * 0.2 Then minY = Math.Max(minY, other.Y + other.Height)
             Next
-            Dim panel = items.Where(Function(t) t.X > leftUnit.X - pitch AndAlso t.X < rightUnit.X + pitch * 0.2 AndAlso t.Y > minX AndAlso t.Y <= number.Y + number.Height).ToList()
+            Dim panel = items.Where(Function(t) t.X > leftUnit.X - pitch AndAlso t.X < rightUnit.X + pitch * 0.2 AndAlso t.Y > minY AndAlso t.Y <= number.Y + number.Height).ToList()
             Dim section As Section = Nothing
             Try
                 ' Single and the lookups below throw InvalidOperationException on zero or several
@@ -231,10 +231,10 @@ Friend NotInheritable Class CadQuantityTable
             ' Every non-blank text in the quantity column must have been consumed by some unit
             ' row.
             If costs.Any(Function(t) Math.Abs(t.X - header.X) < tolerance AndAlso Not used.Contains(t) AndAlso Not {"", "-", "–", "—"}.Contains(Clean(t.Text))) Then Throw New InvalidOperationException(section.Station & ": 단위·공종과 연결되지 않은 수량이 있습니다.")
-            Dim rows = {"절토", "표토제거", "면고르기", "비탈면보호공", "축구", "호안"}
+            Dim groupTitles = {"절토", "표토제거", "면고르기", "비탈면보호공", "축구", "호안"}
             ' Text in the label column must belong to a row, unless it is one of the group titles
             ' that span several rows.
-            If costs.Any(Function(t) t.X < units(0).X - tolerance AndAlso Not used.Contains(t) AndAlso Not rows.Contains(Key(t.Text)) AndAlso Clean(t.Text) <> "") Then Throw New InvalidOperationException(section.Station & ": 단위와 연결되지 않은 공종이 있습니다.")
+            If costs.Any(Function(t) t.X < units(0).X - tolerance AndAlso Not used.Contains(t) AndAlso Not groupTitles.Contains(Key(t.Text)) AndAlso Clean(t.Text) <> "") Then Throw New InvalidOperationException(section.Station & ": 단위와 연결되지 않은 공종이 있습니다.")
         Next
         Return section
     End Function
@@ -352,10 +352,10 @@ Friend NotInheritable Class CadQuantityTable
                 Dim extras = panel.Where(Function(t) t.X > minX AndAlso t.X < header.X + tolerance AndAlso Math.Abs(t.Y - y) < pitch * 0.35 AndAlso Not {"", "-", "–", "—"}.Contains(Clean(t.Text))).ToList()
                 If extras.Count <> 0 Then Throw New InvalidOperationException(section.Station & ": 지원하지 않는 추가 행이 있습니다. 공종 연결을 확인하세요.")
             Else
-                Dim labels2 = panel.Where(Function(t) t.X > minX AndAlso t.X < unitColumns(0).X - tolerance * 0.3 AndAlso Math.Abs(t.Y - y) < pitch * 0.35 AndAlso Key(t.Text) = label).ToList()
-                If labels2.Count <> 1 Then Throw New InvalidOperationException(section.Station & ": '" & label & "' 행이 없거나 중복입니다. 제공된 2단 10행 표 전체를 선택하세요.")
+                Dim labelItems = panel.Where(Function(t) t.X > minX AndAlso t.X < unitColumns(0).X - tolerance * 0.3 AndAlso Math.Abs(t.Y - y) < pitch * 0.35 AndAlso Key(t.Text) = label).ToList()
+                If labelItems.Count <> 1 Then Throw New InvalidOperationException(section.Station & ": '" & label & "' 행이 없거나 중복입니다. 제공된 2단 10행 표 전체를 선택하세요.")
                 ' The quantity is matched against the label's actual Y, not the expected row Y.
-                Dim quantities = panel.Where(Function(t) t.X > header.X - tolerance AndAlso t.X < header.X + tolerance AndAlso Math.Abs(t.Y - labels2(0).Y) < pitch * 0.35).ToList()
+                Dim quantities = panel.Where(Function(t) t.X > header.X - tolerance AndAlso t.X < header.X + tolerance AndAlso Math.Abs(t.Y - labelItems(0).Y) < pitch * 0.35).ToList()
                 If quantities.Count > 1 Then Throw New InvalidOperationException(section.Station & ": '" & label & "' 수량이 중복입니다.")
                 Dim value = If(quantities.Count = 0, CType(Nothing, Double?), Quantity(quantities(0).Text))
                 If columns(row) = 0 Then
@@ -394,15 +394,15 @@ Friend NotInheritable Class CadQuantityTable
     Friend Shared Function Matrix(rows As List(Of Section), interval As Double) As Object(,)
         ' Quantities keys are 1-based spreadsheet columns, so key k lands at index k-1 of this
         ' 25-column array, matching ColumnNames. For example, key 6 goes to index 5, "토사DZ".
-        Dim list = Ordered(rows, interval), result(list.Count - 1, 24) As Object, distance As New Dictionary(Of String, Double)
+        Dim list = Ordered(rows, interval), result(list.Count - 1, 24) As Object, previousChainage As New Dictionary(Of String, Double)
         For row = 0 To list.Count - 1
             Dim s = list(row)
             result(row, 0) = s.Number : result(row, 1) = "+" : result(row, 2) = s.Offset
             ' The 거리 column is the chainage gap from the previous section on the same side. The
             ' first section of each side gets 0. With interval 20, NO.3 (60) followed by NO.3+10
             ' (70) gives 10. Rounding to 8 places removes floating-point noise.
-            result(row, 3) = If(distance.ContainsKey(s.Side), Math.Round(s.Chainage(interval) - distance(s.Side), 8), 0)
-            distance(s.Side) = s.Chainage(interval)
+            result(row, 3) = If(previousChainage.ContainsKey(s.Side), Math.Round(s.Chainage(interval) - previousChainage(s.Side), 8), 0)
+            previousChainage(s.Side) = s.Chainage(interval)
             For Each pair In s.Quantities
                 If pair.Value.HasValue Then result(row, pair.Key - 1) = pair.Value.Value
             Next
