@@ -197,10 +197,10 @@ Friend NotInheritable Class CadQuantityEntityReader
                 Add(result, CStr(e.TextString), (min(0) + max(0)) / 2, (min(1) + max(1)) / 2, If(Math.Abs(Math.Sin(rotation)) > Math.Abs(Math.Cos(rotation)), max(0) - min(0), max(1) - min(1)), t, origin)
 
             Case "AcDbTable"
-                Dim lower = CadRunningConnection.PointValues(e.Direction)
+                Dim direction = CadRunningConnection.PointValues(e.Direction)
                 ' Tables need a +X direction and a placement with no rotation or shear and with
                 ' positive scales.
-                If Math.Abs(Math.Atan2(lower(1), lower(0))) > 0.000001 OrElse Math.Abs(t.B) + Math.Abs(t.C) > 0.000001 OrElse t.A <= 0 OrElse t.D <= 0 OrElse Math.Abs(lower(2)) > 0.000001 Then Throw New InvalidOperationException("CAD TABLE은 수평 XY 방향만 지원합니다: " & origin)
+                If Math.Abs(Math.Atan2(direction(1), direction(0))) > 0.000001 OrElse Math.Abs(t.B) + Math.Abs(t.C) > 0.000001 OrElse t.A <= 0 OrElse t.D <= 0 OrElse Math.Abs(direction(2)) > 0.000001 Then Throw New InvalidOperationException("CAD TABLE은 수평 XY 방향만 지원합니다: " & origin)
                 For row As Integer = 0 To CInt(e.Rows) - 1
                     For column As Integer = 0 To CInt(e.Columns) - 1
                         Dim value = CStr(e.GetText(row, column))
