@@ -169,13 +169,13 @@ Friend NotInheritable Class CadQuantityExcelImport
         Dim lastRow = CInt(sheet.Cells(sheet.Rows.Count, 1).[End](Excel.XlDirection.xlUp).Row)
         ' Rows 1 and 2 are headers. Data starts at row 3.
         If lastRow < 2 Then Throw New InvalidOperationException("기존 토적표 제목을 확인하세요.")
-        Dim calculatedZones = calculated.Where(Function(s) s.StructureGroup <> "").Select(Function(s) s.StructureGroup).Distinct().ToList()
-        If calculatedZones.Count > 1 Then Throw New InvalidOperationException("측구·호안 자료는 각각 별도 토적표로 가져오세요.")
+        Dim structureGroups = calculated.Where(Function(s) s.StructureGroup <> "").Select(Function(s) s.StructureGroup).Distinct().ToList()
+        If structureGroups.Count > 1 Then Throw New InvalidOperationException("측구·호안 자료는 각각 별도 토적표로 가져오세요.")
         ' T1 names the structure work in columns T to V, and it has to match the single group
         ' coming from CAD.
-        If calculatedZones.Count = 1 AndAlso
-            CadQuantityTable.Key(Convert.ToString(sheet.Range("T1").Value2)) <> CadQuantityTable.Key(calculatedZones(0)) Then
-            Throw New InvalidOperationException("기존 T~V열 공종과 CAD의 " & calculatedZones(0) & " 구분이 다릅니다. 새 토적표로 가져오세요.")
+        If structureGroups.Count = 1 AndAlso
+            CadQuantityTable.Key(Convert.ToString(sheet.Range("T1").Value2)) <> CadQuantityTable.Key(structureGroups(0)) Then
+            Throw New InvalidOperationException("기존 T~V열 공종과 CAD의 " & structureGroups(0) & " 구분이 다릅니다. 새 토적표로 가져오세요.")
         End If
         If lastRow + calculated.Count > sheet.Rows.Count Then Throw New InvalidOperationException("시트 마지막 행을 초과합니다.")
         Dim target = sheet.Range(sheet.Cells(lastRow + 1, 1), sheet.Cells(lastRow + calculated.Count, 25))
