@@ -35,7 +35,7 @@ Friend NotInheritable Class CadQuantityWorkflow
     ''' The caller owns the returned form and must dispose it.
     ''' </summary>
     Friend Shared Function CreateStartForm() As Form
-        Dim owner As New Form With {
+        Dim startForm As New Form With {
             .Text = "CAD 수량표 가져오기",
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
@@ -60,14 +60,14 @@ Friend NotInheritable Class CadQuantityWorkflow
             .Text = "여러 CAD 측점과 수량을 제공된 토적표 양식에 작성합니다." & vbCrLf &
                     "기존 토적표에 추가 또는 새로 작성 / 토사는 모두 DZ"
         }
-        Dim good As New Button With {
+        Dim importButton As New Button With {
             .AutoSize = True,
             .MinimumSize = New Size(440, 42),
             .Margin = New Padding(0, 0, 0, 14),
             .Text = "AutoCAD · CADian에서 바로 가져오기",
             .DialogResult = DialogResult.OK
         }
-        Dim bad As New Label With {
+        Dim ltGuide As New Label With {
             .AutoSize = True,
             .MaximumSize = New Size(620, 0),
             .Margin = New Padding(0, 0, 0, 14),
@@ -81,14 +81,14 @@ Friend NotInheritable Class CadQuantityWorkflow
             .DialogResult = DialogResult.Cancel
         }
         layout.Controls.Add(guide)
-        layout.Controls.Add(good)
-        layout.Controls.Add(bad)
+        layout.Controls.Add(importButton)
+        layout.Controls.Add(ltGuide)
         layout.Controls.Add(cancel)
-        owner.Controls.Add(layout)
+        startForm.Controls.Add(layout)
         ' Enter picks the import and Esc closes as Cancel.
-        owner.AcceptButton = good
-        owner.CancelButton = cancel
-        Return owner
+        startForm.AcceptButton = importButton
+        startForm.CancelButton = cancel
+        Return startForm
     End Function
 
     Private Function ConfirmDirectImport() As Boolean
