@@ -24,7 +24,7 @@ Friend NotInheritable Class CadRunningConnection
 
     '''<summary>Finds running AutoCAD/CADian instances by their registered ProgIDs (including versioned ones) and returns the active document of each.</summary>
     Friend Shared Function Find() As List(Of CadRunningConnection)
-        Dim set_ As HashSet(Of String) = New HashSet(Of String)(System.StringComparer.OrdinalIgnoreCase) From {
+        Dim progIds As HashSet(Of String) = New HashSet(Of String)(System.StringComparer.OrdinalIgnoreCase) From {
             "AutoCAD.Application",
             "ICAD.Application",
             "CADian.Application"
@@ -34,15 +34,15 @@ Friend NotInheritable Class CadRunningConnection
             For Each keyName In classes.GetSubKeyNames()
                 ' This matches the exact name or the name followed by a dot and a suffix, so
                 ' "AutoCAD.ApplicationX" is not matched.
-                If {"AutoCAD.Application", "ICAD.Application", "CADian.Application"}.Any(Function(prefix) keyName.Equals(prefix, System.StringComparison.OrdinalIgnoreCase) OrElse keyName.StartsWith(prefix & ".", System.StringComparison.OrdinalIgnoreCase)) Then set_.Add(keyName)
+                If {"AutoCAD.Application", "ICAD.Application", "CADian.Application"}.Any(Function(prefix) keyName.Equals(prefix, System.StringComparison.OrdinalIgnoreCase) OrElse keyName.StartsWith(prefix & ".", System.StringComparison.OrdinalIgnoreCase)) Then progIds.Add(keyName)
             Next
 
-            ' This loops over a snapshot because set_ grows inside the loop. CurVer targets
+            ' This loops over a snapshot because progIds grows inside the loop. CurVer targets
             ' are added but their own CurVer keys are not followed.
-            For Each versionKey In set_.ToArray()
+            For Each versionKey In progIds.ToArray()
 
                 Using curVer As RegistryKey = classes.OpenSubKey(versionKey & "\CurVer")
-                    If curVer IsNot Nothing AndAlso TypeOf curVer.GetValue("") Is String Then set_.Add(CStr(curVer.GetValue("")))
+                    If curVer IsNot Nothing AndAlso TypeOf curVer.GetValue("") Is String Then progIds.Add(CStr(curVer.GetValue("")))
                 End Using
             Next
         End Using
@@ -53,7 +53,7 @@ Friend NotInheritable Class CadRunningConnection
         ' The ordering fixes which ProgID wins when several reach the same instance, and that
         ' ProgID decides the Product label. Every ProgID not starting with AutoCAD, ICAD
         ' included, is labelled CADian.
-        For Each progId In set_.OrderBy(Function(s) s, System.StringComparer.OrdinalIgnoreCase)
+        For Each progId In progIds.OrderBy(Function(s) s, System.StringComparer.OrdinalIgnoreCase)
 
             Try
                 ' GetActiveObject throws COMException when no instance is registered under
