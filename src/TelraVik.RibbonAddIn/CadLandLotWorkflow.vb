@@ -567,7 +567,7 @@ Friend NotInheritable Class CadLandLotWorkflow
                             Continue For
                         End If
 
-                        Dim original() As Double = Values(blockDefinition.Origin)
+                        Dim origin() As Double = Values(blockDefinition.Origin)
                         Dim insertion() As Double = Values(entity.InsertionPoint)
                         Dim rotation As Double = CDbl(entity.Rotation)
                         Dim xScale As Double = CDbl(entity.XScaleFactor)
@@ -583,8 +583,8 @@ Friend NotInheritable Class CadLandLotWorkflow
                         ' C=2, D=0, so local (1,0) lands at (10,7).
                         Dim local As New CadLandLotGeometry.Transform() With {.A = cosine,
                                .B = negSine, .C = sine, .D = vertical,
-                               .X = insertion(0) - cosine * original(0) - negSine * original(1),
-                               .Y = insertion(1) - sine * original(0) - vertical * original(1)}
+                               .X = insertion(0) - cosine * origin(0) - negSine * origin(1),
+                               .Y = insertion(1) - sine * origin(0) - vertical * origin(1)}
                         ' This is the determinant of the 2×2 part. Near zero means an X or Y scale
                         ' of zero, which would collapse every nested shape. The Z scale is not
                         ' read.
@@ -660,12 +660,12 @@ Friend NotInheritable Class CadLandLotWorkflow
                     items(column) = table(row, column + 1)
                 Next
                 ' Columns B–F hold city, town, village, lot number and land use.
-                Dim key1 As String = Key(Convert.ToString(items(1)), Convert.ToString(items(2)),
+                Dim rowKey As String = Key(Convert.ToString(items(1)), Convert.ToString(items(2)),
                     Convert.ToString(items(3)), Convert.ToString(items(4)), Convert.ToString(items(5)))
                 ' Duplicate keys keep every row, so the caller can tell a unique match from
                 ' several.
-                If Not result.ContainsKey(key1) Then result(key1) = New List(Of Object())()
-                result(key1).Add(items)
+                If Not result.ContainsKey(rowKey) Then result(rowKey) = New List(Of Object())()
+                result(rowKey).Add(items)
             Next
         Finally
             If book IsNot Nothing Then book.Close(False)
@@ -723,7 +723,7 @@ Friend NotInheritable Class CadLandLotWorkflow
             ' "좌10", "9" before "10".
             For Each result As CadLandLotGeometry.Result In results.OrderBy(Function(r) If(r.ZoneName.StartsWith(
                 "좌"), 0, 1)).ThenBy(Function(r) Regex.Replace(r.ZoneName, "\d+", Function(m) m.Value.PadLeft(10, "0"c))).ThenBy(Function(r) Regex.Replace(r.Number, "\d+", Function(m) m.Value.PadLeft(10, "0"c)))
-                Dim master As Object = Nothing, matched As Object() = Nothing
+                Dim registeredArea As Object = Nothing, matched As Object() = Nothing
                 Dim matchNote As String = "미대조", matches As List(Of Object()) = Nothing
                 ' A match needs a lot number and all three administrative fields. Without one, the
                 ' note stays "미대조" if the register is empty, or becomes the mismatch note if it
@@ -735,7 +735,7 @@ Friend NotInheritable Class CadLandLotWorkflow
                     ' Register data is copied only from a single matching row. Several rows are
                     ' left to the user because they may be separate owners or shares.
                     If matches.Count = 1 Then
-                        matched = matches(0) : master = matched(6) : matchNote = "행정구역+지번+지목 일치"
+                        matched = matches(0) : registeredArea = matched(6) : matchNote = "행정구역+지번+지목 일치"
                     Else
                         matchNote = "기존 목록 중복: 소유권/지분 확인"
                     End If
@@ -752,7 +752,7 @@ Friend NotInheritable Class CadLandLotWorkflow
                     If matched IsNot Nothing Then
                         ' Index 6 is column G 지적, and 11–13 are columns L–N (address, name,
                         ' ownership). These are the same positions as this sheet's own columns.
-                        row(6) = master : row(11) = matched(11) : row(12) = matched(12) : row(13) = matched(13)
+                        row(6) = registeredArea : row(11) = matched(11) : row(12) = matched(12) : row(13) = matched(13)
                         ' The register's 구분 is used only when neither a group name nor a zone name
                         ' is set.
                         If settings.GroupName = "" AndAlso result.ZoneName = "" Then row(0) = matched(0)
@@ -766,7 +766,7 @@ Friend NotInheritable Class CadLandLotWorkflow
                     If(result.Parcel.Shape Is Nothing, Nothing, CObj(result.IncludedArea)),
                     If(result.Parcel.Shape Is Nothing, Nothing, CObj(result.RemainingArea)),
                     result.Inclusion, result.Review, matchNote,
-                    result.Parcel.Layer, result.Parcel.Id, master})
+                    result.Parcel.Layer, result.Parcel.Id, registeredArea})
             Next
             WriteRows(summary, rows, 14)
             ' Row 3 always gets the dropdown, even when the list is empty.
