@@ -202,12 +202,12 @@ Friend NotInheritable Class CompactEarthwork
         If clean.Any(Function(x) x.StructureGroup = "호안") Then Throw New InvalidOperationException("호안 전용 수량은 측구 열에 입력할 수 없습니다.")
         Dim output = Matrix(clean, interval)
         Dim basic = CadQuantityTable.Matrix(clean, interval)
-        Dim row0 As New Dictionary(Of Double, Integer)
+        Dim rowByChainage As New Dictionary(Of Double, Integer)
         For row = 3 To last
             ' Keys are chainages rounded to 8 decimals so that A*interval+C computed here and by
             ' Chainage match despite floating error. ValidateInput has already required strictly
             ' increasing chainages, so Add cannot meet a duplicate key.
-            row0.Add(Math.Round(Number(s.Cells(row, 1).Value2) * interval + Number(s.Cells(row, 3).Value2), 8), row)
+            rowByChainage.Add(Math.Round(Number(s.Cells(row, 1).Value2) * interval + Number(s.Cells(row, 3).Value2), 8), row)
         Next
         Dim old = s.Range("A3:AC" & last).Formula
         Dim inserted As New List(Of Integer)
@@ -220,8 +220,8 @@ Friend NotInheritable Class CompactEarthwork
             For i = 0 To clean.Count - 1
                 Dim chainage = Math.Round(clean(i).Chainage(interval), 8)
                 Dim target As Integer
-                If row0.ContainsKey(chainage) Then
-                    target = row0(chainage)
+                If rowByChainage.ContainsKey(chainage) Then
+                    target = rowByChainage(chainage)
                 Else
                     target = 3
                     Do While target <= last AndAlso Number(s.Cells(target, 1).Value2) * interval + Number(s.Cells(target, 3).Value2) < chainage : target += 1 : Loop
@@ -240,10 +240,10 @@ Friend NotInheritable Class CompactEarthwork
                     Next
                     ' Rows at or below the insert point move down one row, and the map has to
                     ' follow them or later stations would be written to the wrong row.
-                    For Each distance In row0.Keys.ToList()
-                        If row0(distance) >= target Then row0(distance) += 1
+                    For Each distance In rowByChainage.Keys.ToList()
+                        If rowByChainage(distance) >= target Then rowByChainage(distance) += 1
                     Next
-                    row0.Add(chainage, target)
+                    rowByChainage.Add(chainage, target)
                     last += 1
                     s.Cells(target, 1).Value2 = clean(i).Number
                     s.Cells(target, 2).Value2 = "+"
