@@ -463,15 +463,15 @@ Friend NotInheritable Class CompactEarthwork
         If IO.File.Exists(path) Then Throw New InvalidOperationException("기존 파일을 보존하기 위해 다른 파일명을 지정하세요.")
         Dim work = IO.Path.Combine(IO.Path.GetTempPath(), "WS-Mass-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(work)
-        Dim metric As Excel.Workbook = Nothing
+        Dim legacyBook As Excel.Workbook = Nothing
         Dim result As Excel.Workbook = Nothing
         Dim input = work & "\input-" & Guid.NewGuid().ToString("N") & ".xlsx"
         Try
-            metric = ToLegacy(app, area, interval)
+            legacyBook = ToLegacy(app, area, interval)
             ' The legacy workbook is saved and closed, and the macro is given only file paths.
-            metric.SaveAs(input, Excel.XlFileFormat.xlOpenXMLWorkbook)
-            metric.Close(False)
-            metric = Nothing
+            legacyBook.SaveAs(input, Excel.XlFileFormat.xlOpenXMLWorkbook)
+            legacyBook.Close(False)
+            legacyBook = Nothing
             Dim status = CStr(app.Run("'TelraVik.xlsm'!Mass", input, work & "\result.xlsx", factor, depth, reuse, bench))
             ' Any status other than "OK" is used as the error message.
             If status <> "OK" Then Throw New InvalidOperationException(status)
@@ -496,7 +496,7 @@ Friend NotInheritable Class CompactEarthwork
             ' open.
             result = Nothing
         Finally
-            If metric IsNot Nothing Then metric.Close(False)
+            If legacyBook IsNot Nothing Then legacyBook.Close(False)
             If result IsNot Nothing Then result.Close(False)
             ' Temp files are removed even on failure. Delete errors are ignored so cleanup never
             ' hides the original exception.
