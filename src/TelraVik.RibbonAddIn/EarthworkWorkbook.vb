@@ -282,8 +282,8 @@ Friend NotInheritable Class EarthworkWorkbook
             Trace.WriteLine("Copied inputs")
             WriteSettings(output, cfg)
             Trace.WriteLine("Settings written")
-            Dim mass = AddSheet(output, "수량산출서")
-            Header(mass, {"좌·우안", "시작측점", "끝측점", "거리(m)", "공종", "시작 단면값", "끝 단면값", "두께계수", "산출수량", "단위", "산출근거"})
+            Dim quantitySheet = AddSheet(output, "수량산출서")
+            Header(quantitySheet, {"좌·우안", "시작측점", "끝측점", "거리(m)", "공종", "시작 단면값", "끝 단면값", "두께계수", "산출수량", "단위", "산출근거"})
             Dim volumeSheet = AddSheet(output, "Mass")
             Header(volumeSheet, {"좌·우안", "시작측점", "끝측점", "중심 누가거리(m)", "사용가능 절토(m³)", "성토 필요(자연m³)", "구간내 사용(m³)", "공급(m³)", "부족(m³)", "누가토량(m³)", "재사용 제외(m³)"})
             Trace.WriteLine("Output headers written")
@@ -330,16 +330,16 @@ Friend NotInheritable Class EarthworkWorkbook
                         ' Only columns J and K (10, 11) are scaled by the thickness setting. Every
                         ' other work type uses a factor of 1.
                         Dim thickness = If(column = 10 OrElse column = 11, "='산출설정'!$B$3", "=1")
-                        mass.Cells(row, 1).Value2 = side.Key : mass.Cells(row, 2).Value2 = segment.StartStation : mass.Cells(row, 3).Value2 = segment.EndStation
-                        mass.Cells(row, 4).Value2 = segment.Distance : mass.Cells(row, 5).Value2 = CadQuantityTable.ColumnNames(column - 1)
-                        mass.Cells(row, 6).Formula = "='" & table.Name & "'!" & letter & startRow
-                        mass.Cells(row, 7).Formula = "='" & table.Name & "'!" & letter & endRow
-                        mass.Cells(row, 8).Formula = thickness
+                        quantitySheet.Cells(row, 1).Value2 = side.Key : quantitySheet.Cells(row, 2).Value2 = segment.StartStation : quantitySheet.Cells(row, 3).Value2 = segment.EndStation
+                        quantitySheet.Cells(row, 4).Value2 = segment.Distance : quantitySheet.Cells(row, 5).Value2 = CadQuantityTable.ColumnNames(column - 1)
+                        quantitySheet.Cells(row, 6).Formula = "='" & table.Name & "'!" & letter & startRow
+                        quantitySheet.Cells(row, 7).Formula = "='" & table.Name & "'!" & letter & endRow
+                        quantitySheet.Cells(row, 8).Formula = thickness
                         ' Average end area. For example, F = 12, G = 18, D = 20, H = 1 gives
                         ' (12+18)/2×20 = 300.
-                        mass.Cells(row, 9).Formula = "=(F" & row & "+G" & row & ")/2*D" & row & "*H" & row
-                        mass.Cells(row, 10).Value2 = Unit(column)
-                        mass.Cells(row, 11).Value2 = "(시작+끝)/2 × 거리 × 두께계수"
+                        quantitySheet.Cells(row, 9).Formula = "=(F" & row & "+G" & row & ")/2*D" & row & "*H" & row
+                        quantitySheet.Cells(row, 10).Value2 = Unit(column)
+                        quantitySheet.Cells(row, 11).Value2 = "(시작+끝)/2 × 거리 × 두께계수"
                         current.Cells(bankVolumeRow, column).Formula = "='수량산출서'!I" & row
                         row += 1
                     Next
@@ -407,16 +407,16 @@ Friend NotInheritable Class EarthworkWorkbook
             check("A7").Value2 = "토공유동 갱신" : check("B7").Value2 = "단면·설정 수정 후 토적표 작성 재실행 필수"
             check("A8").Value2 = "운반계획" : check("B8").Value2 = "근거리 우선 배분. 최적화·실제 횡운반거리 산정 아님"
             check.Columns(1).ColumnWidth = 56 : check.Columns(2).ColumnWidth = 65
-            mass.Columns(11).ColumnWidth = 38 : movement.Columns(8).ColumnWidth = 48
-            mass("M1:O1").Value2 = New Object(,) {{"공종 합계", "수량", "단위"}}
+            quantitySheet.Columns(11).ColumnWidth = 38 : movement.Columns(8).ColumnWidth = 48
+            quantitySheet("M1:O1").Value2 = New Object(,) {{"공종 합계", "수량", "단위"}}
             Dim sumRow = 2
             For c = 5 To 25
                 If c = 23 Then Continue For
-                mass.Cells(sumRow, 13).Value2 = CadQuantityTable.ColumnNames(c - 1)
+                quantitySheet.Cells(sumRow, 13).Value2 = CadQuantityTable.ColumnNames(c - 1)
                 ' Totals match on the work-type text in E, so labels in M must equal ColumnNames
                 ' exactly.
-                mass.Cells(sumRow, 14).Formula = "=SUMIF(E2:E" & (row - 1) & ",M" & sumRow & ",I2:I" & (row - 1) & ")"
-                mass.Cells(sumRow, 15).Value2 = Unit(c) : sumRow += 1
+                quantitySheet.Cells(sumRow, 14).Formula = "=SUMIF(E2:E" & (row - 1) & ",M" & sumRow & ",I2:I" & (row - 1) & ")"
+                quantitySheet.Cells(sumRow, 15).Value2 = Unit(c) : sumRow += 1
             Next
             AddSnapshot(output, check)
             movement("J1").Formula = "='계산검토'!C10" : movement("J1").Font.Bold = True : movement.Columns(10).ColumnWidth = 48
