@@ -38,16 +38,16 @@ Friend NotInheritable Class QuantityPrintLayout
         ' skipped.
         Dim values = TryCast(sheetRange.Formula, Object(,))
         If values Is Nothing Then Return
-        Dim quantityColumn = 0, columnHeader = 0
+        Dim quantityColumn = 0, headerRow = 0
         For row = 1 To Math.Min(5, rowCount)
             For col = 2 To colCount
-                If Convert.ToString(values(row, col)).Replace(" ", "") = "수량" Then quantityColumn = col : columnHeader = row : Exit For
+                If Convert.ToString(values(row, col)).Replace(" ", "") = "수량" Then quantityColumn = col : headerRow = row : Exit For
             Next
             If quantityColumn > 0 Then Exit For
         Next
         ' The standard layout is the one where the quantity header sits in row 2. Rows 1 and 2
         ' then act as repeated title rows, and body logic starts at row 3.
-        Dim standard = quantityColumn > 0 AndAlso columnHeader = 2
+        Dim standard = quantityColumn > 0 AndAlso headerRow = 2
         Dim pageBreaks = sheet.DisplayPageBreaks
         ' Page-break display is off while rows and shapes change. The saved value is restored at
         ' the end of this method.
@@ -106,7 +106,7 @@ Friend NotInheritable Class QuantityPrintLayout
                 gridColumn += across
             Next
         Next
-        Dim dataEnd = If(standard, columnHeader, 1), dataRanges As New List(Of Tuple(Of Integer, Integer))
+        Dim dataEnd = If(standard, headerRow, 1), dataRanges As New List(Of Tuple(Of Integer, Integer))
         For row = 1 To rowCount
             For col = 1 To colCount
                 If Not String.IsNullOrEmpty(Convert.ToString(values(row, col))) Then
@@ -124,8 +124,8 @@ Friend NotInheritable Class QuantityPrintLayout
             Next
         Next
         Trace.WriteLine("Print values " & sheet.Name)
-        Dim printOnlyInputs = CallByName(book, "CustomXMLParts", CallType.Get)
-        For Each xmlPart In printOnlyInputs
+        Dim xmlParts = CallByName(book, "CustomXMLParts", CallType.Get)
+        For Each xmlPart In xmlParts
             Dim xmlId As String = CStr(CallByName(xmlPart, "NamespaceURI", CallType.Get))
             If xmlId <> "urn:telravik:additional-input-baseline:1" AndAlso xmlId <> "urn:telravik:weir-input-baseline:1" Then Continue For
             ' Only the two known baseline parts are read. Within them, only elements of this sheet
@@ -208,7 +208,7 @@ Friend NotInheritable Class QuantityPrintLayout
         ' Row heights must be final before rowBottom is built for the page breaks.
         CleanDetailBordersAndText(sheet, grid, ss, values, merges, dataEnd, colCount, quantityColumn, standard)
 
-        Dim olderOutput = book.Application.PrintCommunication, printArea = sheet.Range(sheet.Cells(1, 1), sheet.Cells(dataEnd, colCount))
+        Dim previousPrintCommunication = book.Application.PrintCommunication, printArea = sheet.Range(sheet.Cells(1, 1), sheet.Cells(dataEnd, colCount))
         ' Page-setup changes are batched with PrintCommunication off. The Finally restores the
         ' caller's setting even if a property throws.
         book.Application.PrintCommunication = False
@@ -241,7 +241,7 @@ Friend NotInheritable Class QuantityPrintLayout
             ' count.
             If String.IsNullOrWhiteSpace(setup.CenterFooter) Then setup.CenterFooter = "&P / &N"
         Finally
-            book.Application.PrintCommunication = olderOutput
+            book.Application.PrintCommunication = previousPrintCommunication
         End Try
         ' Old manual breaks are cleared before new ones are added below.
         sheet.ResetAllPageBreaks()
@@ -280,10 +280,10 @@ Friend NotInheritable Class QuantityPrintLayout
         End If
         For Each merge In merges
             Dim parts = merge.Key.Split(","c)
-            Dim predecessor = Integer.Parse(parts(0)), nextColumn = Integer.Parse(parts(1))
+            Dim mergeRow = Integer.Parse(parts(0)), mergeColumn = Integer.Parse(parts(1))
             ' Vertically merged cells with text below row 2 are also kept together.
-            If predecessor > 2 AndAlso predecessor <= dataEnd AndAlso nextColumn <= colCount AndAlso merge.Value.Item1 > 0 AndAlso Not String.IsNullOrEmpty(Convert.ToString(values(predecessor, nextColumn))) Then
-                generatedRanges.Add(Tuple.Create(predecessor, Math.Min(dataEnd, predecessor + merge.Value.Item1)))
+            If mergeRow > 2 AndAlso mergeRow <= dataEnd AndAlso mergeColumn <= colCount AndAlso merge.Value.Item1 > 0 AndAlso Not String.IsNullOrEmpty(Convert.ToString(values(mergeRow, mergeColumn))) Then
+                generatedRanges.Add(Tuple.Create(mergeRow, Math.Min(dataEnd, mergeRow + merge.Value.Item1)))
             End If
         Next
 
@@ -302,11 +302,11 @@ Friend NotInheritable Class QuantityPrintLayout
             ' A single row taller than the page still advances, so the loop always ends.
             If next_ <= band Then next_ = band + 1
             Dim bodyBreak = next_
-            For Each compositeRow In generatedRanges
+            For Each group In generatedRanges
                 ' A group that starts inside this page and continues past the break pulls the
                 ' break up to the group's start.
-                If compositeRow.Item1 > band AndAlso compositeRow.Item1 < next_ AndAlso next_ <= compositeRow.Item2 Then
-                    bodyBreak = Math.Min(bodyBreak, compositeRow.Item1)
+                If group.Item1 > band AndAlso group.Item1 < next_ AndAlso next_ <= group.Item2 Then
+                    bodyBreak = Math.Min(bodyBreak, group.Item1)
                 End If
             Next
             ' The group is moved only if the page keeps at least 15% of its height. Otherwise the
