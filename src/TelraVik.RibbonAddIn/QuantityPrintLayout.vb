@@ -335,10 +335,10 @@ Friend NotInheritable Class QuantityPrintLayout
         sheet.DisplayPageBreaks = pageBreaks
     End Sub
 
-    Private Shared Sub CleanDetailBordersAndText(sheet As Excel.Worksheet, grid As XDocument, ss As XNamespace, values As Object(,), merges As Dictionary(Of String, Tuple(Of Integer, Integer)), last As Integer, endCol As Integer, q As Integer, standard As Boolean)
+    Private Shared Sub CleanDetailBordersAndText(sheet As Excel.Worksheet, grid As XDocument, ss As XNamespace, values As Object(,), merges As Dictionary(Of String, Tuple(Of Integer, Integer)), last As Integer, endCol As Integer, quantityColumn As Integer, standard As Boolean)
         If Not standard Then Return
         Dim styles = grid.Descendants(ss + "Style").ToDictionary(Function(x) CStr(x.Attribute(ss + "ID"))), framedRows(last) As Boolean
-        Dim cells As New List(Of Tuple(Of Integer, Integer, XElement)), topBoundary As New Dictionary(Of String, List(Of Integer))
+        Dim cells As New List(Of Tuple(Of Integer, Integer, XElement)), sideBorderRows As New Dictionary(Of String, List(Of Integer))
         Dim row = 0
         For Each rowElement In grid.Descendants(ss + "Row")
             row = If(rowElement.Attribute(ss + "Index") Is Nothing, row + 1, CInt(rowElement.Attribute(ss + "Index")))
@@ -349,7 +349,7 @@ Friend NotInheritable Class QuantityPrintLayout
                 Dim across = If(cell.Attribute(ss + "MergeAcross") Is Nothing, 0, CInt(cell.Attribute(ss + "MergeAcross")))
                 If column <= endCol Then cells.Add(Tuple.Create(row, column, cell))
                 Dim style As XElement = Nothing, styleId = CStr(cell.Attribute(ss + "StyleID"))
-                If column > 1 AndAlso column < q AndAlso styleId IsNot Nothing AndAlso styles.TryGetValue(styleId, style) Then
+                If column > 1 AndAlso column < quantityColumn AndAlso styleId IsNot Nothing AndAlso styles.TryGetValue(styleId, style) Then
                     Dim borders = style.Descendants(ss + "Border").ToList()
                     ' Empty cells with only thin side borders are recorded per column and side.
                     ' Those borders are cleared later only where at least 8 rows share them.
@@ -358,8 +358,8 @@ Friend NotInheritable Class QuantityPrintLayout
                             Dim position = CStr(borderElement.Attribute(ss + "Position")), weight = CStr(borderElement.Attribute(ss + "Weight"))
                             If (position = "Left" OrElse position = "Right") AndAlso (String.IsNullOrEmpty(weight) OrElse weight = "0" OrElse weight = "0.5") Then
                                 Dim key = $"{column},{position}"
-                                If Not topBoundary.ContainsKey(key) Then topBoundary(key) = New List(Of Integer)
-                                topBoundary(key).Add(row)
+                                If Not sideBorderRows.ContainsKey(key) Then sideBorderRows(key) = New List(Of Integer)
+                                sideBorderRows(key).Add(row)
                             End If
                         Next
                     End If
@@ -384,7 +384,7 @@ Friend NotInheritable Class QuantityPrintLayout
             If Not framedRows(row) Then
                 Dim endRow = row
                 While endRow < last AndAlso Not framedRows(endRow + 1) : endRow += 1 : End While
-                Dim clear = CType(sheet.Range(sheet.Cells(row, 2), sheet.Cells(endRow, q - 1)), Excel.Range)
+                Dim clear = CType(sheet.Range(sheet.Cells(row, 2), sheet.Cells(endRow, quantityColumn - 1)), Excel.Range)
                 For Each edge In {Excel.XlBordersIndex.xlInsideVertical, Excel.XlBordersIndex.xlEdgeLeft, Excel.XlBordersIndex.xlEdgeRight}
                     clear.Borders(edge).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 Next
@@ -393,7 +393,7 @@ Friend NotInheritable Class QuantityPrintLayout
                 row = endRow + 1
             End If
         Next
-        For Each boundary In topBoundary.Where(Function(x) x.Value.Count >= 8)
+        For Each boundary In sideBorderRows.Where(Function(x) x.Value.Count >= 8)
             Dim split = boundary.Key.Split(","c), column = Integer.Parse(split(0))
             Dim edge = If(split(1) = "Left", Excel.XlBordersIndex.xlEdgeLeft, Excel.XlBordersIndex.xlEdgeRight)
             For Each currentRow In boundary.Value : CType(sheet.Cells(currentRow, column), Excel.Range).Borders(edge).LineStyle = Excel.XlLineStyle.xlLineStyleNone : Next
@@ -421,17 +421,17 @@ Friend NotInheritable Class QuantityPrintLayout
                     If Convert.ToInt32(sourceCell.Font.Color) = 16777215 AndAlso luminance > 170 Then sourceCell.Font.Color = 0
                 End If
                 Using _font = New Font(face, CSng(size), If(Object.Equals(sourceCell.Font.Bold, True), FontStyle.Bold, FontStyle.Regular))
-                    Dim width = Math.Max(6.0, CDbl(merged.Width) - 5), scale = measure.MeasureString(value, _font, 100000, StringFormat.GenericTypographic), measuredWrap = Object.Equals(sourceCell.WrapText, True)
+                    Dim width = Math.Max(6.0, CDbl(merged.Width) - 5), textSize = measure.MeasureString(value, _font, 100000, StringFormat.GenericTypographic), measuredWrap = Object.Equals(sourceCell.WrapText, True)
                     ' Wrapping is forced only in merged-across cells, column 1 and the quantity
                     ' columns.
-                    If merged.Columns.Count > 1 OrElse column = 1 OrElse column >= q Then
-                        If scale.Width > width OrElse value.Contains(vbLf) Then
+                    If merged.Columns.Count > 1 OrElse column = 1 OrElse column >= quantityColumn Then
+                        If textSize.Width > width OrElse value.Contains(vbLf) Then
                             merged.WrapText = True
                             merged.ShrinkToFit = False
                             measuredWrap = True
                         End If
                     End If
-                    Dim neededWithoutInflation = CSng(If(measuredWrap, measure.MeasureString(value, _font, New SizeF(CSng(width), 100000), StringFormat.GenericDefault).Height, scale.Height)) + 4, originalHeight As Double = merged.Height
+                    Dim neededWithoutInflation = CSng(If(measuredWrap, measure.MeasureString(value, _font, New SizeF(CSng(width), 100000), StringFormat.GenericDefault).Height, textSize.Height)) + 4, originalHeight As Double = merged.Height
                     ' Only the last row of the merge grows, by the shortfall plus 4 points of
                     ' padding. It grows only when more than 1 point is missing, and is capped at
                     ' Excel's 409-point row limit.
@@ -442,7 +442,7 @@ Friend NotInheritable Class QuantityPrintLayout
                 End Using
             Next
         End Using
-        For Each column In {1, q}
+        For Each column In {1, quantityColumn}
             CType(sheet.Range(sheet.Cells(3, column), sheet.Cells(last, If(column = 1, 1, endCol))), Excel.Range).Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
         Next
         For row = 3 To last
@@ -451,7 +451,7 @@ Friend NotInheritable Class QuantityPrintLayout
         Next
         ' The outlines are redrawn last because the border clearing above can remove parts of
         ' them.
-        For Each edge In {sheet.Range(sheet.Cells(2, 1), sheet.Cells(last, endCol)), sheet.Range(sheet.Cells(2, 1), sheet.Cells(last, 1)), sheet.Range(sheet.Cells(2, q), sheet.Cells(last, endCol))}
+        For Each edge In {sheet.Range(sheet.Cells(2, 1), sheet.Cells(last, endCol)), sheet.Range(sheet.Cells(2, 1), sheet.Cells(last, 1)), sheet.Range(sheet.Cells(2, quantityColumn), sheet.Cells(last, endCol))}
             For Each sideEdge In {Excel.XlBordersIndex.xlEdgeLeft, Excel.XlBordersIndex.xlEdgeRight, Excel.XlBordersIndex.xlEdgeTop, Excel.XlBordersIndex.xlEdgeBottom}
                 Rule(edge, sideEdge)
             Next
