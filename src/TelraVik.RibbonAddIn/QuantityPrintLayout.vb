@@ -32,7 +32,7 @@ Friend NotInheritable Class QuantityPrintLayout
         ' For example, B3:F10 gives 10 and 6, because the read below always starts at A1.
         Dim rowCount = used.Row + used.Rows.Count - 1, colCount = used.Column + used.Columns.Count - 1
         If rowCount > 5000 OrElse colCount > 200 Then Return
-        Dim sheetRange = CType(sheet.Range(sheet.Cells(1, 1), sheet.Cells(rowCount, colCount)), Excel.Range)
+        Dim sheetRange = sheet.Range(sheet.Cells(1, 1), sheet.Cells(rowCount, colCount))
         ' Excel returns a 1-based 2D array, so values(row, col) matches sheet coordinates
         ' directly. A single-cell range yields a scalar, the cast gives Nothing and the sheet is
         ' skipped.
@@ -78,7 +78,7 @@ Friend NotInheritable Class QuantityPrintLayout
             ' The area grew, so the formulas are read again to cover the new rows.
             If shapesEnd > rowCount Then
                 rowCount = shapesEnd
-                sheetRange = CType(sheet.Range(sheet.Cells(1, 1), sheet.Cells(rowCount, colCount)), Excel.Range)
+                sheetRange = sheet.Range(sheet.Cells(1, 1), sheet.Cells(rowCount, colCount))
                 values = sheetRange.Formula
             End If
         End If
@@ -293,7 +293,7 @@ Friend NotInheritable Class QuantityPrintLayout
         Dim rowBottom(dataEnd) As Double
         ' rowBottom(r) − rowBottom(b − 1) is the height of rows b through r.
         For row = 1 To dataEnd : rowBottom(row) = rowBottom(row - 1) + CDbl(sheet.Rows(row).RowHeight) : Next
-        Dim first = CInt(If(standard, 3, 1)), band = first
+        Dim first = If(standard, 3, 1), band = first
         While band <= dataEnd
             Dim next_ = band
             ' next_ stops at the first row that no longer fits on the page.
@@ -384,7 +384,7 @@ Friend NotInheritable Class QuantityPrintLayout
             If Not framedRows(row) Then
                 Dim endRow = row
                 While endRow < last AndAlso Not framedRows(endRow + 1) : endRow += 1 : End While
-                Dim clear = CType(sheet.Range(sheet.Cells(row, 2), sheet.Cells(endRow, quantityColumn - 1)), Excel.Range)
+                Dim clear = sheet.Range(sheet.Cells(row, 2), sheet.Cells(endRow, quantityColumn - 1))
                 For Each edge In {Excel.XlBordersIndex.xlInsideVertical, Excel.XlBordersIndex.xlEdgeLeft, Excel.XlBordersIndex.xlEdgeRight}
                     clear.Borders(edge).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 Next
@@ -443,7 +443,7 @@ Friend NotInheritable Class QuantityPrintLayout
             Next
         End Using
         For Each column In {1, quantityColumn}
-            CType(sheet.Range(sheet.Cells(3, column), sheet.Cells(last, If(column = 1, 1, endCol))), Excel.Range).Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
+            sheet.Range(sheet.Cells(3, column), sheet.Cells(last, If(column = 1, 1, endCol))).Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
         Next
         For row = 3 To last
             ' Numbered step rows such as "3." or "12)" get a top rule.
