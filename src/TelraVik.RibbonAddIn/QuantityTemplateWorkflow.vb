@@ -99,7 +99,7 @@ Friend NotInheritable Class QuantityTemplateWorkflow
                     .AutoScaleMode = System.Windows.Forms.AutoScaleMode.None,
                     .Font = New System.Drawing.Font("맑은 고딕", 10)
                 }
-                Dim form1 = New System.Windows.Forms.ComboBox With {.Left = 130, .Top = 24, .Width = 470, .DropDownStyle = ComboBoxStyle.DropDownList}
+                Dim formCombo = New System.Windows.Forms.ComboBox With {.Left = 130, .Top = 24, .Width = 470, .DropDownStyle = ComboBoxStyle.DropDownList}
                 Dim size = New System.Windows.Forms.ComboBox With {.Left = 130, .Top = 68, .Width = 470, .DropDownStyle = ComboBoxStyle.DropDownList}
                 Dim sheet = New System.Windows.Forms.ComboBox With {.Left = 130, .Top = 112, .Width = 470, .DropDownStyle = ComboBoxStyle.DropDownList}
                 Dim create = New System.Windows.Forms.Button With {.Text = "수량산출서 만들기", .Left = 320, .Top = 232, .Width = 170, .Height = 34, .DialogResult = System.Windows.Forms.DialogResult.OK}
@@ -109,7 +109,7 @@ Friend NotInheritable Class QuantityTemplateWorkflow
                     New System.Windows.Forms.Label With {.Text = If(facility = "보", "보 높이", If(facility = "배수통관", "관경", "규격")), .Left = 20, .Top = 72, .Width = 100},
                     New System.Windows.Forms.Label With {.Text = If(facility = "보", "어도 형식", "산출근거"), .Left = 20, .Top = 116, .Width = 100},
                     New System.Windows.Forms.Label With {.Text = "선택한 규격의 수치와 계산식이 반영된 새 파일을 만듭니다." & Environment.NewLine & If(facility = "보", "본체·어도·옹벽·가물막이·가도·측면보호공을 함께 생성합니다.", "선택한 산출근거 한 시트만 생성하며, 참조 계산은 아래에 포함합니다."), .Left = 20, .Top = 168, .Width = 580, .Height = 52},
-                    form1, size, sheet, create, cancel})
+                    formCombo, size, sheet, create, cancel})
                 If revetment Then
                     ' Labels are found by their Top values, so these numbers must change along
                     ' with the layout above. ToList allows removing controls while looping.
@@ -132,11 +132,11 @@ Friend NotInheritable Class QuantityTemplateWorkflow
                 form.AcceptButton = create
                 form.CancelButton = cancel
                 Dim selected As Entry = Nothing
-                ' Both handlers must be attached before form1.SelectedIndex is set. Setting form1
+                ' Both handlers must be attached before formCombo.SelectedIndex is set. Setting formCombo
                 ' fills size and selects index 0, which in turn fills sheet and sets selected.
                 AddHandler size.SelectedIndexChanged, Sub()
                                                           sheet.Items.Clear()
-                                                          selected = entries.FirstOrDefault(Function(x) x.Form = CStr(form1.SelectedItem) AndAlso x.Size = CStr(size.SelectedItem))
+                                                          selected = entries.FirstOrDefault(Function(x) x.Form = CStr(formCombo.SelectedItem) AndAlso x.Size = CStr(size.SelectedItem))
                                                           If selected IsNot Nothing Then
                                                               If facility = "보" Then
                                                                   ' For weirs the combo lists fishway types, not sheet
@@ -150,13 +150,13 @@ Friend NotInheritable Class QuantityTemplateWorkflow
                                                           End If
                                                           create.Enabled = selected IsNot Nothing AndAlso sheet.Items.Count > 0
                                                       End Sub
-                AddHandler form1.SelectedIndexChanged, Sub()
+                AddHandler formCombo.SelectedIndexChanged, Sub()
                                                            size.Items.Clear()
-                                                           size.Items.AddRange(entries.Where(Function(x) x.Form = CStr(form1.SelectedItem)).Select(Function(x) x.Size).Distinct().Cast(Of Object)().ToArray())
+                                                           size.Items.AddRange(entries.Where(Function(x) x.Form = CStr(formCombo.SelectedItem)).Select(Function(x) x.Size).Distinct().Cast(Of Object)().ToArray())
                                                            If size.Items.Count > 0 Then size.SelectedIndex = 0
                                                        End Sub
-                form1.Items.AddRange(entries.Select(Function(x) x.Form).Distinct().Cast(Of Object)().ToArray())
-                form1.SelectedIndex = 0
+                formCombo.Items.AddRange(entries.Select(Function(x) x.Form).Distinct().Cast(Of Object)().ToArray())
+                formCombo.SelectedIndex = 0
                 QuantityDialogLayout.Prepare(form, app.Hwnd)
                 If form.ShowDialog() <> System.Windows.Forms.DialogResult.OK OrElse selected Is Nothing Then Return
                 Dim fishway = If(facility = "보", ResolveFishwaySheet(selected, CStr(sheet.SelectedItem)), CStr(sheet.SelectedItem))
