@@ -159,16 +159,16 @@ Friend NotInheritable Class QuantityTemplateWorkflow
                 formCombo.SelectedIndex = 0
                 QuantityDialogLayout.Prepare(form, app.Hwnd)
                 If form.ShowDialog() <> System.Windows.Forms.DialogResult.OK OrElse selected Is Nothing Then Return
-                Dim fishway = If(facility = "보", ResolveFishwaySheet(selected, CStr(sheet.SelectedItem)), CStr(sheet.SelectedItem))
+                Dim selectedSheet = If(facility = "보", ResolveFishwaySheet(selected, CStr(sheet.SelectedItem)), CStr(sheet.SelectedItem))
                 Using save = New SaveFileDialog With {
                         .Filter = "Excel 수량산출서 (*.xlsx)|*.xlsx",
                         .DefaultExt = "xlsx",
                         .AddExtension = True,
                         .OverwritePrompt = True,
-                        .FileName = facility & "_" & SafeName(selected.Form) & If(revetment, "_산출근거.xlsx", "_" & SafeName(selected.Size) & "_" & SafeName(fishway) & "_산출근거.xlsx")
+                        .FileName = facility & "_" & SafeName(selected.Form) & If(revetment, "_산출근거.xlsx", "_" & SafeName(selected.Size) & "_" & SafeName(selectedSheet) & "_산출근거.xlsx")
                     }
                     If save.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return
-                    CreateWorkbook(app, selected, save.FileName, fishway)
+                    CreateWorkbook(app, selected, save.FileName, selectedSheet)
                 End Using
             End Using
         Catch ex As Exception
