@@ -243,16 +243,16 @@ Friend NotInheritable Class LandLotReportWorkflow
             TraceStage("review")     ' 사람이 확인할 검토 사유를 산정내역과 분리해 둔다.
             Dim reviewSheet = CType(result.Worksheets.Add(After:=result.Worksheets(result.Worksheets.Count)), Worksheet) : reviewSheet.Name = "검토목록"
             WriteLine(reviewSheet, 1, "구분", "입력행", "소재지", "지번", "검토사항")
-            Dim rr = 2
+            Dim reviewRow = 2
             ' Parcel issues come first, then every review row that has a note, labelled by its
             ' review sheet row. A note from a matched review row therefore appears twice.
             For Each p In parcels.Where(Function(x) x.Issues.Count > 0)
-                WriteLine(reviewSheet, rr, "목록 필지", p.SourceRow, p.City & " " & p.Town & " " & p.Village, p.Number, String.Join(" / ", p.Issues)) : rr += 1
+                WriteLine(reviewSheet, reviewRow, "목록 필지", p.SourceRow, p.City & " " & p.Town & " " & p.Village, p.Number, String.Join(" / ", p.Issues)) : reviewRow += 1
             Next
             For i = 3 To review.GetLength(0)
-                If Text(review(i, 7)) <> "" Then WriteLine(reviewSheet, rr, "CAD 검토 필요", i, "", Text(review(i, 1)), Text(review(i, 7))) : rr += 1
+                If Text(review(i, 7)) <> "" Then WriteLine(reviewSheet, reviewRow, "CAD 검토 필요", i, "", Text(review(i, 1)), Text(review(i, 7))) : reviewRow += 1
             Next
-            FormatTable(reviewSheet, rr - 1, 5)
+            FormatTable(reviewSheet, reviewRow - 1, 5)
             TraceStage("info")
             Dim note = CType(result.Worksheets.Add(After:=result.Worksheets(result.Worksheets.Count)), Worksheet) : note.Name = "작성정보"
             WriteLine(note, 1, "항목", "내용")
@@ -264,7 +264,7 @@ Friend NotInheritable Class LandLotReportWorkflow
             WriteLine(note, 7, "공시지가 기준일", "입력 목록에 개별공시지가/공시지가 열이 있을 때만 사용합니다. 없는 가격은 빈칸이며 자동 조회하지 않습니다.")
             WriteLine(note, 8, "금액", "공시지가 × 편입면적 및 3배 참고금액이며 확정 보상금이 아닙니다.")
             WriteLine(note, 9, "수정 절차", "CAD 지번조서목록의 공부면적·주소·성명·소유구분을 보완한 뒤 LandLot을 다시 실행하세요. 분류 시트는 생성 시점의 분류입니다.")
-            WriteLine(note, 10, "검토 기록 수", rr - 2)
+            WriteLine(note, 10, "검토 기록 수", reviewRow - 2)
             WriteLine(note, 11, "분류", "국유지/사유지는 입력 목록 소유구분 열을 사용합니다(이전 형식은 N열 구분). 빈칸·미확인·기타 값은 전체 조서와 검토목록에 보존하며 임의 분류하지 않습니다.")
             FormatTable(note, 11, 2)
             For Each nm As Microsoft.Office.Interop.Excel.Name In result.Names
@@ -290,7 +290,7 @@ Friend NotInheritable Class LandLotReportWorkflow
             result.SaveAs(destination, XlFileFormat.xlOpenXMLWorkbook)
             ' Clearing result keeps the saved workbook open for the user. In non-interactive runs
             ' it stays set and is closed after saving.
-            If interactive Then MessageBox.Show(owner, "새 성과품을 저장했습니다." & Environment.NewLine & "검토 기록 " & (rr - 2).ToString() & "건을 확인하세요." & Environment.NewLine & destination, "LandLot") : result = Nothing
+            If interactive Then MessageBox.Show(owner, "새 성과품을 저장했습니다." & Environment.NewLine & "검토 기록 " & (reviewRow - 2).ToString() & "건을 확인하세요." & Environment.NewLine & destination, "LandLot") : result = Nothing
         Catch ex As Exception
             TraceStage("ERROR " & ex.ToString())
             ' Non-interactive callers get the exception after it is logged; interactive runs show
