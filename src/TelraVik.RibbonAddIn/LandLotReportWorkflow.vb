@@ -402,17 +402,17 @@ Friend NotInheritable Class LandLotReportWorkflow
         Return True
     End Function
     Private Shared Sub RenderReport(s As Worksheet, parcels As List(Of Parcel), name As String, projectHeader As String)
-        ' Names ending in 용지조서 print two blocks side by side, columns 1–10 and 12–21. blockCount
+        ' Names ending in 용지조서 print two blocks side by side, columns 1–10 and 12–21. lastRow
         ' is the last body row and is never below 3. For 7 parcels the rows are 3–6 on the left
-        ' and 3–5 on the right, so blockCount is 6.
-        Dim includedName = name, twoColumn = includedName.EndsWith("용지조서"), rowsPerColumn = parcels.Where(Function(p) Included(p, includedName)).Count,
-            blockCount = If(twoColumn, Math.Max(3, CInt(Math.Ceiling(rowsPerColumn / 2.0)) + 2), Math.Max(3, rowsPerColumn + 2))
+        ' and 3–5 on the right, so lastRow is 6.
+        Dim includedName = name, twoColumn = includedName.EndsWith("용지조서"), includedCount = parcels.Where(Function(p) Included(p, includedName)).Count,
+            lastRow = If(twoColumn, Math.Max(3, CInt(Math.Ceiling(includedCount / 2.0)) + 2), Math.Max(3, includedCount + 2))
         ' Body rows from row 3 down to the larger of the used range and the new block are unmerged
         ' and cleared; rows 1–2 keep the template header.
-        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, CInt(blockCount) + 1), 21)).UnMerge()
-        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, CInt(blockCount) + 1), 21)).ClearContents()
-        s.Range(s.Cells(3, 1), s.Cells(CInt(blockCount), If(twoColumn, 21, 14))).Font.Name = "맑은 고딕"
-        Dim index = 0, splitRow = CInt(Math.Ceiling(rowsPerColumn / 2.0))
+        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, CInt(lastRow) + 1), 21)).UnMerge()
+        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, CInt(lastRow) + 1), 21)).ClearContents()
+        s.Range(s.Cells(3, 1), s.Cells(CInt(lastRow), If(twoColumn, 21, 14))).Font.Name = "맑은 고딕"
+        Dim index = 0, splitRow = CInt(Math.Ceiling(includedCount / 2.0))
         For p = 0 To parcels.Count - 1
             If Included(parcels(p), includedName) Then
                 Dim r = If(twoColumn AndAlso index >= splitRow, index - splitRow + 3, index + 3), c = If(twoColumn AndAlso index >= splitRow, 11, 0)
@@ -436,14 +436,14 @@ Friend NotInheritable Class LandLotReportWorkflow
         If Not twoColumn Then
             s.Cells(1, 12).Value2 = "공시지가 기준액" : s.Cells(1, 13).Value2 = "참고금액(X3)"
         End If
-        Dim r1 = s.Range(s.Cells(3, 1), s.Cells(CInt(blockCount), If(twoColumn, 21, 14)))
-        r1.Interior.Pattern = XlPattern.xlPatternNone : r1.FormatConditions.Delete() : r1.Borders.LineStyle = XlLineStyle.xlContinuous : r1.Font.Size = 9 : r1.WrapText = True : r1.Rows.AutoFit()
-        For i = 3 To CInt(blockCount)
+        Dim body = s.Range(s.Cells(3, 1), s.Cells(CInt(lastRow), If(twoColumn, 21, 14)))
+        body.Interior.Pattern = XlPattern.xlPatternNone : body.FormatConditions.Delete() : body.Borders.LineStyle = XlLineStyle.xlContinuous : body.Font.Size = 9 : body.WrapText = True : body.Rows.AutoFit()
+        For i = 3 To CInt(lastRow)
             ' AutoFit can shrink rows, so body rows are kept at 19.5 points or more.
             If CDbl(s.Rows(i).RowHeight) < 19.5 Then s.Rows(i).RowHeight = 19.5
         Next
         s.ResetAllPageBreaks()
-        s.PageSetup.PrintArea = s.Range(s.Cells(1, 1), s.Cells(CInt(blockCount), If(twoColumn, 21, 14))).Address()
+        s.PageSetup.PrintArea = s.Range(s.Cells(1, 1), s.Cells(CInt(lastRow), If(twoColumn, 21, 14))).Address()
         s.PageSetup.PrintTitleRows = "$1:$2" : s.PageSetup.Zoom = False : s.PageSetup.FitToPagesWide = 1 : s.PageSetup.FitToPagesTall = False : s.PageSetup.LeftHeader = "" : s.PageSetup.CenterHeader = "&16&B" & includedName.Replace("_", " ") : s.PageSetup.RightHeader = projectHeader : s.PageSetup.CenterFooter = "검토목록 및 대장 기준일 확인 후 제출"
     End Sub
     ''' <summary>
