@@ -409,9 +409,9 @@ Friend NotInheritable Class LandLotReportWorkflow
             lastRow = If(twoColumn, Math.Max(3, CInt(Math.Ceiling(includedCount / 2.0)) + 2), Math.Max(3, includedCount + 2))
         ' Body rows from row 3 down to the larger of the used range and the new block are unmerged
         ' and cleared; rows 1–2 keep the template header.
-        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, CInt(lastRow) + 1), 21)).UnMerge()
-        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, CInt(lastRow) + 1), 21)).ClearContents()
-        s.Range(s.Cells(3, 1), s.Cells(CInt(lastRow), If(twoColumn, 21, 14))).Font.Name = "맑은 고딕"
+        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, lastRow + 1), 21)).UnMerge()
+        s.Range(s.Cells(3, 1), s.Cells(Math.Max(s.UsedRange.Rows.Count, lastRow + 1), 21)).ClearContents()
+        s.Range(s.Cells(3, 1), s.Cells(lastRow, If(twoColumn, 21, 14))).Font.Name = "맑은 고딕"
         Dim index = 0, splitRow = CInt(Math.Ceiling(includedCount / 2.0))
         For p = 0 To parcels.Count - 1
             If Included(parcels(p), includedName) Then
@@ -436,14 +436,14 @@ Friend NotInheritable Class LandLotReportWorkflow
         If Not twoColumn Then
             s.Cells(1, 12).Value2 = "공시지가 기준액" : s.Cells(1, 13).Value2 = "참고금액(X3)"
         End If
-        Dim body = s.Range(s.Cells(3, 1), s.Cells(CInt(lastRow), If(twoColumn, 21, 14)))
+        Dim body = s.Range(s.Cells(3, 1), s.Cells(lastRow, If(twoColumn, 21, 14)))
         body.Interior.Pattern = XlPattern.xlPatternNone : body.FormatConditions.Delete() : body.Borders.LineStyle = XlLineStyle.xlContinuous : body.Font.Size = 9 : body.WrapText = True : body.Rows.AutoFit()
-        For i = 3 To CInt(lastRow)
+        For i = 3 To lastRow
             ' AutoFit can shrink rows, so body rows are kept at 19.5 points or more.
             If CDbl(s.Rows(i).RowHeight) < 19.5 Then s.Rows(i).RowHeight = 19.5
         Next
         s.ResetAllPageBreaks()
-        s.PageSetup.PrintArea = s.Range(s.Cells(1, 1), s.Cells(CInt(lastRow), If(twoColumn, 21, 14))).Address()
+        s.PageSetup.PrintArea = s.Range(s.Cells(1, 1), s.Cells(lastRow, If(twoColumn, 21, 14))).Address()
         s.PageSetup.PrintTitleRows = "$1:$2" : s.PageSetup.Zoom = False : s.PageSetup.FitToPagesWide = 1 : s.PageSetup.FitToPagesTall = False : s.PageSetup.LeftHeader = "" : s.PageSetup.CenterHeader = "&16&B" & includedName.Replace("_", " ") : s.PageSetup.RightHeader = projectHeader : s.PageSetup.CenterFooter = "검토목록 및 대장 기준일 확인 후 제출"
     End Sub
     ''' <summary>
