@@ -470,31 +470,31 @@ Friend NotInheritable Class LandLotReportWorkflow
         For r As Integer = 1 To 4 : s.Range(s.Cells(3, r), s.Cells(4, r)).Merge() : Next
         s.Range(s.Cells(3, useNames.Count + 5), s.Cells(4, useNames.Count + 5)).Merge()
         s.Cells(3, useNames.Count + 5).Value2 = "계"
-        Dim r0 = 5, last = parcels.Count + 1
+        Dim row = 5, last = parcels.Count + 1
         ' An empty lot number turns the key into a district key. Groups follow the sorted parcel
         ' order, and each takes an area row and a count row.
         For Each g In parcels.GroupBy(Function(p) MakeKey(p.City, p.Town, p.Village, ""))
             Dim first = g.First()
-            WriteLine(s, r0, first.City, first.Town, first.Village, "면적") : WriteLine(s, r0 + 1, first.City, first.Town, first.Village, "필지수")
+            WriteLine(s, row, first.City, first.Town, first.Village, "면적") : WriteLine(s, row + 1, first.City, first.Town, first.Village, "필지수")
             For c = 0 To useNames.Count - 1
                 ' Matches 산정내역 B–D against this row's A–C, and F against the use in row 4. Rows 2
                 ' to Count + 1 cover every parcel. COUNTIFS reuses the same criteria without the
                 ' leading comma.
-                Dim criteria = ",'산정내역'!$B$2:$B$" & last & ",$A" & r0 & ",'산정내역'!$C$2:$C$" & last & ",$B" & r0 & ",'산정내역'!$D$2:$D$" & last & ",$C" & r0 & ",'산정내역'!$F$2:$F$" & last & "," & Column(c + 5) & "$4"
+                Dim criteria = ",'산정내역'!$B$2:$B$" & last & ",$A" & row & ",'산정내역'!$C$2:$C$" & last & ",$B" & row & ",'산정내역'!$D$2:$D$" & last & ",$C" & row & ",'산정내역'!$F$2:$F$" & last & "," & Column(c + 5) & "$4"
                 If kind > 0 Then criteria &= ",'산정내역'!$K$2:$K$" & last & ",""" & If(kind = 1, "국유지", "사유지") & """"
                 ' SUMIFS adds column H, the per-parcel rounded areas.
-                s.Cells(r0, c + 5).Formula = "=SUMIFS('산정내역'!$H$2:$H$" & last & criteria & ")" : s.Cells(r0 + 1, c + 5).Formula = "=COUNTIFS(" & criteria.Substring(1) & ")"
+                s.Cells(row, c + 5).Formula = "=SUMIFS('산정내역'!$H$2:$H$" & last & criteria & ")" : s.Cells(row + 1, c + 5).Formula = "=COUNTIFS(" & criteria.Substring(1) & ")"
             Next
-            s.Cells(r0, useNames.Count + 5).Formula = "=SUM(E" & r0 & ":" & Column(useNames.Count + 4) & r0 & ")" : s.Cells(r0 + 1, useNames.Count + 5).Formula = "=SUM(E" & r0 + 1 & ":" & Column(useNames.Count + 4) & r0 + 1 & ")" : r0 += 2
+            s.Cells(row, useNames.Count + 5).Formula = "=SUM(E" & row & ":" & Column(useNames.Count + 4) & row & ")" : s.Cells(row + 1, useNames.Count + 5).Formula = "=SUM(E" & row + 1 & ":" & Column(useNames.Count + 4) & row + 1 & ")" : row += 2
         Next
         ' Totals never start above row 19. They add the rows from row 4 down whose D label is 면적
         ' or 필지수.
-        r0 = Math.Max(19, r0) : s.Cells(r0, 1).Value2 = "합계" : s.Cells(r0, 4).Value2 = "면적" : s.Cells(r0 + 1, 4).Value2 = "필지수"
+        row = Math.Max(19, row) : s.Cells(row, 1).Value2 = "합계" : s.Cells(row, 4).Value2 = "면적" : s.Cells(row + 1, 4).Value2 = "필지수"
         For c = 5 To useNames.Count + 5
-            Dim x = Column(c) : s.Cells(r0, c).Formula = "=SUMIF($D$4:$D$" & (r0 - 1) & ",""면적""," & x & "4:" & x & (r0 - 1) & ")" : s.Cells(r0 + 1, c).Formula = "=SUMIF($D$4:$D$" & (r0 - 1) & ",""필지수""," & x & "4:" & x & (r0 - 1) & ")"
+            Dim letter = Column(c) : s.Cells(row, c).Formula = "=SUMIF($D$4:$D$" & (row - 1) & ",""면적""," & letter & "4:" & letter & (row - 1) & ")" : s.Cells(row + 1, c).Formula = "=SUMIF($D$4:$D$" & (row - 1) & ",""필지수""," & letter & "4:" & letter & (row - 1) & ")"
         Next
-        r0 += 2 : s.Range(s.Cells(r0 + 1, 1), s.Cells(r0 + 1, 3)).Merge() : s.Rows(r0 + 1).RowHeight = 24 : s.Cells(r0 + 1, 1).Value2 = "소유구분 미입력" : s.Cells(r0 + 1, 4).Formula = "=COUNTBLANK('산정내역'!K2:K" & last & ")" : s.Range(s.Cells(r0 + 2, 1), s.Cells(r0 + 2, useNames.Count + 5)).Merge() : s.Cells(r0 + 2, 1).Value2 = "미분류 필지는 국유지·사유지 집계에 포함하지 않습니다. 검토목록을 확인하세요." : s.Range(s.Cells(1, 1), s.Cells(1, useNames.Count + 5)).Merge() : s.Range(s.Cells(1, 1), s.Cells(r0 + 2, useNames.Count + 5)).WrapText = True : s.Range(s.Cells(5, 5), s.Cells(r0 - 1, useNames.Count + 5)).NumberFormat = "#,##0" : s.PageSetup.PrintArea = s.Range(s.Cells(1, 1), s.Cells(r0 + 2, useNames.Count + 5)).Address() : s.PageSetup.Zoom = False : s.PageSetup.FitToPagesWide = 1 : s.PageSetup.FitToPagesTall = False : s.Range(s.Cells(3, 1), s.Cells(r0 - 1, useNames.Count + 5)).Borders.LineStyle = XlLineStyle.xlContinuous : s.Range(s.Cells(3, 1), s.Cells(3, useNames.Count + 5)).Font.Bold = True : s.Range(s.Cells(1, 1), s.Cells(1, useNames.Count + 5)).Font.Size = 16 : s.Rows(1).RowHeight = 32 : s.PageSetup.Orientation = XlPageOrientation.xlLandscape : s.Rows(r0 + 2).RowHeight = 34 : s.ResetAllPageBreaks() : s.PageSetup.PrintTitleRows = "$1:$4" : s.Range(s.Cells(5, 5), s.Cells(r0, useNames.Count + 5)).NumberFormat = "#,##0"
+        row += 2 : s.Range(s.Cells(row + 1, 1), s.Cells(row + 1, 3)).Merge() : s.Rows(row + 1).RowHeight = 24 : s.Cells(row + 1, 1).Value2 = "소유구분 미입력" : s.Cells(row + 1, 4).Formula = "=COUNTBLANK('산정내역'!K2:K" & last & ")" : s.Range(s.Cells(row + 2, 1), s.Cells(row + 2, useNames.Count + 5)).Merge() : s.Cells(row + 2, 1).Value2 = "미분류 필지는 국유지·사유지 집계에 포함하지 않습니다. 검토목록을 확인하세요." : s.Range(s.Cells(1, 1), s.Cells(1, useNames.Count + 5)).Merge() : s.Range(s.Cells(1, 1), s.Cells(row + 2, useNames.Count + 5)).WrapText = True : s.Range(s.Cells(5, 5), s.Cells(row - 1, useNames.Count + 5)).NumberFormat = "#,##0" : s.PageSetup.PrintArea = s.Range(s.Cells(1, 1), s.Cells(row + 2, useNames.Count + 5)).Address() : s.PageSetup.Zoom = False : s.PageSetup.FitToPagesWide = 1 : s.PageSetup.FitToPagesTall = False : s.Range(s.Cells(3, 1), s.Cells(row - 1, useNames.Count + 5)).Borders.LineStyle = XlLineStyle.xlContinuous : s.Range(s.Cells(3, 1), s.Cells(3, useNames.Count + 5)).Font.Bold = True : s.Range(s.Cells(1, 1), s.Cells(1, useNames.Count + 5)).Font.Size = 16 : s.Rows(1).RowHeight = 32 : s.PageSetup.Orientation = XlPageOrientation.xlLandscape : s.Rows(row + 2).RowHeight = 34 : s.ResetAllPageBreaks() : s.PageSetup.PrintTitleRows = "$1:$4" : s.Range(s.Cells(5, 5), s.Cells(row, useNames.Count + 5)).NumberFormat = "#,##0"
         ' Count rows sit two rows apart from row 6 and get a plain integer format.
-        For i = 6 To r0 - 1 Step 2 : s.Range(s.Cells(i, 5), s.Cells(i, useNames.Count + 5)).NumberFormat = "0" : Next
+        For i = 6 To row - 1 Step 2 : s.Range(s.Cells(i, 5), s.Cells(i, useNames.Count + 5)).NumberFormat = "0" : Next
     End Sub
 End Class
