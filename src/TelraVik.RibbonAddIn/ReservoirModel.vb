@@ -381,12 +381,12 @@ Public NotInheritable Class ReservoirModel
             ' Steps are cut short so they end exactly on each hydrograph time, and no inflow point
             ' is skipped.
             Dim h = Min(x.StepSeconds, x.Times(index) * 60 - time), ok = False
-            Dim nh As Double = level, ns As Double = storage, qn As Double = 0, sumIn As Double = Interp(x.Times, x.Inflows, time / 60), i2 As Double = 0
+            Dim nh As Double = level, ns As Double = storage, qn As Double = 0, inflowStart As Double = Interp(x.Times, x.Inflows, time / 60), inflowEnd As Double = 0
             While Not ok
-                i2 = Interp(x.Times, x.Inflows, (time + h) / 60)
+                inflowEnd = Interp(x.Times, x.Inflows, (time + h) / 60)
                 ' Trapezoidal continuity: S2 + h·Q2/2 = S1 + h·(I1 + I2 − Q1)/2. trial is the
                 ' known right-hand side.
-                Dim trial = storage + h * (sumIn + i2 - qs.Sum) / 2.0
+                Dim trial = storage + h * (inflowStart + inflowEnd - qs.Sum) / 2.0
                 Dim lo = stage(0), hi = x.Dam
                 ' A trial below the bottom storage has no level that matches it, so the step is
                 ' halved and retried. The halving stops at 1e-5 s.
@@ -407,8 +407,8 @@ Public NotInheritable Class ReservoirModel
             End While
             ' Balance adds the residual of the continuity equation each step. Its growth reflects
             ' the error left by the level bisection and interpolation.
-            total += ns - storage - h * (sumIn + i2 - qs.Sum - qn) / 2.0 : time += h : storage = ns : level = nh : qs = totalFlow(nh)
-            rows.Add(New Row With {.Time = time / 60, .Inflow = i2, .Level = nh, .Storage = storage, .Outflow = qn, .Parts = qs, .Balance = total})
+            total += ns - storage - h * (inflowStart + inflowEnd - qs.Sum - qn) / 2.0 : time += h : storage = ns : level = nh : qs = totalFlow(nh)
+            rows.Add(New Row With {.Time = time / 60, .Inflow = inflowEnd, .Level = nh, .Storage = storage, .Outflow = qn, .Parts = qs, .Balance = total})
             ' The index stays at the last hydrograph row once it is reached, so index never runs
             ' past the arrays.
             If time >= x.Times(index) * 60 - 0.000001 AndAlso index < x.Times.Length - 1 Then index += 1
