@@ -41,39 +41,39 @@ Public NotInheritable Class ReservoirHec1
         Return a.Select(Function(v, i) Double.Parse(F(v, If(i Mod 10 = 0, 6, 8)), Inv)).ToArray()
     End Function
 
-    Public Shared Sub CheckTime(ByVal x As ReservoirModel.Input)
-        ReservoirModel.Validate(x)
-        Dim dt = x.StepSeconds / 60.0
+    Public Shared Sub CheckTime(ByVal input As ReservoirModel.Input)
+        ReservoirModel.Validate(input)
+        Dim dt = input.StepSeconds / 60.0
         ReservoirModel.Require(dt >= 1 AndAlso Math.Abs(dt - Math.Round(dt)) < 0.00000001, "HEC-1 계산간격은 60초 이상의 정수 분입니다. 60, 120, 300, 600초 등을 입력하세요.")
         ' Times are in minutes, the same unit as dt. Every inflow time must land on a step.
-        ReservoirModel.Require(x.Times.All(Function(t) Math.Abs(t / dt - Math.Round(t / dt)) < 0.00000001), "유입자료의 모든 시간이 계산간격의 배수여야 합니다. 간격을 줄이거나 유입자료 시간을 확인하세요.")
+        ReservoirModel.Require(input.Times.All(Function(t) Math.Abs(t / dt - Math.Round(t / dt)) < 0.00000001), "유입자료의 모든 시간이 계산간격의 배수여야 합니다. 간격을 줄이거나 유입자료 시간을 확인하세요.")
         ' Last time ÷ dt ≤ 299 gives at most 300 ordinates, counting t = 0.
-        ReservoirModel.Require(x.Times.Last() / dt <= 299, "HEC-1은 한 번에 300개 시점까지 계산합니다. 종료시간을 줄이거나 계산간격을 늘리세요. 자료를 자동으로 잘라내지는 않습니다.")
+        ReservoirModel.Require(input.Times.Last() / dt <= 299, "HEC-1은 한 번에 300개 시점까지 계산합니다. 종료시간을 줄이거나 계산간격을 늘리세요. 자료를 자동으로 잘라내지는 않습니다.")
     End Sub
 
-    Public Shared Function Run(ByVal x As ReservoirModel.Input, ByVal engine As String, ByVal outputRoot As String) As Result
-        CheckTime(x)
-        ReservoirModel.Require({60.0, 300, 600, 900, 1800, 3600}.Contains(x.StepSeconds), "HEC-1 DSS 직접 출력은 1·5·10·15·30·60분 간격을 지원합니다.")
+    Public Shared Function Run(ByVal input As ReservoirModel.Input, ByVal engine As String, ByVal outputRoot As String) As Result
+        CheckTime(input)
+        ReservoirModel.Require({60.0, 300, 600, 900, 1800, 3600}.Contains(input.StepSeconds), "HEC-1 DSS 직접 출력은 1·5·10·15·30·60분 간격을 지원합니다.")
         ReservoirModel.Require(File.Exists(engine), "HEC1.EXE를 찾지 못했습니다. TelraVik 설치 폴더의 실행파일을 확인하세요. 자체 추적으로 대체하지 않습니다.")
         Dim r As New Result
 
         ' The table starts from capacity elevations up to the dam and the dam crest itself. The
         ' SortedSet drops duplicates.
-        Dim q As New SortedSet(Of Double)(x.Levels.Where(Function(z) z <= x.Dam))
-        q.Add(x.Dam)
-        For Each o In x.Outlets
+        Dim q As New SortedSet(Of Double)(input.Levels.Where(Function(z) z <= input.Dam))
+        q.Add(input.Dam)
+        For Each o In input.Outlets
             ' An outlet opens at its invert for 수평관 and at its crest otherwise, never below
             ' tailwater. Only openings strictly inside the table range are added.
-            Dim elev = If(o.Kind = "수평관", Math.Max(o.Invert, x.Tailwater), Math.Max(o.Crest, x.Tailwater))
-            If elev > x.Levels(0) AndAlso elev < x.Dam Then q.Add(elev)
+            Dim elev = If(o.Kind = "수평관", Math.Max(o.Invert, input.Tailwater), Math.Max(o.Crest, input.Tailwater))
+            If elev > input.Levels(0) AndAlso elev < input.Dam Then q.Add(elev)
         Next
         ReservoirModel.Require(q.Count <= 20, "HEC-1 수위–용량–방류표는 20점까지 지원합니다. 용량표 절점과 시설 개방수위를 합한 점이 20개를 초과합니다. 중요한 절점을 유지해 용량표를 정리하세요.")
         Dim full As New SortedSet(Of Double)(q)
         ' Candidate elevations are the 20 table points plus 401 evenly spaced levels. All are
         ' unique because full is a SortedSet, so map.Add cannot meet a duplicate key.
-        For i = 0 To 400 : full.Add(x.Levels(0) + (x.Dam - x.Levels(0)) * i / 400.0) : Next
+        For i = 0 To 400 : full.Add(input.Levels(0) + (input.Dam - input.Levels(0)) * i / 400.0) : Next
         Dim elevs = full.ToArray()
-        Dim flows = elevs.Select(Function(z) x.Outlets.Sum(Function(o) ReservoirModel.Flow(o, z, x.Tailwater))).ToArray()
+        Dim flows = elevs.Select(Function(z) input.Outlets.Sum(Function(o) ReservoirModel.Flow(o, z, input.Tailwater))).ToArray()
         Dim map As New Dictionary(Of Double, Double)
         For i = 0 To elevs.Length - 1 : map.Add(elevs(i), flows(i)) : Next
 
@@ -96,8 +96,8 @@ Public NotInheritable Class ReservoirHec1
         r.Levels = Rounded(q.ToArray())
         ' Volumes are rounded in thousand m³, the SV card unit, then scaled back. So r.Volumes is
         ' always 1000 × what the engine reads.
-        r.Volumes = Rounded(r.Levels.Select(Function(z) ReservoirModel.Interp(x.Levels, x.Volumes, z) / 1000.0).ToArray()).Select(Function(s) s * 1000.0).ToArray()
-        r.Discharges = Rounded(r.Levels.Select(Function(z) x.Outlets.Sum(Function(o) ReservoirModel.Flow(o, z, x.Tailwater))).ToArray())
+        r.Volumes = Rounded(r.Levels.Select(Function(z) ReservoirModel.Interp(input.Levels, input.Volumes, z) / 1000.0).ToArray()).Select(Function(s) s * 1000.0).ToArray()
+        r.Discharges = Rounded(r.Levels.Select(Function(z) input.Outlets.Sum(Function(o) ReservoirModel.Flow(o, z, input.Tailwater))).ToArray())
         ' Rounding can merge close points. Levels and volumes must stay strictly increasing and
         ' discharges non-decreasing.
         For i = 1 To r.Levels.Length - 1
@@ -106,14 +106,14 @@ Public NotInheritable Class ReservoirHec1
         Next
         ' Pumps alone may supply outflow, so zero discharge at the dam is accepted when pumps
         ' exist.
-        ReservoirModel.Require(r.Discharges.Last() > 0 OrElse x.Pumps.Count > 0, "제방고까지 방류가 발생하지 않습니다. 시설 개방표고를 확인하세요.")
+        ReservoirModel.Require(r.Discharges.Last() > 0 OrElse input.Pumps.Count > 0, "제방고까지 방류가 발생하지 않습니다. 시설 개방표고를 확인하세요.")
         ' This is the largest gap, over all candidates, between exact outlet flow and the 20-point
         ' table.
         r.CurveError = elevs.Select(Function(z, j) Math.Abs(flows(j) - ReservoirModel.Interp(r.Levels, r.Discharges, z))).Max()
 
-        Dim [step] As Integer = CInt(x.StepSeconds / 60.0)
-        Dim n As Integer = CInt(x.Times.Last() / [step]) + 1
-        Dim inflow = Enumerable.Range(0, n).Select(Function(j) ReservoirModel.Interp(x.Times, x.Inflows, j * [step])).ToArray()
+        Dim [step] As Integer = CInt(input.StepSeconds / 60.0)
+        Dim n As Integer = CInt(input.Times.Last() / [step]) + 1
+        Dim inflow = Enumerable.Range(0, n).Select(Function(j) ReservoirModel.Interp(input.Times, input.Inflows, j * [step])).ToArray()
         ' 계산 간격 길이의 빈 말단 구간을 피하기 위해 정밀 입력 자료에만 0 유입 장식수를 1E-10 m³/s로 표시합니다. 사용자에게 돌려주는 유입곡선은 0입니다.
         Dim inflowTerminalMarker = inflow.Last() = 0.0
         If inflowTerminalMarker Then inflow(n - 1) = 0.0000000001
@@ -134,7 +134,7 @@ Public NotInheritable Class ReservoirHec1
                 "KF   YES(5E16.8)",
                 "BA     1"}
             Records(lines, "QI", inflow)
-            lines.AddRange({"KK  POND", "KO     1       1       0       1", "KF   YES(5E16.8)", "RS     1    ELEV" & F(x.Initial, 8)})
+            lines.AddRange({"KK  POND", "KO     1       1       0       1", "KF   YES(5E16.8)", "RS     1    ELEV" & F(input.Initial, 8)})
             Records(lines, "SV", r.Volumes.Select(Function(v) v / 1000.0).ToArray())
             Records(lines, "SE", r.Levels)
             Records(lines, "SQ", r.Discharges)
@@ -142,8 +142,8 @@ Public NotInheritable Class ReservoirHec1
             lines.AddRange({
                 "ZW A=WS B=POND C=STAGE F=RESULT",
                 "ZW A=WS B=POND C=STORE F=RESULT"})
-            If x.Pumps.Count > 0 Then
-                For Each p In x.Pumps
+            If input.Pumps.Count > 0 Then
+                For Each p In input.Pumps
                     ' There is one card per pump group, with capacity × count. The diverted flow
                     ' is tagged PMPS and picked up by the WR card of the PUMP station.
                     lines.Add("WP" & F(p.OnLevel, 6) & F(p.Capacity * p.Count, 8) & F(p.OffLevel, 8) & "    PMPS")
@@ -213,24 +213,24 @@ Public NotInheritable Class ReservoirHec1
             For Each o In {"LEVEL", "STORE"}
                 ReservoirModel.Require(punched.ContainsKey(o) AndAlso punched(o).Length = n, "HEC-1 펌프·수위·저류량 정밀 출력이 누락되었습니다.")
             Next
-            If x.Pumps.Count > 0 Then
+            If input.Pumps.Count > 0 Then
                 ReservoirModel.Require(punched.ContainsKey("PUMP") AndAlso punched("PUMP").Length = n, "HEC-1 펌프 정밀 출력이 누락되었습니다.")
                 pumpHec = punched("PUMP")
-                ReservoirModel.Require(pumpHec.All(Function(v) v >= 0 AndAlso v <= x.Pumps.Sum(Function(o) o.Capacity * o.Count) + 0.00001), "HEC-1 펌프 배수량이 입력 용량 범위를 벗어납니다.")
+                ReservoirModel.Require(pumpHec.All(Function(v) v >= 0 AndAlso v <= input.Pumps.Sum(Function(o) o.Capacity * o.Count) + 0.00001), "HEC-1 펌프 배수량이 입력 용량 범위를 벗어납니다.")
             End If
             ' The check is against the rounded inflow, including any 1E-10 marker. The tolerance
             ' is relative 1E-6 with a 1E-9 floor.
             ReservoirModel.Require(inHec.Select(Function(v, j) Math.Abs(v - inflow(j)) <= Math.Max(0.000000001, Math.Abs(inflow(j)) * 0.000001)).All(Function(v) v), "HEC-1이 읽은 유입곡선이 생성한 입력과 다릅니다.")
             ReservoirModel.Require(outHec.All(Function(v) v >= 0), "HEC-1에서 음수 방류량이 발생했습니다. 시간간격을 줄이세요.")
-            Dim storage = ReservoirModel.Interp(r.Levels, r.Volumes, Double.Parse(F(x.Initial, 8), Inv))
+            Dim storage = ReservoirModel.Interp(r.Levels, r.Volumes, Double.Parse(F(input.Initial, 8), Inv))
             Dim stageRating As New List(Of Double)
-            Dim outPart = x.Outlets.Select(Function(o) r.Levels.Select(Function(z) ReservoirModel.Flow(o, z, x.Tailwater)).ToArray()).ToArray()
+            Dim outPart = input.Outlets.Select(Function(o) r.Levels.Select(Function(z) ReservoirModel.Flow(o, z, input.Tailwater)).ToArray()).ToArray()
             For j = 0 To n - 1
                 storage = punched("STORE")(j) * 1000.0
                 Dim storageTol = Math.Max(0.001, r.Volumes.Last() * 0.000001)
                 ReservoirModel.Require(storage >= r.Volumes(0) - storageTol AndAlso storage <= r.Volumes.Last() + storageTol, "HEC-1 추적 저류량이 용량표/제방고 범위를 벗어났습니다. 시간간격·저류용량·월류 조건을 확인하세요.")
                 Dim lev = punched("LEVEL")(j)
-                ReservoirModel.Require(lev >= r.Levels(0) - 0.00001 AndAlso lev <= x.Dam + 0.00001, "HEC-1 수위가 용량표/제방고 범위를 벗어났습니다. 펌프 용량·간격을 확인하세요.")
+                ReservoirModel.Require(lev >= r.Levels(0) - 0.00001 AndAlso lev <= input.Dam + 0.00001, "HEC-1 수위가 용량표/제방고 범위를 벗어났습니다. 펌프 용량·간격을 확인하세요.")
                 ReservoirModel.Require(Math.Abs(ReservoirModel.Interp(r.Levels, r.Volumes, lev) - storage) <= Math.Max(0.05, r.Volumes.Last() * 0.00001), "HEC-1 DSS 수위와 저류량 단위/값이 일치하지 않습니다.")
                 ' Per-outlet flows come from each outlet's own table at this level. They are
                 ' scaled so they sum to the engine outflow. For example, parts 2 and 6 with
@@ -265,7 +265,7 @@ Public NotInheritable Class ReservoirHec1
             If r.CurveError > Math.Max(0.001, r.Discharges.Last() * 0.01) Then
                 r.Warnings.Add("20점 방류표와 원식의 차이가 큽니다. HEC-1 실행정보에서 곡선 오차를 확인하세요.")
             End If
-            Dim directText = If(x.Pumps.Count > 0, "펌프 WP/WR 분석: 수위·저류량은 HEC-1 DSS 직접 출력. 총방류=자연방류+펌프배수. 펌프 배수는 전체 그룹 합계. " & Environment.NewLine, "")
+            Dim directText = If(input.Pumps.Count > 0, "펌프 WP/WR 분석: 수위·저류량은 HEC-1 DSS 직접 출력. 총방류=자연방류+펌프배수. 펌프 배수는 전체 그룹 합계. " & Environment.NewLine, "")
             Dim zeroNote = "계산엔진: HEC-1 / 초기조건 ELEV / 용량 SV 단위: 천m³ / 방류 SQ: m³/s" & Environment.NewLine & "시간별 수위·저류량: HEC-1 DSS 직접 출력. OUT 최고수위와 대조." & Environment.NewLine & "시설별 유량: 합계 HEC-1 방류량을 수위별 시설곡선 비율로 배분한 참고값." & Environment.NewLine & "끝 유입 0 유지용 1E-10 m³/s 표식: " & inflowTerminalMarker.ToString() & Environment.NewLine &
                 String.Join(Environment.NewLine, r.Warnings)
             File.WriteAllText(Path.Combine(r.Folder, "계산설명.txt"), directText & zeroNote, Encoding.UTF8)

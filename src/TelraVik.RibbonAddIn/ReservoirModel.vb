@@ -165,41 +165,41 @@ Public NotInheritable Class ReservoirModel
     ''' Throws ArgumentException on the first broken rule. It also rewrites combined riser Kind
     ''' values in place, so callers see the normalized Kind afterwards.
     ''' </summary>
-    Public Shared Sub Validate(x As Input)
-        Require(x.Times.Length >= 2 AndAlso x.Times.Length = x.Inflows.Length, "유입 수문곡선은 2행 이상 필요합니다.")
-        Require(x.Levels.Length >= 2 AndAlso x.Levels.Length = x.Volumes.Length, "수위–누가용량 표는 2행 이상 필요합니다.")
-        Require(x.Times(0) = 0, "유입곡선은 경과시간 0분부터 입력하세요.")
+    Public Shared Sub Validate(input As Input)
+        Require(input.Times.Length >= 2 AndAlso input.Times.Length = input.Inflows.Length, "유입 수문곡선은 2행 이상 필요합니다.")
+        Require(input.Levels.Length >= 2 AndAlso input.Levels.Length = input.Volumes.Length, "수위–누가용량 표는 2행 이상 필요합니다.")
+        Require(input.Times(0) = 0, "유입곡선은 경과시간 0분부터 입력하세요.")
         ' The last array gathers the scalar inputs so one finite-number check covers them too.
-        For Each q In {x.Times, x.Inflows, x.Levels, x.Volumes, New Double() {x.Initial, x.Tailwater, x.StepSeconds, x.Limit, x.Dam}}
+        For Each q In {input.Times, input.Inflows, input.Levels, input.Volumes, New Double() {input.Initial, input.Tailwater, input.StepSeconds, input.Limit, input.Dam}}
             Require(q.All(Function(v) Not Double.IsNaN(v) AndAlso Not Double.IsInfinity(v)), "유한한 숫자만 입력하세요.")
         Next
-        For i = 0 To x.Times.Length - 1
-            Require(x.Inflows(i) >= 0, "유입량은 0 이상이어야 합니다.")
-            If i > 0 Then Require(x.Times(i) > x.Times(i - 1), "유입 시간은 중복 없이 증가해야 합니다.")
+        For i = 0 To input.Times.Length - 1
+            Require(input.Inflows(i) >= 0, "유입량은 0 이상이어야 합니다.")
+            If i > 0 Then Require(input.Times(i) > input.Times(i - 1), "유입 시간은 중복 없이 증가해야 합니다.")
         Next
-        For i = 0 To x.Levels.Length - 1
-            Require(x.Volumes(i) >= 0, "누가용량은 0 이상이어야 합니다.")
-            If i > 0 Then Require(x.Levels(i) > x.Levels(i - 1) AndAlso x.Volumes(i) > x.Volumes(i - 1), "수위와 누가용량은 모두 엄격히 증가해야 합니다.")
+        For i = 0 To input.Levels.Length - 1
+            Require(input.Volumes(i) >= 0, "누가용량은 0 이상이어야 합니다.")
+            If i > 0 Then Require(input.Levels(i) > input.Levels(i - 1) AndAlso input.Volumes(i) > input.Volumes(i - 1), "수위와 누가용량은 모두 엄격히 증가해야 합니다.")
         Next
-        Require(x.Initial >= x.Levels(0) AndAlso x.Initial <= x.Levels.Last(), "초기수위가 용량표 범위를 벗어납니다.")
-        Require(x.StepSeconds >= 0.1 AndAlso x.StepSeconds <= 3600, "계산간격은 0.1~3600초입니다.")
+        Require(input.Initial >= input.Levels(0) AndAlso input.Initial <= input.Levels.Last(), "초기수위가 용량표 범위를 벗어납니다.")
+        Require(input.StepSeconds >= 0.1 AndAlso input.StepSeconds <= 3600, "계산간격은 0.1~3600초입니다.")
         ' Caps the number of steps. Example: 1440 min at 1 s gives 86,400 rows.
-        Require(x.Times.Last * 60.0 / x.StepSeconds <= 100000, "계산 행 수가 100,000개를 초과합니다.")
-        Require(x.Dam > x.Initial AndAlso x.Limit <= x.Dam AndAlso x.Dam <= x.Levels.Last, "초기수위 < 제방고 ≤ 용량표 상단, 허용수위 ≤ 제방고 조건을 확인하세요.")
-        Require(x.Outlets.Count + x.Pumps.Count > 0 AndAlso x.Outlets.Count + x.Pumps.Count <= 20, "방류시설은 1~20개 행을 입력하세요.")
-        Require(x.Pumps.Count <= 5, "HEC-1 펌프는 최대 5개 운전그룹(행)입니다. 같은 행의 대수는 동시에 가동합니다.")
+        Require(input.Times.Last * 60.0 / input.StepSeconds <= 100000, "계산 행 수가 100,000개를 초과합니다.")
+        Require(input.Dam > input.Initial AndAlso input.Limit <= input.Dam AndAlso input.Dam <= input.Levels.Last, "초기수위 < 제방고 ≤ 용량표 상단, 허용수위 ≤ 제방고 조건을 확인하세요.")
+        Require(input.Outlets.Count + input.Pumps.Count > 0 AndAlso input.Outlets.Count + input.Pumps.Count <= 20, "방류시설은 1~20개 행을 입력하세요.")
+        Require(input.Pumps.Count <= 5, "HEC-1 펌프는 최대 5개 운전그룹(행)입니다. 같은 행의 대수는 동시에 가동합니다.")
         ' Names must be unique across outlets and pumps together.
-        Require(x.Outlets.Select(Function(o) o.Name).Concat(x.Pumps.Select(Function(o) o.Name)).Distinct.Count = x.Outlets.Count + x.Pumps.Count, "시설명은 중복될 수 없습니다.")
-        For Each p In x.Pumps
+        Require(input.Outlets.Select(Function(o) o.Name).Concat(input.Pumps.Select(Function(o) o.Name)).Distinct.Count = input.Outlets.Count + input.Pumps.Count, "시설명은 중복될 수 없습니다.")
+        For Each p In input.Pumps
             Dim vals = New Double() {p.Capacity, p.OnLevel, p.OffLevel}
             Require(vals.All(Function(v) Not Double.IsNaN(v) AndAlso Not Double.IsInfinity(v)), "펌프 제원은 유한한 숫자여야 합니다.")
             Require(p.Count >= 1 AndAlso p.Count <= 100 AndAlso p.Capacity > 0,
                 p.Name & ": 대수는 1~100, 대당 용량은 양수여야 합니다.")
-            Require(p.OffLevel >= x.Levels(0) AndAlso p.OnLevel > p.OffLevel AndAlso p.OnLevel <= x.Dam,
+            Require(p.OffLevel >= input.Levels(0) AndAlso p.OnLevel > p.OffLevel AndAlso p.OnLevel <= input.Dam,
                 p.Name & ": 용량표 최저수위 ≤ 정지수위 < 가동수위 ≤ 제방고 조건을 확인하세요.")
         Next
-        Require(x.Outlets.Select(Function(o) o.Name).Distinct.Count = x.Outlets.Count, "시설명은 중복될 수 없습니다.")
-        For Each o In x.Outlets
+        Require(input.Outlets.Select(Function(o) o.Name).Distinct.Count = input.Outlets.Count, "시설명은 중복될 수 없습니다.")
+        For Each o In input.Outlets
             ' "연직관+수평관"과 "연직관+수직관"은 "연직관"으로 정규화한다.
             If o.Kind = "연직관+수평관" OrElse o.Kind = "연직관+수직관" Then o.Kind = "연직관"
             Dim vals = New Double() {o.Invert, o.OutletInvert, o.Diameter, o.Length, o.Roughness, o.Ke, o.Crest, o.Width, o.Cw, o.RiserDiameter, o.Cd}
@@ -207,17 +207,17 @@ Public NotInheritable Class ReservoirModel
             Require(New String() {"수평관", "연직관", "웨어"}.Contains(o.Kind), "시설 형식을 확인하세요: " & o.Name)
             Require(o.Count > 0 AndAlso o.Count <= 100, "시설 개수는 1~100입니다.")
             If o.Kind = "웨어" Then
-                Require(o.Width > 0 AndAlso o.Cw > 0 AndAlso o.Crest >= x.Levels(0), "웨어 폭·계수·마루고를 확인하세요.")
+                Require(o.Width > 0 AndAlso o.Cw > 0 AndAlso o.Crest >= input.Levels(0), "웨어 폭·계수·마루고를 확인하세요.")
                 ' The weir formula in Flow ignores tailwater, so submerged weirs are rejected
                 ' here.
-                Require(x.Tailwater <= o.Crest, "첫 버전의 웨어는 자유월류만 지원합니다. 하류수위가 마루고보다 높습니다.")
+                Require(input.Tailwater <= o.Crest, "첫 버전의 웨어는 자유월류만 지원합니다. 하류수위가 마루고보다 높습니다.")
             Else
                 If o.Kind = "수평관" Then Require(New String() {"직각입구+두부벽", "입구지배 미적용"}.Contains(o.InletType), "수평관 입구형식을 선택하세요: " & o.Name)
                 Require(o.Diameter > 0 AndAlso o.Length > 0 AndAlso o.Roughness > 0 AndAlso o.Ke >= 0, "관경·길이·조도·입구손실계수를 확인하세요.")
                 Require(o.OutletInvert <= o.Invert, o.Name & ": 출구 관저고는 입구 관저고 이하여야 합니다.")
-                If o.Kind = "수평관" Then Require(o.Invert >= x.Levels(0), o.Name & ": 독립 수평관 입구 관저고는 용량표 최저수위 이상이어야 합니다.")
+                If o.Kind = "수평관" Then Require(o.Invert >= input.Levels(0), o.Name & ": 독립 수평관 입구 관저고는 용량표 최저수위 이상이어야 합니다.")
                 If o.Kind = "연직관" Then
-                    Require(o.Crest >= x.Levels(0), o.Name & ": 연직관 상단고는 용량표 최저수위 이상이어야 합니다. 연결관은 바닥 아래에 둘 수 있습니다.")
+                    Require(o.Crest >= input.Levels(0), o.Name & ": 연직관 상단고는 용량표 최저수위 이상이어야 합니다. 연결관은 바닥 아래에 둘 수 있습니다.")
                     Require(o.Crest + ElevationTolerance >= o.Invert + o.Diameter AndAlso o.RiserDiameter > 0 AndAlso o.Cw > 0 AndAlso o.Cd > 0,
                         o.Name & ": 연직관 상단고 " & o.Crest.ToString("0.###") & "m는 연결관 천단 " & (o.Invert + o.Diameter).ToString("0.###") & "m 이상이어야 합니다. 관저고(관 바닥)와 상단고를 확인하세요. 관경·계수도 양수여야 합니다.")
                     Require(
@@ -357,52 +357,52 @@ Public NotInheritable Class ReservoirModel
         Return o.Count * (lo + hi) / 2
     End Function
 
-    Public Shared Function Route(x As Input) As List(Of Row)
+    Public Shared Function Route(input As Input) As List(Of Row)
         ' Pumps pass Validate but are rejected here.
-        Validate(x) : Require(x.Pumps.Count = 0, "강제펌프는 HEC-1 실행으로 계산해야 합니다.")
-        Dim levels As New SortedSet(Of Double)(x.Levels)
+        Validate(input) : Require(input.Pumps.Count = 0, "강제펌프는 HEC-1 실행으로 계산해야 합니다.")
+        Dim levels As New SortedSet(Of Double)(input.Levels)
         ' 501 even levels from the table bottom to the dam. Example: bottom 10 m and dam 15 m
         ' gives 0.01 m spacing. Outlet start elevations are added so breakpoints in the curves are
         ' not smoothed over.
-        For i = 0 To 500 : levels.Add(x.Levels(0) + (x.Dam - x.Levels(0)) * i / 500) : Next
-        For Each o In x.Outlets
+        For i = 0 To 500 : levels.Add(input.Levels(0) + (input.Dam - input.Levels(0)) * i / 500) : Next
+        For Each o In input.Outlets
             Dim z = If(o.Kind = "수평관", o.Invert, o.Crest)
-            If z >= x.Levels(0) AndAlso z <= x.Dam Then levels.Add(z)
+            If z >= input.Levels(0) AndAlso z <= input.Dam Then levels.Add(z)
         Next
-        Dim stage = levels.Where(Function(v) v <= x.Dam).ToArray
-        Dim curves = x.Outlets.Select(Function(o) stage.Select(Function(z) Flow(o, z, x.Tailwater)).ToArray).ToArray
+        Dim stage = levels.Where(Function(v) v <= input.Dam).ToArray
+        Dim curves = input.Outlets.Select(Function(o) stage.Select(Function(z) Flow(o, z, input.Tailwater)).ToArray).ToArray
         ' Horizontal pipes read a precomputed rating curve because each direct Flow call runs
         ' nested iterations. Other kinds are cheap enough to evaluate directly.
-        Dim totalFlow = Function(z As Double) curves.Select(Function(a, i) If(x.Outlets(i).Kind = "수평관", Interp(stage, a, z), Flow(x.Outlets(i), z, x.Tailwater))).ToArray
-        Dim storage = Interp(x.Levels, x.Volumes, x.Initial), level = x.Initial, time = 0.0, qs = totalFlow(level)
-        Dim rows As New List(Of Row) From {New Row With {.Time = 0, .Inflow = x.Inflows(0), .Level = level, .Storage = storage, .Parts = qs, .Outflow = qs.Sum}}
+        Dim totalFlow = Function(z As Double) curves.Select(Function(a, i) If(input.Outlets(i).Kind = "수평관", Interp(stage, a, z), Flow(input.Outlets(i), z, input.Tailwater))).ToArray
+        Dim storage = Interp(input.Levels, input.Volumes, input.Initial), level = input.Initial, time = 0.0, qs = totalFlow(level)
+        Dim rows As New List(Of Row) From {New Row With {.Time = 0, .Inflow = input.Inflows(0), .Level = level, .Storage = storage, .Parts = qs, .Outflow = qs.Sum}}
         Dim total As Double = 0, index = 1, guard = 0
-        While time < x.Times.Last * 60 - 0.000001
+        While time < input.Times.Last * 60 - 0.000001
             ' Steps are cut short so they end exactly on each hydrograph time, and no inflow point
             ' is skipped.
-            Dim h = Min(x.StepSeconds, x.Times(index) * 60 - time), ok = False
-            Dim nh As Double = level, ns As Double = storage, qn As Double = 0, inflowStart As Double = Interp(x.Times, x.Inflows, time / 60), inflowEnd As Double = 0
+            Dim h = Min(input.StepSeconds, input.Times(index) * 60 - time), ok = False
+            Dim nh As Double = level, ns As Double = storage, qn As Double = 0, inflowStart As Double = Interp(input.Times, input.Inflows, time / 60), inflowEnd As Double = 0
             While Not ok
-                inflowEnd = Interp(x.Times, x.Inflows, (time + h) / 60)
+                inflowEnd = Interp(input.Times, input.Inflows, (time + h) / 60)
                 ' Trapezoidal continuity: S2 + h·Q2/2 = S1 + h·(I1 + I2 − Q1)/2. trial is the
                 ' known right-hand side.
                 Dim trial = storage + h * (inflowStart + inflowEnd - qs.Sum) / 2.0
-                Dim lo = stage(0), hi = x.Dam
+                Dim lo = stage(0), hi = input.Dam
                 ' A trial below the bottom storage has no level that matches it, so the step is
                 ' halved and retried. The halving stops at 1e-5 s.
-                If trial < x.Volumes(0) - 0.0000001 Then
+                If trial < input.Volumes(0) - 0.0000001 Then
                     h /= 2 : Require(h >= 0.00001, "저수위 계산이 수렴하지 않습니다. 초기수위와 방류시설을 확인하세요.")
                 Else
                     ' The bisection can only find levels up to the dam. This check fails when even
                     ' the dam level cannot balance the trial storage.
-                    Require(Interp(x.Levels, x.Volumes, hi) + h * totalFlow(hi).Sum / 2.0 >= trial, "제방고를 초과합니다. 월류 추적은 지원하지 않습니다. 저류용량 또는 방류시설을 변경하세요.")
+                    Require(Interp(input.Levels, input.Volumes, hi) + h * totalFlow(hi).Sum / 2.0 >= trial, "제방고를 초과합니다. 월류 추적은 지원하지 않습니다. 저류용량 또는 방류시설을 변경하세요.")
                     For z = 1 To 55
                         Dim mid = (lo + hi) / 2
                         ' Relies on storage plus h·Q/2 rising with level. Volumes are strictly
                         ' increasing, and outflow must not fall with level.
-                        If Interp(x.Levels, x.Volumes, mid) + h * totalFlow(mid).Sum / 2.0 > trial Then hi = mid Else lo = mid
+                        If Interp(input.Levels, input.Volumes, mid) + h * totalFlow(mid).Sum / 2.0 > trial Then hi = mid Else lo = mid
                     Next
-                    nh = (lo + hi) / 2 : ns = Interp(x.Levels, x.Volumes, nh) : qn = totalFlow(nh).Sum : ok = True
+                    nh = (lo + hi) / 2 : ns = Interp(input.Levels, input.Volumes, nh) : qn = totalFlow(nh).Sum : ok = True
                 End If
             End While
             ' Balance adds the residual of the continuity equation each step. Its growth reflects
@@ -411,7 +411,7 @@ Public NotInheritable Class ReservoirModel
             rows.Add(New Row With {.Time = time / 60, .Inflow = inflowEnd, .Level = nh, .Storage = storage, .Outflow = qn, .Parts = qs, .Balance = total})
             ' The index stays at the last hydrograph row once it is reached, so index never runs
             ' past the arrays.
-            If time >= x.Times(index) * 60 - 0.000001 AndAlso index < x.Times.Length - 1 Then index += 1
+            If time >= input.Times(index) * 60 - 0.000001 AndAlso index < input.Times.Length - 1 Then index += 1
             guard += 1 : Require(guard <= 200000, "내부 계산 횟수가 너무 많습니다. 시간간격과 저수위 조건을 확인하세요.")
         End While
         Return rows
