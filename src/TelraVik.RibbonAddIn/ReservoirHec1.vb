@@ -59,16 +59,16 @@ Public NotInheritable Class ReservoirHec1
 
         ' The table starts from capacity elevations up to the dam and the dam crest itself. The
         ' SortedSet drops duplicates.
-        Dim q As New SortedSet(Of Double)(input.Levels.Where(Function(z) z <= input.Dam))
-        q.Add(input.Dam)
+        Dim tableLevels As New SortedSet(Of Double)(input.Levels.Where(Function(z) z <= input.Dam))
+        tableLevels.Add(input.Dam)
         For Each o In input.Outlets
             ' An outlet opens at its invert for 수평관 and at its crest otherwise, never below
             ' tailwater. Only openings strictly inside the table range are added.
             Dim elev = If(o.Kind = "수평관", Math.Max(o.Invert, input.Tailwater), Math.Max(o.Crest, input.Tailwater))
-            If elev > input.Levels(0) AndAlso elev < input.Dam Then q.Add(elev)
+            If elev > input.Levels(0) AndAlso elev < input.Dam Then tableLevels.Add(elev)
         Next
-        ReservoirModel.Require(q.Count <= 20, "HEC-1 수위–용량–방류표는 20점까지 지원합니다. 용량표 절점과 시설 개방수위를 합한 점이 20개를 초과합니다. 중요한 절점을 유지해 용량표를 정리하세요.")
-        Dim full As New SortedSet(Of Double)(q)
+        ReservoirModel.Require(tableLevels.Count <= 20, "HEC-1 수위–용량–방류표는 20점까지 지원합니다. 용량표 절점과 시설 개방수위를 합한 점이 20개를 초과합니다. 중요한 절점을 유지해 용량표를 정리하세요.")
+        Dim full As New SortedSet(Of Double)(tableLevels)
         ' Candidate elevations are the 20 table points plus 401 evenly spaced levels. All are
         ' unique because full is a SortedSet, so map.Add cannot meet a duplicate key.
         For i = 0 To 400 : full.Add(input.Levels(0) + (input.Dam - input.Levels(0)) * i / 400.0) : Next
@@ -79,21 +79,21 @@ Public NotInheritable Class ReservoirHec1
 
         ' This is greedy refinement. Each pass adds the candidate whose exact total flow differs
         ' most from linear interpolation through the current points. It stops at 20 points.
-        While q.Count < 20
-            Dim xs = q.ToArray(), ys = xs.Select(Function(v) map(v)).ToArray()
+        While tableLevels.Count < 20
+            Dim xs = tableLevels.ToArray(), ys = xs.Select(Function(v) map(v)).ToArray()
             Dim best = -1, diff = -1.0
             For i = 0 To elevs.Length - 1
-                If Not q.Contains(elevs(i)) Then
+                If Not tableLevels.Contains(elevs(i)) Then
                     Dim d = Math.Abs(flows(i) - ReservoirModel.Interp(xs, ys, elevs(i)))
                     If d > diff Then diff = d : best = i
                 End If
             Next
             ' best stays -1 only when every candidate is already in the table.
             If best < 0 Then Exit While
-            q.Add(elevs(best))
+            tableLevels.Add(elevs(best))
         End While
 
-        r.Levels = Rounded(q.ToArray())
+        r.Levels = Rounded(tableLevels.ToArray())
         ' Volumes are rounded in thousand m³, the SV card unit, then scaled back. So r.Volumes is
         ' always 1000 × what the engine reads.
         r.Volumes = Rounded(r.Levels.Select(Function(z) ReservoirModel.Interp(input.Levels, input.Volumes, z) / 1000.0).ToArray()).Select(Function(s) s * 1000.0).ToArray()
@@ -210,8 +210,8 @@ Public NotInheritable Class ReservoirHec1
             r.DirectStage = True
             ' Stays all zeros when there are no pumps.
             Dim pumpHec(n - 1) As Double
-            For Each o In {"LEVEL", "STORE"}
-                ReservoirModel.Require(punched.ContainsKey(o) AndAlso punched(o).Length = n, "HEC-1 펌프·수위·저류량 정밀 출력이 누락되었습니다.")
+            For Each station In {"LEVEL", "STORE"}
+                ReservoirModel.Require(punched.ContainsKey(station) AndAlso punched(station).Length = n, "HEC-1 펌프·수위·저류량 정밀 출력이 누락되었습니다.")
             Next
             If input.Pumps.Count > 0 Then
                 ReservoirModel.Require(punched.ContainsKey("PUMP") AndAlso punched("PUMP").Length = n, "HEC-1 펌프 정밀 출력이 누락되었습니다.")
@@ -266,9 +266,9 @@ Public NotInheritable Class ReservoirHec1
                 r.Warnings.Add("20점 방류표와 원식의 차이가 큽니다. HEC-1 실행정보에서 곡선 오차를 확인하세요.")
             End If
             Dim directText = If(input.Pumps.Count > 0, "펌프 WP/WR 분석: 수위·저류량은 HEC-1 DSS 직접 출력. 총방류=자연방류+펌프배수. 펌프 배수는 전체 그룹 합계. " & Environment.NewLine, "")
-            Dim zeroNote = "계산엔진: HEC-1 / 초기조건 ELEV / 용량 SV 단위: 천m³ / 방류 SQ: m³/s" & Environment.NewLine & "시간별 수위·저류량: HEC-1 DSS 직접 출력. OUT 최고수위와 대조." & Environment.NewLine & "시설별 유량: 합계 HEC-1 방류량을 수위별 시설곡선 비율로 배분한 참고값." & Environment.NewLine & "끝 유입 0 유지용 1E-10 m³/s 표식: " & inflowTerminalMarker.ToString() & Environment.NewLine &
+            Dim calculationNote = "계산엔진: HEC-1 / 초기조건 ELEV / 용량 SV 단위: 천m³ / 방류 SQ: m³/s" & Environment.NewLine & "시간별 수위·저류량: HEC-1 DSS 직접 출력. OUT 최고수위와 대조." & Environment.NewLine & "시설별 유량: 합계 HEC-1 방류량을 수위별 시설곡선 비율로 배분한 참고값." & Environment.NewLine & "끝 유입 0 유지용 1E-10 m³/s 표식: " & inflowTerminalMarker.ToString() & Environment.NewLine &
                 String.Join(Environment.NewLine, r.Warnings)
-            File.WriteAllText(Path.Combine(r.Folder, "계산설명.txt"), directText & zeroNote, Encoding.UTF8)
+            File.WriteAllText(Path.Combine(r.Folder, "계산설명.txt"), directText & calculationNote, Encoding.UTF8)
         Catch ex As Exception
             ' Any failure is rethrown with the folder path. The run files stay on disk.
             Throw New ArgumentException(ex.Message & Environment.NewLine & "HEC-1 자료 폴더: " & r.Folder, ex)
