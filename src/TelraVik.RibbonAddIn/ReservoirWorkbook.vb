@@ -16,17 +16,17 @@ Public NotInheritable Class ReservoirWorkbook
 
     Public Shared Function PickInput(app As Application) As Workbook
         If IsInput(app.ActiveWorkbook) Then Return app.ActiveWorkbook
-        Dim l As New List(Of Workbook)
+        Dim inputs As New List(Of Workbook)
         For Each w As Workbook In app.Workbooks
-            If IsInput(w) Then l.Add(w)
+            If IsInput(w) Then inputs.Add(w)
         Next
-        If l.Count = 1 Then Return l(0)
-        If l.Count > 1 Then
-            Dim ch = InputBox("저류지 입력 파일 번호를 선택하세요." & vbCrLf & String.Join(vbCrLf, l.Select(Function(b, i) (i + 1).ToString() & ". " & b.Name)), "저류지 입력 파일", "1")
-            If ch = "" Then Return Nothing
+        If inputs.Count = 1 Then Return inputs(0)
+        If inputs.Count > 1 Then
+            Dim answer = InputBox("저류지 입력 파일 번호를 선택하세요." & vbCrLf & String.Join(vbCrLf, inputs.Select(Function(b, i) (i + 1).ToString() & ". " & b.Name)), "저류지 입력 파일", "1")
+            If answer = "" Then Return Nothing
             Dim n As Integer
-            ReservoirModel.Require(Integer.TryParse(ch, n) AndAlso n >= 1 AndAlso n <= l.Count, "파일 번호를 확인하세요.")
-            Return l(n - 1)
+            ReservoirModel.Require(Integer.TryParse(answer, n) AndAlso n >= 1 AndAlso n <= inputs.Count, "파일 번호를 확인하세요.")
+            Return inputs(n - 1)
         End If
         Dim d As New OpenFileDialog() With {.Title = "저류지 입력 파일 선택", .Filter = "Excel 통합문서 (*.xlsx)|*.xlsx"}
         Using d
@@ -151,24 +151,24 @@ Public NotInheritable Class ReservoirWorkbook
         Dim s = Sheet(b, "저류지설정")
         ReservoirModel.Require(CStr(s.Range("A27").Value2) = Revision, "계수 자동 적용 양식이 필요합니다. 저류지 입력양식에서 새 파일을 만들고 기존 수위·용량·유입자료와 시설 치수를 옮긴 후 관 재질을 선택하세요.")
         UpgradePumpInput(b)
-        Dim i As New ReservoirModel.Input With {.Initial = Number(s, 4, 2), .Tailwater = Number(s, 5, 2), .StepSeconds = Number(s, 6, 2), .Limit = Number(s, 7, 2), .Dam = Number(s, 8, 2)}
+        Dim input As New ReservoirModel.Input With {.Initial = Number(s, 4, 2), .Tailwater = Number(s, 5, 2), .StepSeconds = Number(s, 6, 2), .Limit = Number(s, 7, 2), .Dam = Number(s, 8, 2)}
         ' The allowed discharge is only checked here, not stored. Calculate reads B9 again when it
         ' judges the result.
         ReservoirModel.Require(Number(s, 9, 2) > 0, "허용방류량은 양수로 입력하세요.")
-        Dim p = ReadPairs(Sheet(b, "유입수문곡선"), 6) : i.Times = p(0) : i.Inflows = p(1)
-        p = ReadPairs(Sheet(b, "저류용량"), 6) : i.Levels = p(0) : i.Volumes = p(1)
+        Dim p = ReadPairs(Sheet(b, "유입수문곡선"), 6) : input.Times = p(0) : input.Inflows = p(1)
+        p = ReadPairs(Sheet(b, "저류용량"), 6) : input.Levels = p(0) : input.Volumes = p(1)
         s = Sheet(b, "방류시설")
         Dim last = s.Cells(s.Rows.Count, 1).End(XlDirection.xlUp).Row
         For r = 6 To 25
             ' A row with no name must be empty across B:O. Only rows 6–25 are read, so there are
             ' at most 20 facilities and pumps together.
             If String.IsNullOrWhiteSpace(CStr(s.Cells(r, 1).Value2)) Then
-                ReservoirModel.Require(appCount(s.Range("B" & r & ":O" & r)) = 0, "방류시설 " & r & "행의 시설명이 없습니다.") : Continue For
+                ReservoirModel.Require(CountNonEmpty(s.Range("B" & r & ":O" & r)) = 0, "방류시설 " & r & "행의 시설명이 없습니다.") : Continue For
             End If
             Dim c = Number(s, r, 3)
             ReservoirModel.Require(c = Math.Truncate(c) AndAlso c >= 1 AndAlso c <= 100, "시설 개수는 1~100 정수입니다.")
             If CStr(s.Cells(r, 2).Value2) = "강제펌프" Then
-                i.Pumps.Add(New ReservoirModel.Pump With {.Name = CStr(s.Cells(r, 1).Value2), .Count = CInt(c), .Capacity = Number(s, r, 13), .OnLevel = Number(s, r, 14), .OffLevel = Number(s, r, 15)})
+                input.Pumps.Add(New ReservoirModel.Pump With {.Name = CStr(s.Cells(r, 1).Value2), .Count = CInt(c), .Capacity = Number(s, r, 13), .OnLevel = Number(s, r, 14), .OffLevel = Number(s, r, 15)})
                 Continue For
             End If
             Dim o As New ReservoirModel.Outlet With {.Name = CStr(s.Cells(r, 1).Value2), .Kind = CStr(s.Cells(r, 2).Value2), .Count = CInt(c)}
@@ -191,14 +191,14 @@ Public NotInheritable Class ReservoirWorkbook
                 If o.Kind = "웨어" Then o.Width = Number(s, r, 10) Else o.RiserDiameter = Number(s, r, 11)
             End If
             ReservoirModel.ApplyPhotoCoefficients(o)
-            i.Outlets.Add(o)
+            input.Outlets.Add(o)
         Next
-        ReservoirModel.Validate(i) : Return i
+        ReservoirModel.Validate(input) : Return input
     End Function
     ''' <summary>
     ''' CountA also counts a formula that returns "", so such a row counts as not empty.
     ''' </summary>
-    Private Shared Function appCount(r As Range) As Double
+    Private Shared Function CountNonEmpty(r As Range) As Double
         Return r.Application.WorksheetFunction.CountA(r)
     End Function
 
@@ -427,11 +427,11 @@ Public NotInheritable Class ReservoirWorkbook
         End If
         ' Only the report's copy of the settings text is changed. The input workbook is left as it
         ' was.
-        Dim t2 = Sheet(report, "저류지설정")
-        t2.Range("A12").Value2 = "설정·시설·유입수문곡선 직접 입력 → 홍수추적 계산(HEC-1)"
-        t2.Range("A23").Value2 = "이 결과는 HEC-1 실행 결과입니다. 계산간격은 정수 분, 최대 300시점이며 수위별 표는 20점 한도입니다. 실행정보에서 실제 DAT·OUT과 경고를 확인하세요."
-        t2.Range("A29").Value2 = "수위·저류량은 HEC-1 유입·방류량의 물수지 환산값입니다. 시설별 유량은 합계 방류량의 배분값이며 HEC-1 개별 시설 출력이 아닙니다."
-        If result.DirectStage Then t2.Range("A29").Value2 = "모든 분석의 수위·저류량은 HEC-1 DSS 직접 출력입니다. 총방류량은 자연방류와 펌프 배수의 합계이며 펌프 상태는 전체 그룹 합계 기준입니다."
+        Dim settings = Sheet(report, "저류지설정")
+        settings.Range("A12").Value2 = "설정·시설·유입수문곡선 직접 입력 → 홍수추적 계산(HEC-1)"
+        settings.Range("A23").Value2 = "이 결과는 HEC-1 실행 결과입니다. 계산간격은 정수 분, 최대 300시점이며 수위별 표는 20점 한도입니다. 실행정보에서 실제 DAT·OUT과 경고를 확인하세요."
+        settings.Range("A29").Value2 = "수위·저류량은 HEC-1 유입·방류량의 물수지 환산값입니다. 시설별 유량은 합계 방류량의 배분값이며 HEC-1 개별 시설 출력이 아닙니다."
+        If result.DirectStage Then settings.Range("A29").Value2 = "모든 분석의 수위·저류량은 HEC-1 DSS 직접 출력입니다. 총방류량은 자연방류와 펌프 배수의 합계이며 펌프 상태는 전체 그룹 합계 기준입니다."
         ' The result sheet must be active before freezing, so that row 1 stays fixed there.
         s.Activate() : app.ActiveWindow.SplitRow = 1 : app.ActiveWindow.FreezePanes = True : Return report
     End Function
