@@ -604,7 +604,7 @@ Public NotInheritable Class SedimentWorkbook
         ' Coefficient layout in column c: row 9 holds the formula name, row 11 A (or a), row 12 B
         ' (or b), row 13 n (or c). The t argument is a cell address holding the duration in
         ' minutes.
-        Dim a As String = "$" & c & "$11", p As String = "$" & c & "$12", th As String = "$" & c & "$13", fn As String = "$" & c & "$9"
+        Dim a As String = "$" & c & "$11", b As String = "$" & c & "$12", n As String = "$" & c & "$13", fn As String = "$" & c & "$9"
         Dim log As String = "$" & c & "$17"
         For i As Integer = 16 To 11 Step -1
             ' Builds the sixth-degree polynomial in ln(h) in nested (Horner) form. Row 17 is the
@@ -612,17 +612,17 @@ Public NotInheritable Class SedimentWorkbook
             ' L=LN(t/60). For t=30, L=LN(0.5)≈−0.693.
             log = "(" & log & "*LN(" & t & "/60)+$" & c & "$" & i & ")"
         Next
-        Dim missing2 As String = "COUNT(" & a & ":" & p & ")<2", missing3 As String = "COUNT(" & a & ":" & th & ")<3"
+        Dim missing2 As String = "COUNT(" & a & ":" & b & ")<2", missing3 As String = "COUNT(" & a & ":" & n & ")<3"
         ' Each form returns blank rather than a negative or divide-by-zero intensity when A<=0 or
         ' its denominator is <=0.
-        Dim talbot As String = "IF(OR(" & missing2 & "," & a & "<=0," & t & "+" & p & "<=0),""""," & a & "/(" & t & "+" & p & "))"
-        Dim sherman As String = "IF(OR(" & missing2 & "," & a & "<=0),""""," & a & "/" & t & "^" & p & ")"
-        Dim japanese As String = "IF(OR(" & missing2 & "," & a & "<=0,SQRT(" & t & ")+" & p & "<=0),""""," & a & "/(SQRT(" & t & ")+" & p & "))"
-        Dim general As String = "IF(OR(" & missing3 & "," & a & "<=0," & t & "^" & th & "+" & p & "<=0),""""," & a & "/(" & t & "^" & th & "+" & p & "))"
+        Dim talbot As String = "IF(OR(" & missing2 & "," & a & "<=0," & t & "+" & b & "<=0),""""," & a & "/(" & t & "+" & b & "))"
+        Dim sherman As String = "IF(OR(" & missing2 & "," & a & "<=0),""""," & a & "/" & t & "^" & b & ")"
+        Dim japanese As String = "IF(OR(" & missing2 & "," & a & "<=0,SQRT(" & t & ")+" & b & "<=0),""""," & a & "/(SQRT(" & t & ")+" & b & "))"
+        Dim general As String = "IF(OR(" & missing3 & "," & a & "<=0," & t & "^" & n & "+" & b & "<=0),""""," & a & "/(" & t & "^" & n & "+" & b & "))"
         ' All seven coefficients in rows 11–17 must be numbers, including zeros. Fewer than seven
         ' leaves the intensity blank instead of treating missing terms as zero.
-        Dim legal As String = "IF(COUNT($" & c & "$11:$" & c & "$17)<7,"""",EXP(" & log & "))"
-        Return "IF(" & fn & "=""Talbot""," & talbot & ",IF(" & fn & "=""Sherman""," & sherman & ",IF(" & fn & "=""Japanese""," & japanese & ",IF(" & fn & "=""General""," & general & ",IF(" & fn & "=""전대수 6차""," & legal & ","""")))))"
+        Dim fullLog As String = "IF(COUNT($" & c & "$11:$" & c & "$17)<7,"""",EXP(" & log & "))"
+        Return "IF(" & fn & "=""Talbot""," & talbot & ",IF(" & fn & "=""Sherman""," & sherman & ",IF(" & fn & "=""Japanese""," & japanese & ",IF(" & fn & "=""General""," & general & ",IF(" & fn & "=""전대수 6차""," & fullLog & ","""")))))"
     End Function
 
     Private Shared Sub ConfigureIdf(ByVal s As Worksheet, ByVal fresh As Boolean, Optional ByVal hwacheon As Boolean = False)
@@ -652,12 +652,12 @@ Public NotInheritable Class SedimentWorkbook
         For i As Integer = 0 To durations.Length - 1
             Dim row As Integer = 37 + i, ref As String = "L" & row
             Put(s, ref, durations(i))
-            Dim talbot As String = IdfExpression("M", ref), general As String = IdfExpression("N", ref)
+            Dim fullOrShort As String = IdfExpression("M", ref), longTerm As String = IdfExpression("N", ref)
             ' Column M supplies the coefficients for full-period mode and the short side of split
             ' mode, and column N the long side. Split mode yields blank unless M8 is a single
             ' number from 10 to 1440. With hwacheon the short side is t < M8, so a duration equal
             ' to the separation time takes the long formula; otherwise t <= M8 stays short.
-            Dim calculation As String = "IF($M$7=""전기간""," & talbot & ",IF(AND($M$7=""장단기"",COUNT($M$8)=1,$M$8>=10,$M$8<=1440),IF(" & ref & If(hwacheon, "<", "<=") & "$M$8," & talbot & "," & general & "),""""))"
+            Dim calculation As String = "IF($M$7=""전기간""," & fullOrShort & ",IF(AND($M$7=""장단기"",COUNT($M$8)=1,$M$8>=10,$M$8<=1440),IF(" & ref & If(hwacheon, "<", "<=") & "$M$8," & fullOrShort & "," & longTerm & "),""""))"
             ' Rounding to two decimals is applied only when the result is numeric, so a blank from
             ' an incomplete formula stays blank.
             If hwacheon Then calculation = "IF(ISNUMBER(" & calculation & "),ROUND(" & calculation & ",2),"""")"
