@@ -265,17 +265,17 @@ Public NotInheritable Class SedimentWorkbook
 
     Private Shared Sub BuildIndependentResults(ByVal b As Workbook, ByVal counts As Integer())
         Dim count As Integer = counts(0), last As Integer = count + 6
-        Dim common As Integer = counts.Sum() + 18
+        Dim lastResultRow As Integer = counts.Sum() + 18
         Dim ls As Worksheet = Sheet(b, "LS_산출"), vm As Worksheet = Sheet(b, "VM_산출"), er As Worksheet = Sheet(b, "토양침식량")
         Dim dd As Worksheet = Sheet(b, "전달률_단위중량"), flow As Worksheet = Sheet(b, "토사유출량"), unit As Worksheet = Sheet(b, "원단위법")
         Sheet(b, "전중후비교")
 
-        Heading(ls, {"유역명", "표고차 (m)", "수평길이 (m)", "경사각 θ (°)", "sinθ", "β", "m", "L", "S", "LS"}, common, "θ=atan(표고차/수평길이). β=11.16sinθ/[3(sinθ)^0.8+0.56], m=β/(1+β). L=(λ/22.13)^m. S는 sinθ=0.09에서 분기.")
-        Heading(vm, {"유역명", "면적 (ha)", "농경지 (ha)", "나지 (ha)", "영구초지 (ha)", "산림 (ha)", "불투수 (ha)", "수면 (ha)", "적용 VM", "입력 상태", "면적×VM (ha)"}, common, "화천군 방식: K열=ROUND(Σ[토지이용별 면적(ha)×VM],3). 적용 VM=K열÷유역면적. 총 침식량에는 면적을 한 번만 적용합니다.")
-        Heading(er, {"유역명", "면적 (ha)", "R", "K", "LS", "적용 VM", "침식량 (t/ha/회)", "침식량 (t/회)"}, common, "총 침식량=R×K×LS×ROUND(Σ[토지이용 면적(ha)×VM],3). 단위면적 침식량=총 침식량÷유역면적.")
-        Heading(dd, {"유역명", "면적 (ha)", "자갈 (%)", "모래 (%)", "극세사 (%)", "실트 (%)", "점토 (%)", "모래 비율", "세립분 비율", "Sand SDR (%)", "Clay SDR (%)", "유사전달률", "모래 P (%)", "단위중량 (t/㎥)", "검토"}, common, "화천군 방식: Clay=100%, 전달률=MAX(50,(Sand+Clay)/2)/100. 단위중량의 P는 Sand 전달률이 아닌 실제 모래 구성비(자갈 제외 정규화)입니다.")
-        Heading(flow, {"유역명", "면적 (ha)", "침식량 (t/회)", "유사전달률", "유출질량 (t/회)", "단위중량 (t/㎥)", "토사유출량 (㎥/회)", "입력 상태"}, common, "토사유출량=침식량×유사전달률÷단위중량. 유역별 미입력·적용범위 초과 시 공란이며 총합도 미완료로 표시합니다.")
-        Heading(unit, {"유역명", "면적 (ha)", "농경지 (ha)", "나지 (ha)", "영구초지 (ha)", "산림 (ha)", "불투수 (ha)", "수면 (ha)", "토사유출량 (㎥/년)", "입력 상태"}, common, "토사유출량=Σ[토지이용별 면적(ha)×적용 원단위(㎥/ha/년)]. 나지 400, 농경지·초지 15, 산림 1을 적용합니다. 유사전달률·단위중량을 추가 적용하지 않습니다.")
+        Heading(ls, {"유역명", "표고차 (m)", "수평길이 (m)", "경사각 θ (°)", "sinθ", "β", "m", "L", "S", "LS"}, lastResultRow, "θ=atan(표고차/수평길이). β=11.16sinθ/[3(sinθ)^0.8+0.56], m=β/(1+β). L=(λ/22.13)^m. S는 sinθ=0.09에서 분기.")
+        Heading(vm, {"유역명", "면적 (ha)", "농경지 (ha)", "나지 (ha)", "영구초지 (ha)", "산림 (ha)", "불투수 (ha)", "수면 (ha)", "적용 VM", "입력 상태", "면적×VM (ha)"}, lastResultRow, "화천군 방식: K열=ROUND(Σ[토지이용별 면적(ha)×VM],3). 적용 VM=K열÷유역면적. 총 침식량에는 면적을 한 번만 적용합니다.")
+        Heading(er, {"유역명", "면적 (ha)", "R", "K", "LS", "적용 VM", "침식량 (t/ha/회)", "침식량 (t/회)"}, lastResultRow, "총 침식량=R×K×LS×ROUND(Σ[토지이용 면적(ha)×VM],3). 단위면적 침식량=총 침식량÷유역면적.")
+        Heading(dd, {"유역명", "면적 (ha)", "자갈 (%)", "모래 (%)", "극세사 (%)", "실트 (%)", "점토 (%)", "모래 비율", "세립분 비율", "Sand SDR (%)", "Clay SDR (%)", "유사전달률", "모래 P (%)", "단위중량 (t/㎥)", "검토"}, lastResultRow, "화천군 방식: Clay=100%, 전달률=MAX(50,(Sand+Clay)/2)/100. 단위중량의 P는 Sand 전달률이 아닌 실제 모래 구성비(자갈 제외 정규화)입니다.")
+        Heading(flow, {"유역명", "면적 (ha)", "침식량 (t/회)", "유사전달률", "유출질량 (t/회)", "단위중량 (t/㎥)", "토사유출량 (㎥/회)", "입력 상태"}, lastResultRow, "토사유출량=침식량×유사전달률÷단위중량. 유역별 미입력·적용범위 초과 시 공란이며 총합도 미완료로 표시합니다.")
+        Heading(unit, {"유역명", "면적 (ha)", "농경지 (ha)", "나지 (ha)", "영구초지 (ha)", "산림 (ha)", "불투수 (ha)", "수면 (ha)", "토사유출량 (㎥/년)", "입력 상태"}, lastResultRow, "토사유출량=Σ[토지이용별 면적(ha)×적용 원단위(㎥/ha/년)]. 나지 400, 농경지·초지 15, 산림 1을 적용합니다. 유사전달률·단위중량을 추가 적용하지 않습니다.")
         BuildUnitRateBasis(b)
 
         For s As Integer = 0 To 2
@@ -362,7 +362,7 @@ Public NotInheritable Class SedimentWorkbook
 
         BuildStageComparison(b, counts)
         flow.Columns(8).ColumnWidth = 33 : vm.Columns(10).ColumnWidth = 30 : dd.Columns(15).ColumnWidth = 28 : unit.Columns(10).ColumnWidth = 28
-        flow.Range("D7:D" & common).NumberFormat = "0.0%" : dd.Range("H7:I" & common).NumberFormat = "0.0%" : dd.Range("L7:L" & common).NumberFormat = "0.0%"
+        flow.Range("D7:D" & lastResultRow).NumberFormat = "0.0%" : dd.Range("H7:I" & lastResultRow).NumberFormat = "0.0%" : dd.Range("L7:L" & lastResultRow).NumberFormat = "0.0%"
     End Sub
     Private Shared Sub BuildUnitRateBasis(ByVal b As Workbook)
         Dim s As Worksheet = Sheet(b, "원단위기준")
@@ -522,14 +522,14 @@ Public NotInheritable Class SedimentWorkbook
             ConfigureIdf(s, True) : s.PageSetup.PrintArea = "$A$1:$P$" & Math.Max(54, last)
 
             For Each stage In Stages
-                Dim u As Worksheet = Add(b, "입력_" & stage)
-                Heading(u, InputHeaders, last, "면적은 ㎡. 사용하지 않는 토지이용은 0 입력. 해당 단계 전체가 미작성일 때는 계산하지 않습니다. 원단위법은 K열과 L열을 작성하세요.")
-                Yellow(u, "B7:L" & last)
-                u.Range("L7:L" & last).NumberFormat = "@"
-                u.Columns(12).ColumnWidth = 32
-                For r As Integer = 7 To last : Form(u, "A" & r, "='공통_토양'!A" & r) : Next
-                ValidateDecimal(u, "B7:K" & last, 0, 1000000000000.0#)
-                Dim table As ListObject = u.ListObjects.Add(XlListObjectSourceType.xlSrcRange, u.Range("A6:L" & last), , XlYesNoGuess.xlYes)
+                Dim stageSheet As Worksheet = Add(b, "입력_" & stage)
+                Heading(stageSheet, InputHeaders, last, "면적은 ㎡. 사용하지 않는 토지이용은 0 입력. 해당 단계 전체가 미작성일 때는 계산하지 않습니다. 원단위법은 K열과 L열을 작성하세요.")
+                Yellow(stageSheet, "B7:L" & last)
+                stageSheet.Range("L7:L" & last).NumberFormat = "@"
+                stageSheet.Columns(12).ColumnWidth = 32
+                For r As Integer = 7 To last : Form(stageSheet, "A" & r, "='공통_토양'!A" & r) : Next
+                ValidateDecimal(stageSheet, "B7:K" & last, 0, 1000000000000.0#)
+                Dim table As ListObject = stageSheet.ListObjects.Add(XlListObjectSourceType.xlSrcRange, stageSheet.Range("A6:L" & last), , XlYesNoGuess.xlYes)
                 table.Name = "WS" & stage : table.TableStyle = "TableStyleLight9" : table.HeaderRowRange.Font.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Black)
             Next
             b.Names.Add("WS_SedimentInput", "=""3""", False)
@@ -686,7 +686,7 @@ Public NotInheritable Class SedimentWorkbook
         Dim oldEvents As Boolean = app.EnableEvents, oldScreen As Boolean = app.ScreenUpdating, oldCalculation As XlCalculation = app.Calculation, result As Workbook = Nothing
         Try
             app.EnableEvents = False : app.ScreenUpdating = False
-            Dim rainUnits As Integer = LastInput(Sheet(source, "공통_토양")) - 6, last As Integer = rainUnits + 6
+            Dim basinCount As Integer = LastInput(Sheet(source, "공통_토양")) - 6, last As Integer = basinCount + 6
             For Each stage In Stages
                 Dim s As Worksheet = Sheet(source, "입력_" & stage)
                 ' In the single-soil layout every stage sheet must have exactly as many rows as
@@ -710,13 +710,13 @@ Public NotInheritable Class SedimentWorkbook
             pending = New Dictionary(Of String, Dictionary(Of String, String))
             Dim idf As Boolean = UsesIdf(source)
             If idf Then ConfigureIdf(Sheet(result, "공통_토양"), False)
-            BuildRain(result, idf) : BuildK(result, last) : BuildStageResults(result, rainUnits) : FlushFormulas(result)
+            BuildRain(result, idf) : BuildK(result, last) : BuildStageResults(result, basinCount) : FlushFormulas(result)
             result.Names.Add("WS_SedimentResult", "=""1""", False)
             Try : result.Names.Item("WS_SedimentInput").Delete() : Catch : End Try
             app.CalculateFull() : If result.LinkSources(XlLink.xlExcelLinks) IsNot Nothing Then Throw New InvalidDataException("결과 파일에 외부 참조가 발견되었습니다.")
-            Dim s1 As Worksheet = Sheet(result, "전중후비교")
-            s1.Range("A3:F4").Value2 = "입력: " & source.Name & " / RUSLE 단일호우 ㎥/회, 원단위법 ㎥/년. 서로 기간이 달라 직접 차이를 비교하지 않습니다."
-            s1.Activate() : app.ActiveWindow.DisplayGridlines = False
+            Dim comparison As Worksheet = Sheet(result, "전중후비교")
+            comparison.Range("A3:F4").Value2 = "입력: " & source.Name & " / RUSLE 단일호우 ㎥/회, 원단위법 ㎥/년. 서로 기간이 달라 직접 차이를 비교하지 않습니다."
+            comparison.Activate() : app.ActiveWindow.DisplayGridlines = False
             Return result
         Catch
             If result IsNot Nothing Then result.Close(False)
@@ -778,23 +778,23 @@ Public NotInheritable Class SedimentWorkbook
     Private Shared Sub BuildStageResults(ByVal b As Workbook, ByVal n As Integer)
         ' Rows from the first cell through the third stage's total row: 7 + 3 blocks of n basins
         ' with 4-row gaps.
-        Dim last As Integer = n + 6, common As Integer = 6 + 3 * (n + 4)
+        Dim last As Integer = n + 6, lastResultRow As Integer = 6 + 3 * (n + 4)
         Dim ls As Worksheet = Sheet(b, "LS_산출"), vm As Worksheet = Sheet(b, "VM_산출"), er As Worksheet = Sheet(b, "토양침식량")
         Dim dd As Worksheet = Sheet(b, "전달률_단위중량"), flow As Worksheet = Sheet(b, "토사유출량")
         Dim unit As Worksheet = Sheet(b, "원단위법"), comp As Worksheet = Sheet(b, "전중후비교")
 
-        Heading(ls, {"유역명", "표고차 (m)", "수평길이 (m)", "경사각 θ (°)", "sinθ", "β", "m", "L", "S", "LS"}, common, "θ=atan(표고차/수평길이). β=11.16sinθ/[3(sinθ)^0.8+0.56], m=β/(1+β). L=(λ/22.13)^m. S는 sinθ=0.09에서 분기.")
-        Heading(vm, {"유역명", "면적 (ha)", "농경지 (ha)", "나지 (ha)", "영구초지 (ha)", "산림 (ha)", "불투수 (ha)", "수면 (ha)", "VM", "입력 상태"}, common, "토지이용 면적가중 VM. 입력 면적 ㎡를 10,000으로 나누어 ha로 변환합니다.")
-        Heading(er, {"유역명", "면적 (ha)", "R", "K", "LS", "VM", "침식량 (t/ha/회)", "침식량 (t/회)"}, common, "단위면적 침식량=R×K×LS×VM. 총 침식량=단위면적 침식량×면적(ha).")
-        Heading(dd, {"유역명", "면적 (ha)", "자갈 (%)", "모래 (%)", "극세사 (%)", "실트 (%)", "점토 (%)", "모래 비율", "세립분 비율", "Sand SDR (%)", "Clay SDR (%)", "유사전달률", "P (%)", "단위중량 (t/㎥)", "검토"}, common, "자갈 제외 입도를 100%로 정규화. 실트는 Clay 곡선 적용. 입도별 SDR은 100% 상한. 도표 범위 0.1~1,000ha 밖은 산정하지 않습니다.")
-        Heading(flow, {"유역명", "면적 (ha)", "침식량 (t/회)", "유사전달률", "유출질량 (t/회)", "단위중량 (t/㎥)", "토사유출량 (㎥/회)", "입력 상태"}, common, "토사유출량=침식량×유사전달률÷단위중량. 유역별 미입력·적용범위 초과 시 공란이며 총합도 미완료로 표시합니다.")
-        Heading(unit, {"유역명", "면적 (ha)", "원단위 (㎥/ha/년)", "토사유출량 (㎥/년)", "근거", "입력 상태"}, common, "원단위법은 면적(ha)×원단위. 연간 값으로 RUSLE 단일호우 결과와 직접 비교하지 않습니다.")
+        Heading(ls, {"유역명", "표고차 (m)", "수평길이 (m)", "경사각 θ (°)", "sinθ", "β", "m", "L", "S", "LS"}, lastResultRow, "θ=atan(표고차/수평길이). β=11.16sinθ/[3(sinθ)^0.8+0.56], m=β/(1+β). L=(λ/22.13)^m. S는 sinθ=0.09에서 분기.")
+        Heading(vm, {"유역명", "면적 (ha)", "농경지 (ha)", "나지 (ha)", "영구초지 (ha)", "산림 (ha)", "불투수 (ha)", "수면 (ha)", "VM", "입력 상태"}, lastResultRow, "토지이용 면적가중 VM. 입력 면적 ㎡를 10,000으로 나누어 ha로 변환합니다.")
+        Heading(er, {"유역명", "면적 (ha)", "R", "K", "LS", "VM", "침식량 (t/ha/회)", "침식량 (t/회)"}, lastResultRow, "단위면적 침식량=R×K×LS×VM. 총 침식량=단위면적 침식량×면적(ha).")
+        Heading(dd, {"유역명", "면적 (ha)", "자갈 (%)", "모래 (%)", "극세사 (%)", "실트 (%)", "점토 (%)", "모래 비율", "세립분 비율", "Sand SDR (%)", "Clay SDR (%)", "유사전달률", "P (%)", "단위중량 (t/㎥)", "검토"}, lastResultRow, "자갈 제외 입도를 100%로 정규화. 실트는 Clay 곡선 적용. 입도별 SDR은 100% 상한. 도표 범위 0.1~1,000ha 밖은 산정하지 않습니다.")
+        Heading(flow, {"유역명", "면적 (ha)", "침식량 (t/회)", "유사전달률", "유출질량 (t/회)", "단위중량 (t/㎥)", "토사유출량 (㎥/회)", "입력 상태"}, lastResultRow, "토사유출량=침식량×유사전달률÷단위중량. 유역별 미입력·적용범위 초과 시 공란이며 총합도 미완료로 표시합니다.")
+        Heading(unit, {"유역명", "면적 (ha)", "원단위 (㎥/ha/년)", "토사유출량 (㎥/년)", "근거", "입력 상태"}, lastResultRow, "원단위법은 면적(ha)×원단위. 연간 값으로 RUSLE 단일호우 결과와 직접 비교하지 않습니다.")
         Heading(comp, {"유역명", "개발 전", "개발 중", "개발 후", "중 - 전", "후 - 전"}, 2 * n + 15)
         Put(comp, "A5", "RUSLE 토사유출량 (㎥/회)")
         ' Annual-rate comparison rows start at n+12: RUSLE rows 7..6+n, the total at 7+n, then a
         ' label and a copied header row. Stages are compared row by row, not by name.
-        Dim u As Integer = n + 12
-        Put(comp, "A" & (u - 2), "원단위법 토사유출량 (㎥/년)") : comp.Range("A6:F6").Copy(comp.Range("A" & (u - 1) & ":F" & (u - 1)))
+        Dim annualStart As Integer = n + 12
+        Put(comp, "A" & (annualStart - 2), "원단위법 토사유출량 (㎥/년)") : comp.Range("A6:F6").Copy(comp.Range("A" & (annualStart - 1) & ":F" & (annualStart - 1)))
 
         For s As Integer = 0 To 2
             ' In this layout every stage has n rows, so soil (K_산출, 공통_토양) is read at input row
@@ -843,8 +843,8 @@ Public NotInheritable Class SedimentWorkbook
                 Form(unit, "E" & r, Lookup(input, "L", r, last, False))
                 Form(unit, "F" & r, ("=IF(OR(COUNTIFS('" & input & "'!A$7:A$" & last & ",A{r})<>1,A{r}=""""),""유역명 확인"",IF(COUNT(B{r}:C{r})<2,""면적·原단위 미입력"",IF(OR(B{r}<=0,C{r}<0),""입력범위 확인"",IF(E{r}="""",""원단위 근거 미입력"",""계산됨""))))").Replace("原", "원").Replace("{r}", r.ToString()))
                 Form(unit, "D" & r, "=IF(F{r}<>""계산됨"","""",B{r}*C{r})".Replace("{r}", r.ToString()))
-                Form(comp, "A" & rin, "='공통_토양'!A" & rin) : Form(comp, "A" & (u + x), "='공통_토양'!A" & rin) : Form(comp, Col(s + 2) & rin, "=IF(COUNT('토사유출량'!G" & r & ")=0,"""",'토사유출량'!G" & r & ")")
-                Form(comp, Col(s + 2) & (u + x), "=IF(COUNT('원단위법'!D" & r & ")=0,"""",'원단위법'!D" & r & ")")
+                Form(comp, "A" & rin, "='공통_토양'!A" & rin) : Form(comp, "A" & (annualStart + x), "='공통_토양'!A" & rin) : Form(comp, Col(s + 2) & rin, "=IF(COUNT('토사유출량'!G" & r & ")=0,"""",'토사유출량'!G" & r & ")")
+                Form(comp, Col(s + 2) & (annualStart + x), "=IF(COUNT('원단위법'!D" & r & ")=0,"""",'원단위법'!D" & r & ")")
             Next
             For Each item In {"토사유출량|G|H", "토양침식량|H|A", "원단위법|D|F"}
                 Dim a As String() = item.Split("|"c), ws As Worksheet = Sheet(b, a(0)), total As String = a(1) & r0 & ":" & a(1) & r1
@@ -853,7 +853,7 @@ Public NotInheritable Class SedimentWorkbook
             Next
         Next
 
-        For Each start As Integer In {7, u}
+        For Each start As Integer In {7, annualStart}
             For r As Integer = start To start + n - 1
                 Form(comp, "E" & r, "=IF(COUNT(B" & r & ":C" & r & ")<2,"""",C" & r & "-B" & r & ")")
                 Form(comp, "F" & r, "=IF(COUNT(B" & r & ",D" & r & ")<2,"""",D" & r & "-B" & r & ")")
@@ -865,7 +865,7 @@ Public NotInheritable Class SedimentWorkbook
             Next
         Next
         flow.Columns(8).ColumnWidth = 33 : vm.Columns(10).ColumnWidth = 30 : dd.Columns(15).ColumnWidth = 28 : unit.Columns(6).ColumnWidth = 28 : unit.Columns(5).ColumnWidth = 32
-        flow.Range("D7:D" & common).NumberFormat = "0.0%" : dd.Range("H7:I" & common).NumberFormat = "0.0%" : dd.Range("L7:L" & common).NumberFormat = "0.0%"
+        flow.Range("D7:D" & lastResultRow).NumberFormat = "0.0%" : dd.Range("H7:I" & lastResultRow).NumberFormat = "0.0%" : dd.Range("L7:L" & lastResultRow).NumberFormat = "0.0%"
     End Sub
 
 End Class
