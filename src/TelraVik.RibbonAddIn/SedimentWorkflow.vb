@@ -77,7 +77,7 @@ Friend NotInheritable Class SedimentWorkflow
             Select Case action
                 Case "input"
                     ' This stays all zeros unless the dialog is confirmed with OK.
-                    Dim years = New Integer(2) {}
+                    Dim basinCounts = New Integer(2) {}
                     Using setup As New Form() With {
                         .Text = "토사유출량 입력자료 만들기", .Width = 455, .Height = 300,
                         .FormBorderStyle = FormBorderStyle.FixedDialog, .MaximizeBox = False, .MinimizeBox = False,
@@ -99,14 +99,14 @@ Friend NotInheritable Class SedimentWorkflow
                         setup.AcceptButton = ok
                         setup.CancelButton = cancel
                         If setup.ShowDialog(owner) <> DialogResult.OK Then Return
-                        years = New Integer() {CInt(beforeCount.Value), CInt(duringCount.Value), CInt(afterCount.Value)}
+                        basinCounts = New Integer() {CInt(beforeCount.Value), CInt(duringCount.Value), CInt(afterCount.Value)}
                     End Using
                     Dim targetPath = SavePath("입력자료 저장", "토사유출량_입력자료.xlsx")
                     If targetPath Is Nothing Then Return
                     ' This runs before the workbook is built, so nothing is created when the name
                     ' clashes with an open workbook.
                     EnsureNotOpen(targetPath)
-                    createdBook = SedimentWorkbook.CreateStageInput(app, years(0), years(1), years(2))
+                    createdBook = SedimentWorkbook.CreateStageInput(app, basinCounts(0), basinCounts(1), basinCounts(2))
                     Save(createdBook, targetPath)
                     CType(createdBook.Worksheets(1), Excel.Worksheet).Activate()
 
