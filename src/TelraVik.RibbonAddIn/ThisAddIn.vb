@@ -537,16 +537,16 @@ Partial Public NotInheritable Class ThisAddIn
         If ws Is Nothing Then Exit Sub
 
         Try
-            Dim levels As Double
-            ' IsHeightEdit fills levels only when the edited cell is a height input. Edits to
+            Dim height As Double
+            ' IsHeightEdit fills height only when the edited cell is a height input. Edits to
             ' other cells return here.
-            If Not WeirLinkWorkflow.IsHeightEdit(ws, target, levels) Then Exit Sub
+            If Not WeirLinkWorkflow.IsHeightEdit(ws, target, height) Then Exit Sub
             Dim wb = DirectCast(ws.Parent, Microsoft.Office.Interop.Excel.Workbook)
 
             weirHeightQueued = True
             uiDispatcher.BeginInvoke(CType(Sub()
                                                Try
-                                                   WeirLinkWorkflow.SwitchHeight(wb, levels)
+                                                   WeirLinkWorkflow.SwitchHeight(wb, height)
                                                Catch ex As Exception
                                                    MessageBox.Show(ex.Message, "보 높이 자동 전환", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                                Finally
