@@ -392,7 +392,7 @@ Friend NotInheritable Class AdditionalInputCarry
             Dim oldCell As XElement = c.Element(Ns + "before").Element(Ns + "c")
             Dim newCell As XElement = c.Element(Ns + "after").Element(Ns + "c")
             Dim oldTargetSheet As XElement = root.Elements(Ns + "sheet").SingleOrDefault(Function(s) CStr(s.Attribute("name")) = CStr(c.Attribute("role")))
-            Dim targetSheet As String = Nothing
+            Dim targetAddress As String = Nothing
             Dim targetSheetName As String = If(oldTargetSheet Is Nothing, "", CStr(oldTargetSheet.Attribute("name")))
             Dim note As String = "동일 항목을 확정할 수 없어 확인 필요"
             If CStr(oldCell.Attribute("f")) <> "" OrElse CStr(newCell.Attribute("f")) <> "" Then
@@ -415,11 +415,11 @@ Friend NotInheritable Class AdditionalInputCarry
                 ' Zero or several candidates leave the change for manual review.
                 If inputMatches.Count = 1 Then
                     targetSheetName = CStr(inputMatches(0)(0))
-                    targetSheet = CStr(inputMatches(0)(1))
+                    targetAddress = CStr(inputMatches(0)(1))
                     note = "같은 공종·입력 항목의 수정값 반영 (분리된 토적표 포함)"
                 End If
             End If
-            pendingRows.Add(New Object() {c, targetSheet, targetSheetName, note})
+            pendingRows.Add(New Object() {c, targetAddress, targetSheetName, note})
         Next
         ' If two changes resolve to the same sheet and cell, none of them is written. Each is
         ' sent to review instead.
@@ -432,17 +432,17 @@ Friend NotInheritable Class AdditionalInputCarry
         Dim rows As New List(Of Object())()
         For Each item As Object() In pendingRows
             Dim c As XElement = CType(item(0), XElement)
-            Dim targetSheet As String = TryCast(item(1), String)
+            Dim targetAddress As String = TryCast(item(1), String)
             Dim targetSheetName As String = CStr(item(2))
             Dim note As String = CStr(item(3))
             Dim oldCell As XElement = c.Element(Ns + "before").Element(Ns + "c")
             Dim newCell As XElement = c.Element(Ns + "after").Element(Ns + "c")
-            If targetSheet IsNot Nothing AndAlso duplicates.Contains(targetSheetName & "!" & targetSheet) Then
-                targetSheet = Nothing
+            If targetAddress IsNot Nothing AndAlso duplicates.Contains(targetSheetName & "!" & targetAddress) Then
+                targetAddress = Nothing
                 note = "여러 수정값이 같은 대상에 대응하여 확인 필요"
             End If
-            If targetSheet IsNot Nothing Then
-                Dim cell As Range = CType(target.Worksheets(targetSheetName), Worksheet).Range(targetSheet)
+            If targetAddress IsNot Nothing Then
+                Dim cell As Range = CType(target.Worksheets(targetSheetName), Worksheet).Range(targetAddress)
                 If CStr(newCell.Attribute("t")) = "blank" Then
                     ' The whole merge area is cleared, because ClearContents on part of a
                     ' merged range fails in Excel.
@@ -457,7 +457,7 @@ Friend NotInheritable Class AdditionalInputCarry
             Else
                 pending.Add(New XElement(c))
             End If
-            rows.Add(New Object() {If(targetSheet Is Nothing, "확인 필요", "자동 반영"), CStr(c.Attribute("sheet")), CStr(c.Attribute("address")), Display(oldCell), Display(newCell), If(targetSheet Is Nothing, "", targetSheetName & "!" & targetSheet), note, CStr(c.Attribute("role")), CStr(c.Attribute("id"))})
+            rows.Add(New Object() {If(targetAddress Is Nothing, "확인 필요", "자동 반영"), CStr(c.Attribute("sheet")), CStr(c.Attribute("address")), Display(oldCell), Display(newCell), If(targetAddress Is Nothing, "", targetSheetName & "!" & targetAddress), note, CStr(c.Attribute("role")), CStr(c.Attribute("id"))})
         Next
         ' The pending list is replaced, not appended, so settled entries drop out of the
         ' stored baseline.
