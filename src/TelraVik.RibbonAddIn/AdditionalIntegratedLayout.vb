@@ -290,8 +290,8 @@ Friend NotInheritable Class AdditionalIntegratedLayout
                     Dim firstAnchorRow As Integer = Integer.Parse(
                         Regex.Match(MappedAddress("A" & CStr(anchorGroup.Key), insertMap), "[0-9]+$").Value)
 
-                    For rowOffset As Integer = 0 To anchorGroup.Count() - 1
-                        Dim pageBreakRow As Integer = firstAnchorRow + 3 * rowOffset
+                    For outputIndex As Integer = 0 To anchorGroup.Count() - 1
+                        Dim pageBreakRow As Integer = firstAnchorRow + 3 * outputIndex
                         ' A break inside an output's three rows would split that output across
                         ' pages. A manual break at the output's first row moves the whole output
                         ' to the next page.
