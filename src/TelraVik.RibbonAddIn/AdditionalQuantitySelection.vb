@@ -68,7 +68,7 @@ Friend NotInheritable Class AdditionalQuantitySelection
                                        .MinimizeBox = False}
 
             Dim slopeList As New ComboBox With {.Name = "Slope",
-                                                .Left = 150, .Top = 20, .Width = 460,
+                                                .Left = 150, .Top = margin, .Width = 460,
                                                 .DropDownStyle = ComboBoxStyle.DropDownList}
             Dim locationList As New ComboBox With {.Name = "Location",
                                                    .Left = 150, .Top = margin + 44, .Width = 460,
