@@ -100,10 +100,10 @@ Friend NotInheritable Class CulvertAssemblyWorkflow
     ''' throws.
     ''' </summary>
     Friend Shared Function TemplateId(ByVal diameter As Integer, ByVal slope As Double) As String
-        Dim d As Integer = Array.IndexOf(New Integer() {600, 800, 1000, 1200}, diameter)
-        Dim s As Integer = If(slope = 1.0, 60, If(slope = 1.5, 64, If(slope = 2.0, 68, If(slope = 3.0, 72, -1))))
-        If d < 0 OrElse s < 0 Then Throw New ArgumentException("등록되지 않은 관경 또는 경사비입니다.")
-        Return "q" & (s + d).ToString("000", System.Globalization.CultureInfo.InvariantCulture)
+        Dim diameterIndex As Integer = Array.IndexOf(New Integer() {600, 800, 1000, 1200}, diameter)
+        Dim slopeBase As Integer = If(slope = 1.0, 60, If(slope = 1.5, 64, If(slope = 2.0, 68, If(slope = 3.0, 72, -1))))
+        If diameterIndex < 0 OrElse slopeBase < 0 Then Throw New ArgumentException("등록되지 않은 관경 또는 경사비입니다.")
+        Return "q" & (slopeBase + diameterIndex).ToString("000", System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
@@ -498,11 +498,11 @@ Friend NotInheritable Class CulvertAssemblyWorkflow
         Dim earthwork As Worksheet = CType(book.Worksheets("토공"), Worksheet)
         Dim bodySoil As Worksheet = CType(bodySource.Worksheets("토공" & choice.Soil), Worksheet)
         Dim baseDepth As Double = OriginalNumber(bodySoil, If(choice.Soil = "A", "U11", "X10"))
-        Dim baseRadius As Double = OriginalNumber(bodySoil, If(choice.Soil = "A", "M15", "M16"))
+        Dim baseWidth As Double = OriginalNumber(bodySoil, If(choice.Soil = "A", "M15", "M16"))
         InputCell(earthwork, "R23", OriginalNumber(bodySoil, If(choice.Soil = "A", "I14", "I15")))
         ' Inverts M6 = base + 2 × depth × slope. With M6 = 4.0, base 2.0 and depth 1.0, slope =
         ' (4.0 − 2.0) / 2 = 1.0.
-        InputCell(earthwork, "X23", (OriginalNumber(bodySoil, "M6") - baseRadius) / (2 * baseDepth))
+        InputCell(earthwork, "X23", (OriginalNumber(bodySoil, "M6") - baseWidth) / (2 * baseDepth))
         Put(earthwork, "B22", "노란 셀만 현장 조건에 맞게 수정합니다. 흰 셀은 원본 기본값 또는 도형에 연결된 계산값입니다.")
         Put(earthwork, "B24", "굴착깊이는 원본 토공 기본값 + 현장 보정값입니다. 구조물 높이와 지표 높이는 구분하여 적용합니다.")
         Dim chuteCount As Integer = If(choice.Outlet = "C" OrElse choice.Outlet = "D", 3, If(choice.Outlet = "E", 5, If(choice.Outlet = "F", 4, 0)))
@@ -559,10 +559,10 @@ Friend NotInheritable Class CulvertAssemblyWorkflow
         TextBand(earthwork, "B79:Q79", "차수벽 추가깊이 보정 ±") : TextBand(earthwork, "R79:U79", 0) : Dim wallTarget As String = CStr(earthwork.Range("X75").Formula).Substring(1) : Adjustment(earthwork, "R79", "=-(" & wallTarget & ")") : Derived(earthwork, "X75", "=IF(COUNT(R79)=0,""보정 입력""," & wallTarget & "+R79)")
         Put(earthwork, "B92", "원본 깊이·작업여유·굴착경사를 기본 적용합니다. 매설부 공제는 선택 도형의 외곽 치수와 굴착깊이에 연결됩니다. 추가·중복 및 사면 공제의 현장 차이는 노란 보정칸에서 수정합니다.")
         Put(earthwork, "B116", "매설부는 관 내부·수로·집수정 공간을 포함한 외곽체적 중 굴착깊이 안의 체적입니다. 사면 공제는 선택 관경·경사비 원본값을 기본 적용하며 실제 호안 중첩 차이만 보정합니다.")
-        Dim bodySurface As Worksheet = CType(inletSource.Worksheets("토공" & choice.Soil), Worksheet) : Dim outletSurface As Worksheet = CType(outletSource.Worksheets("토공" & choice.Soil), Worksheet)
+        Dim inletSurface As Worksheet = CType(inletSource.Worksheets("토공" & choice.Soil), Worksheet) : Dim outletSurface As Worksheet = CType(outletSource.Worksheets("토공" & choice.Soil), Worksheet)
         ' There are four original deduction areas, one for each of rows 206, 209, 212 and 215. The
         ' first adds to the inlet value two outlet template cells under soil A, or one under B.
-        Dim riprap As Double = OriginalNumber(bodySurface, If(choice.Soil = "A", "Y100", "Y91")) : Dim filter As Double = If(choice.Soil = "A", OriginalNumber(outletSurface, "Y102") + OriginalNumber(outletSurface, "Y104"), OriginalNumber(outletSurface, "Y93")) : Dim bases() As Double = {riprap + filter, OriginalNumber(bodySurface, If(choice.Soil = "A", "AB106", "AB96")), OriginalNumber(outletSurface, If(choice.Soil = "A", "AB108", "AB99")), OriginalNumber(outletSurface, If(choice.Soil = "A", "AB110", "AB102"))}
+        Dim riprap As Double = OriginalNumber(inletSurface, If(choice.Soil = "A", "Y100", "Y91")) : Dim filter As Double = If(choice.Soil = "A", OriginalNumber(outletSurface, "Y102") + OriginalNumber(outletSurface, "Y104"), OriginalNumber(outletSurface, "Y93")) : Dim bases() As Double = {riprap + filter, OriginalNumber(inletSurface, If(choice.Soil = "A", "AB106", "AB96")), OriginalNumber(outletSurface, If(choice.Soil = "A", "AB108", "AB99")), OriginalNumber(outletSurface, If(choice.Soil = "A", "AB110", "AB102"))}
         Put(earthwork, "B202", "공제면적 = 원본 기본 공제면적 + 현장 보정. 원본의 기준 형상 값을 적용하며, 선택 형식의 실제 호안 중첩과 다른 면적만 ± 보정합니다. 원본 기본값은 도형 수정 시 바뀌지 않습니다.")
         For row As Integer = 0 To 3
             ' Rows built by BuildSelectedExtras are unmerged before being re-banded into original,
@@ -835,18 +835,18 @@ Friend NotInheritable Class CulvertAssemblyWorkflow
             wallAreas.Add("AB" & (start + 2)) : protectionAreas.Add("AB" & (start + 3)) : sheet.Range("A" & start & ":AF" & (start + 3)).Borders.LineStyle = XlLineStyle.xlContinuous
         Next
         Put(sheet, "AB81", "=SUM(" & String.Join(",", wallAreas) & ")") : Put(sheet, "AB83", 0) : Put(sheet, "B83", "상기 구간 외 추가터파기(해당 시 입력)") : Put(sheet, "AB89", "=SUM(" & String.Join(",", protectionAreas) & ")")
-        Dim outletSheet As Worksheet = CType(book.Worksheets("유출구"), Worksheet) : Dim manningRow As Integer = 0
+        Dim outletSheet As Worksheet = CType(book.Worksheets("유출구"), Worksheet) : Dim riprapRow As Integer = 0
         ' The volume is the first AB formula within eight rows after the column-A label containing
         ' "사석부설". If there is none, AB87 stays blank here.
         For row As Integer = 1 To outletSheet.UsedRange.Rows.Count
             If Convert.ToString(outletSheet.Range("A" & row).Value2).Contains("사석부설") Then
                 For target As Integer = row + 1 To row + 8
-                    If Convert.ToString(outletSheet.Range("AB" & target).Formula).StartsWith("=") Then manningRow = target : Exit For
+                    If Convert.ToString(outletSheet.Range("AB" & target).Formula).StartsWith("=") Then riprapRow = target : Exit For
                 Next
                 Exit For
             End If
         Next
-        If manningRow > 0 Then Put(sheet, "AB87", "='유출구'!AB" & manningRow) : TextBand(sheet, "B195:AA196", "세굴방지공 추가터파기 = 선택 유출구의 세굴방지용 사석부설 체적") : TextBand(sheet, "AB195:AD196", "=AB87") : Put(sheet, "AE195", "㎥")
+        If riprapRow > 0 Then Put(sheet, "AB87", "='유출구'!AB" & riprapRow) : TextBand(sheet, "B195:AA196", "세굴방지공 추가터파기 = 선택 유출구의 세굴방지용 사석부설 체적") : TextBand(sheet, "AB195:AD196", "=AB87") : Put(sheet, "AE195", "㎥")
         TextBand(sheet, "A200:AF200", "사면 공제 · 현장 조건 확인") : TextBand(sheet, "B202:AF204", "사면고르기·거적·돌망태·필터매트 공제는 설치 호안과 선택 구조물의 중첩 면적입니다. 구조물 규격만으로 현장 중첩 범위를 확정하지 않으므로 확인한 면적을 아래에 입력합니다.") : Dim slopeNames() As String = {"사면고르기 공제", "거적덮기 공제", "사각형돌망태 공제", "필터매트 공제"}
         For row As Integer = 0 To slopeNames.Length - 1
             Dim excludeRow As Integer = 206 + 3 * row : Put(sheet, "A" & excludeRow, (row + 4).ToString() & ". " & slopeNames(row)) : CType(sheet.Rows(excludeRow), Range).RowHeight = 34 : sheet.Range("A" & excludeRow).WrapText = True : TextBand(sheet, "B" & excludeRow & ":AA" & (excludeRow + 1), "현장 호안과 구조물의 중첩 면적") : TextBand(sheet, "AB" & excludeRow & ":AD" & (excludeRow + 1), Nothing) : InputCell(sheet, "AB" & excludeRow, Nothing) : Put(sheet, "AE" & excludeRow, "㎡")
