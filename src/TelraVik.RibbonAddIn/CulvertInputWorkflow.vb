@@ -25,23 +25,23 @@ Friend NotInheritable Class CulvertInputWorkflow
     ''' rather than returning Nothing.
     ''' </summary>
     Friend Shared Function Decode(value As String) As CulvertAssemblyWorkflow.Selection
-        Dim p = value.Split("|"c)
-        If p.Length <> 8 Then Throw New ArgumentException("배수통관 생성 조건을 확인할 수 없습니다.")
-        Return New CulvertAssemblyWorkflow.Selection With {.Diameter = Integer.Parse(p(0), CultureInfo.InvariantCulture),
-                                      .Body = Integer.Parse(p(1), CultureInfo.InvariantCulture),
-                                      .Inlet = p(2),
-                                      .InletSlope = Double.Parse(p(3), CultureInfo.InvariantCulture),
-                                      .Outlet = p(4),
-                                      .OutletSlope = Double.Parse(p(5), CultureInfo.InvariantCulture),
-                                      .Wall = p(6),
-                                      .Soil = p(7)}
+        Dim fields = value.Split("|"c)
+        If fields.Length <> 8 Then Throw New ArgumentException("배수통관 생성 조건을 확인할 수 없습니다.")
+        Return New CulvertAssemblyWorkflow.Selection With {.Diameter = Integer.Parse(fields(0), CultureInfo.InvariantCulture),
+                                      .Body = Integer.Parse(fields(1), CultureInfo.InvariantCulture),
+                                      .Inlet = fields(2),
+                                      .InletSlope = Double.Parse(fields(3), CultureInfo.InvariantCulture),
+                                      .Outlet = fields(4),
+                                      .OutletSlope = Double.Parse(fields(5), CultureInfo.InvariantCulture),
+                                      .Wall = fields(6),
+                                      .Soil = fields(7)}
     End Function
 
     Friend Shared Function ReadSelection(book As Excel.Workbook) As CulvertAssemblyWorkflow.Selection
         If book Is Nothing Then Return Nothing
-        Dim x = WeirInputCarry.ReadXml(book)
+        Dim carry = WeirInputCarry.ReadXml(book)
         ' A carry map tagged "culvert" takes precedence over the sheet-title recovery below.
-        If x IsNot Nothing AndAlso CStr(x.Attribute("facility")) = "culvert" Then Return Decode(CStr(x.Attribute("selection")))
+        If carry IsNot Nothing AndAlso CStr(carry.Attribute("facility")) = "culvert" Then Return Decode(CStr(carry.Attribute("selection")))
 
         Try
             ' Older standalone output has no carry map. Its selection remains recoverable only from owned generated formulas.
