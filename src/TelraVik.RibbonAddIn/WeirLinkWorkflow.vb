@@ -56,16 +56,16 @@ Friend NotInheritable Class WeirLinkWorkflow
                                 ByVal primaryName As String)
         Dim sh As Excel.Worksheet = book.Worksheets(primaryName)
         ' Id must be one leading character followed by an integer, or Parse throws. Example: "X13"
-        ' gives orderNo 13, which makes molNo (13-1)\6 = 2.
+        ' gives orderNo 13, which makes formIndex (13-1)\6 = 2.
         Dim orderNo As Integer = Integer.Parse(entry.Id.Substring(1), CultureInfo.InvariantCulture)
-        Dim molNo As Integer = (orderNo - 1) \ 6
-        Dim hasPair As Boolean = (molNo = 1 OrElse molNo = 2)
+        Dim formIndex As Integer = (orderNo - 1) \ 6
+        Dim hasPair As Boolean = (formIndex = 1 OrElse formIndex = 2)
         Dim upLength As String = If(orderNo = 2, "W4", "V4")
         Dim upWidth As String = If(orderNo = 2, "W5", "V5")
         Dim count As String = If(orderNo = 2, "AB5", "Z5")
         Dim upSpan As String
         If orderNo <> 2 Then
-            Select Case molNo
+            Select Case formIndex
                 Case 4, 6, 8
                     upSpan = "E7"
                 Case 0, 2
@@ -97,7 +97,7 @@ Friend NotInheritable Class WeirLinkWorkflow
 
         If hasPair Then
             Dim other As Excel.Worksheet = book.Worksheets("복합식가동보")
-            Dim otherLength As String = If(molNo = 1, "V4", "V5")
+            Dim otherLength As String = If(formIndex = 1, "V4", "V5")
             NameCell(book, "OtherLength", other, otherLength)
             totalFormula &= "+" & Q(other.Name, otherLength)
             sh.Range("V3").Formula = "=" & totalFormula
@@ -121,8 +121,8 @@ Friend NotInheritable Class WeirLinkWorkflow
 
         ' This is the total length at setup time. Coffer and road extensions change only by how
         ' much WSW_TotalLength moves away from this value.
-        Dim baseWallUp As Double = CDbl(sh.Range(upLength).Value2)
-        If hasPair Then baseWallUp += CDbl(Cell(book, "OtherLength").Value2)
+        Dim baseTotalLength As Double = CDbl(sh.Range(upLength).Value2)
+        If hasPair Then baseTotalLength += CDbl(Cell(book, "OtherLength").Value2)
         ' The panel goes five rows below the last used row, so it never overwrites template
         ' content.
         Dim start As Integer = sh.UsedRange.Row + sh.UsedRange.Rows.Count + 5
@@ -172,7 +172,7 @@ Friend NotInheritable Class WeirLinkWorkflow
         Next
         sh.Hyperlinks.Add(sh.Range("AG1"), "", Q(primaryName, "B" & start), ,
                           "본체 연동 설정 / 높이 변경")
-        If molNo <= 2 Then
+        If formIndex <= 2 Then
             Dim diagramCell As String = If(orderNo = 2, "U9", "U11")
             ' DiagramHeight is named only when the cell holds a constant equal to the base height.
             ' That way, editing the diagram also counts as a height edit.
@@ -199,11 +199,11 @@ Friend NotInheritable Class WeirLinkWorkflow
             "=" & Number(baseSide) & "+(WSW_UpSpan-" & Number(upSpanDefault) & ")+(WSW_DownSpan-" &
             Number(downSpanDefault) & ")+WSW_WallUp+WSW_WallDown+WSW_Side"
         Dim coffer As Excel.Worksheet = book.Worksheets("가물막이")
-        LinkDelta(coffer, "H23", "WSW_TotalLength", baseWallUp, "Coffer1")
-        LinkDelta(coffer, "L23", "WSW_TotalLength", baseWallUp, "Coffer2")
+        LinkDelta(coffer, "H23", "WSW_TotalLength", baseTotalLength, "Coffer1")
+        LinkDelta(coffer, "L23", "WSW_TotalLength", baseTotalLength, "Coffer2")
         Dim road As Excel.Worksheet = book.Worksheets("공사용가도")
-        LinkDelta(road, "H22", "WSW_TotalLength", baseWallUp, "RoadUp")
-        LinkDelta(road, "L22", "WSW_TotalLength", baseWallUp, "RoadDown")
+        LinkDelta(road, "H22", "WSW_TotalLength", baseTotalLength, "RoadUp")
+        LinkDelta(road, "L22", "WSW_TotalLength", baseTotalLength, "RoadDown")
     End Sub
 
     Private Shared Sub LinkDelta(ByVal sheet As Excel.Worksheet, ByVal address As String,
@@ -236,7 +236,7 @@ Friend NotInheritable Class WeirLinkWorkflow
             End Try
             If candidate.Worksheet.Name = sheet.Name AndAlso
                sheet.Application.Intersect(candidate, target) IsNot Nothing Then
-                Dim simplified As Double = Double.Parse(TextValue(book, "BaseHeight"),
+                Dim baseHeight As Double = Double.Parse(TextValue(book, "BaseHeight"),
                                                          CultureInfo.InvariantCulture)
                 Dim parsed As Boolean = Double.TryParse(
                     Convert.ToString(candidate.Value2), requested)
@@ -245,7 +245,7 @@ Friend NotInheritable Class WeirLinkWorkflow
                     ' With events off, putting the old value back does not re-enter the change
                     ' handler.
                     sheet.Application.EnableEvents = False
-                    candidate.Value2 = simplified
+                    candidate.Value2 = baseHeight
                 Finally
                     sheet.Application.EnableEvents = eventsEnabled
                 End Try
@@ -253,7 +253,7 @@ Friend NotInheritable Class WeirLinkWorkflow
                    Not {0.8R, 1.0R, 1.2R, 1.5R, 1.8R, 2.0R}.Contains(requested) _
                     Then Throw New InvalidOperationException(
                         "보 높이는 0.8·1.0·1.2·1.5·1.8·2.0m 중 선택하세요.")
-                Return Math.Abs(requested - simplified) > 0.000001
+                Return Math.Abs(requested - baseHeight) > 0.000001
             End If
         Next
         Return False
