@@ -825,9 +825,9 @@ Friend NotInheritable Class CadLandLotWorkflow
             summaryInfo.Add(New Object() {"전체면적", "CAD 도형면적은 CAD면적검토에 기록. 지번조서목록 G열은 대조된 공부면적만 기록."})
             summaryInfo.Add(New Object() {"구역 분할", zoningDescription})
             summaryInfo.Add(New Object() {"원호 계산", "원본은 보존하고 계산용 선으로 세분화. 최대 이격 목표 " _
-                & (0.0001 * settings.MetresPerUnit).ToString("G", CultureInfo.InvariantCulture) _
+                & (CadPolylineArcs.MaxDeviation * settings.MetresPerUnit).ToString("G", CultureInfo.InvariantCulture) _
                 & "m, 폴리선별 원호 세분화 면적오차 목표 " _
-                & (0.01 * settings.MetresPerUnit * settings.MetresPerUnit).ToString("G", CultureInfo.InvariantCulture) _
+                & (CadPolylineArcs.MaxAreaError * settings.MetresPerUnit * settings.MetresPerUnit).ToString("G", CultureInfo.InvariantCulture) _
                 & "m². 교차면적 전체의 오차 보증값은 아니며 반올림 경계·미세 잔여구역은 검토 필요."})
             summaryInfo.Add(New Object() {"정수 면적", "중복 없는 전체 편입면적을 필지별로 마지막에 반올림(0.5 올림). " _
                 & "CAD면적검토는 반올림 전 원면적. 동률 구역은 좌측, 작은 번호 우선."})
