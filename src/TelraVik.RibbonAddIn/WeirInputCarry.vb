@@ -285,9 +285,9 @@ Friend NotInheritable Class WeirInputCarry
 
         ' With no changes, neither the target's baseline nor its review sheet is touched.
         If changes.Count = 0 Then Return
-        Dim appliedRows As New List(Of Object())()
+        Dim rows As New List(Of Object())()
         Dim nextPending As New XElement(Ns + "pending")
-        Dim reviewRows As New List(Of Object())()
+        Dim pendingRows As New List(Of Object())()
         For Each item In changes
             Dim before = item.Element(Ns + "before").Element(Ns + "c")
             Dim after = item.Element(Ns + "after").Element(Ns + "c")
@@ -324,13 +324,13 @@ Friend NotInheritable Class WeirInputCarry
                 note = "계산식 직접 수정/덮어쓰기: 새 원본 계산식을 유지하고 확인 필요"
             End If
             Dim targetName = If(liveSnapshot Is Nothing, "", CType(liveSnapshot.Attribute("name"), String))
-            reviewRows.Add(New Object() {item, targetAddress, targetName, note})
+            pendingRows.Add(New Object() {item, targetAddress, targetName, note})
         Next
 
         ' When two changes resolve to the same target cell, neither one is written. Both go to
         ' review so that one value cannot silently overwrite the other.
-        Dim ambiguousTargets = reviewRows.Where(Function(r) r(1) IsNot Nothing).GroupBy(Function(r) CStr(r(2)) & "!" & CStr(r(1))).Where(Function(g) g.Count() > 1).Select(Function(g) g.Key).ToList()
-        For Each row In reviewRows
+        Dim ambiguousTargets = pendingRows.Where(Function(r) r(1) IsNot Nothing).GroupBy(Function(r) CStr(r(2)) & "!" & CStr(r(1))).Where(Function(g) g.Count() > 1).Select(Function(g) g.Key).ToList()
+        For Each row In pendingRows
             Dim item = DirectCast(row(0), XElement)
             Dim targetAddress = TryCast(row(1), String)
             Dim targetName = CStr(row(2))
@@ -359,14 +359,14 @@ Friend NotInheritable Class WeirInputCarry
             End If
             ' This column order must match the headers in WriteReview. The pending check reads the
             ' status from the first column and the id from the ninth.
-            appliedRows.Add(New Object() {If(targetAddress Is Nothing, "확인 필요", "자동 반영"), CType(item.Attribute("sheet"), String), CType(item.Attribute("address"), String),
+            rows.Add(New Object() {If(targetAddress Is Nothing, "확인 필요", "자동 반영"), CType(item.Attribute("sheet"), String), CType(item.Attribute("address"), String),
                 Display(before), Display(after), If(targetAddress Is Nothing, "", targetName & "!" & targetAddress), note, roleName, CType(item.Attribute("id"), String)})
         Next
 
         current.Elements(Ns + "pending").Remove()
         current.Add(nextPending)
         WriteXml(target, current)
-        WriteReview(target, appliedRows, CType(original.Attribute("facility"), String) = "culvert")
+        WriteReview(target, rows, CType(original.Attribute("facility"), String) = "culvert")
     End Sub
 
     Private Shared Function Display(c As XElement) As Object
