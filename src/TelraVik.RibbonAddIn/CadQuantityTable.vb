@@ -187,9 +187,9 @@ Friend NotInheritable Class CadQuantityTable
             Dim units = items.Where(Function(t) Key(t.Text) = "단위" AndAlso t.X > unitX AndAlso t.X < header.X AndAlso Math.Abs(t.Y - header.Y) <= header.Height * 0.75).ToList()
             If units.Count <> 1 Then Throw New InvalidOperationException(section.Station & ": 단위 열 제목을 확인하세요.")
             Dim tolerance = (header.X - units(0).X) / 2
-            Dim costs = items.Where(Function(t) t.Y < header.Y - header.Height AndAlso t.X > unitX AndAlso t.X < header.X + tolerance).ToList()
+            Dim bodyTexts = items.Where(Function(t) t.Y < header.Y - header.Height AndAlso t.X > unitX AndAlso t.X < header.X + tolerance).ToList()
             ' CAD Y grows upward, so sorting by descending Y reads the rows top to bottom.
-            Dim repeats = costs.Where(Function(t) Math.Abs(t.X - units(0).X) < tolerance * 0.8).OrderByDescending(Function(t) t.Y).ToList()
+            Dim repeats = bodyTexts.Where(Function(t) Math.Abs(t.X - units(0).X) < tolerance * 0.8).OrderByDescending(Function(t) t.Y).ToList()
             If repeats.Count = 0 Then Throw New InvalidOperationException(section.Station & ": 변경된 표는 각 행의 단위가 필요합니다.")
             Dim used As New HashSet(Of TextItem)()
             Dim seen As New HashSet(Of String)()
@@ -206,8 +206,8 @@ Friend NotInheritable Class CadQuantityTable
                 Dim rowTolerance = Math.Min(rowGap * 0.35, unit.Height * 0.9)
                 ' Labels are sorted right to left. The one nearest the unit column is the item
                 ' name, and a second one further left is its group, e.g. 절토 for 토사.
-                Dim labelsInRow = costs.Where(Function(t) t.X < units(0).X - tolerance AndAlso Math.Abs(t.Y - unit.Y) <= rowTolerance).OrderByDescending(Function(t) t.X).ToList()
-                Dim quantitiesInRow = costs.Where(Function(t) Math.Abs(t.X - header.X) < tolerance AndAlso Math.Abs(t.Y - unit.Y) <= rowTolerance).ToList()
+                Dim labelsInRow = bodyTexts.Where(Function(t) t.X < units(0).X - tolerance AndAlso Math.Abs(t.Y - unit.Y) <= rowTolerance).OrderByDescending(Function(t) t.X).ToList()
+                Dim quantitiesInRow = bodyTexts.Where(Function(t) Math.Abs(t.X - header.X) < tolerance AndAlso Math.Abs(t.Y - unit.Y) <= rowTolerance).ToList()
                 If labelsInRow.Count = 0 OrElse quantitiesInRow.Count > 1 Then Throw New InvalidOperationException(section.Station & ": 공종 또는 수량 행을 확인하세요.")
                 Dim primaryName = labelsInRow(0)
                 Dim name = Key(primaryName.Text), unitText = UnitKey(unit.Text), group = If(labelsInRow.Count = 2, Key(labelsInRow(1).Text), "")
@@ -230,11 +230,11 @@ Friend NotInheritable Class CadQuantityTable
             Next
             ' Every non-blank text in the quantity column must have been consumed by some unit
             ' row.
-            If costs.Any(Function(t) Math.Abs(t.X - header.X) < tolerance AndAlso Not used.Contains(t) AndAlso Not {"", "-", "–", "—"}.Contains(Clean(t.Text))) Then Throw New InvalidOperationException(section.Station & ": 단위·공종과 연결되지 않은 수량이 있습니다.")
+            If bodyTexts.Any(Function(t) Math.Abs(t.X - header.X) < tolerance AndAlso Not used.Contains(t) AndAlso Not {"", "-", "–", "—"}.Contains(Clean(t.Text))) Then Throw New InvalidOperationException(section.Station & ": 단위·공종과 연결되지 않은 수량이 있습니다.")
             Dim groupTitles = {"절토", "표토제거", "면고르기", "비탈면보호공", "축구", "호안"}
             ' Text in the label column must belong to a row, unless it is one of the group titles
             ' that span several rows.
-            If costs.Any(Function(t) t.X < units(0).X - tolerance AndAlso Not used.Contains(t) AndAlso Not groupTitles.Contains(Key(t.Text)) AndAlso Clean(t.Text) <> "") Then Throw New InvalidOperationException(section.Station & ": 단위와 연결되지 않은 공종이 있습니다.")
+            If bodyTexts.Any(Function(t) t.X < units(0).X - tolerance AndAlso Not used.Contains(t) AndAlso Not groupTitles.Contains(Key(t.Text)) AndAlso Clean(t.Text) <> "") Then Throw New InvalidOperationException(section.Station & ": 단위와 연결되지 않은 공종이 있습니다.")
         Next
         Return section
     End Function
