@@ -95,7 +95,7 @@ Partial Public NotInheritable Class ThisAddIn
         ' set before, so a workbook that already had unsaved edits still prompts.
         Dim wasSaved = wb.Saved
         Try
-            sheet.Range("B2").Value2 = "TelraVik v3.2.4"
+            sheet.Range("B2").Value2 = "TelraVik v" & ProductVersion.Current
             ' The date is written without leading zeros on the month and day.
             sheet.Range("N2").Value2 = Date.Today.ToString("yyyy년 M월 d일")
             RefreshStartMenuGuide(sheet)
@@ -223,7 +223,7 @@ Partial Public NotInheritable Class ThisAddIn
             ServiceSettings.RecordTestEvent("update-check-started")
             ' Because of ConfigureAwait(False), the code below may run off the UI thread. That is
             ' why the prompt is marshalled through uiDispatcher and not shown directly.
-            Dim release = Await UpdateService.CheckAsync("3.2.4", updateCancellation.Token).ConfigureAwait(False)
+            Dim release = Await UpdateService.CheckAsync(ProductVersion.Current, updateCancellation.Token).ConfigureAwait(False)
             If release Is Nothing OrElse updateCancellation.IsCancellationRequested Then Exit Sub
             If uiDispatcher Is Nothing OrElse uiDispatcher.IsDisposed Then Exit Sub
             uiDispatcher.BeginInvoke(CType(Sub()
